@@ -1,0 +1,69 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.IO;
+using System.Linq;
+using System.Text;
+using Microsoft.VisualBasic.FileIO;
+using Sylanix.Spreadsheets;
+
+namespace Ecotoxicity.Business
+{
+    public class Files
+    {
+        //Reads a text file where the first row defines the variable names
+        //returns a datable.
+        public static DataTable GetAsDataTable(string strFileName, string worksheetName = "Sheet1",
+            string worksheetDataTableAddress = "A1:A1000")
+        {
+            string strExtension = strFileName.Split('.').Last();
+            DataTable dtData = new DataTable();
+            if (strExtension == "txt" || strExtension == "csv")
+            {
+                TextFieldParser tmpStrFile = new TextFieldParser(strFileName);
+                tmpStrFile.SetDelimiters(new String[] { Convert.ToString('\t') });
+                string[] readLines = null;
+                readLines = tmpStrFile.ReadFields();
+                foreach (string strItem in readLines)
+                {
+                    dtData.Columns.Add(strItem);
+                }
+
+                while (!tmpStrFile.EndOfData)
+                {
+                    DataRow rowData = dtData.NewRow();
+                    readLines = tmpStrFile.ReadFields();
+                    int i = 0;
+                    foreach (string strItem in readLines)
+                    {
+                        rowData[i] = strItem;
+                        i++;
+                    }
+                    dtData.Rows.Add(rowData);
+                }
+            }
+            else if (strExtension == "xlsx")
+            {
+                var tmpFile = new FileInfo(strFileName);
+                var file = new Data2ExcelController("database", tmpFile, null);
+                dtData = file.GetDataTableFromWorksheet(worksheetName, worksheetDataTableAddress, true);
+            }
+            return dtData;
+        }
+
+        public static void SaveDataTable(string strFileName, DataTable exportTable)
+        {
+            StringBuilder sb = new StringBuilder();
+            IEnumerable<string> columnNames = exportTable.Columns.Cast<DataColumn>().
+                                              Select(column => column.ColumnName);
+            sb.AppendLine(string.Join(",", columnNames));
+
+            foreach (DataRow row in exportTable.Rows)
+            {
+                IEnumerable<string> fields = row.ItemArray.Select(field => field.ToString());
+                sb.AppendLine(string.Join(",", fields));
+            }
+            File.WriteAllText(strFileName, sb.ToString());
+        }
+    }
+}

@@ -1,0 +1,95 @@
+Public Class MintStart
+    Public Sub Main(ByVal Filedir As String)
+
+        D2exist = True
+
+        Dim strFILE_NAME As String
+        Dim strmintin As String
+        Dim response, response2 As String
+        Dim oneline As String
+        Dim res As Integer
+        Dim Mintrunstarttime As Double
+        Dim Mintruntime As Double
+        Dim endtime As Double
+        Dim i As Integer
+        Mintrunstarttime = Timer
+
+
+        Rundirectory2 = Filedir
+
+        SHM_DissFArat = 1.0#
+
+        response = "N"
+        response2 = "Y"
+
+        ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+        'open input files
+        ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+        ChDir(Rundirectory2)
+        ' Frees numbers 1 and 7 in case an earlier call left them open, so the FileOpen calls can
+        ' reuse them.
+        FileClose(1)
+        FileClose(7)
+        '''''''
+        strmintin = Rundirectory2 & "\minin.vda"
+        FileOpen(1, strmintin, OpenMode.Input)
+        strFILE_NAME = Rundirectory2 & "\analyt09.vdb"
+        FileOpen(7, strFILE_NAME, OpenMode.Input)
+        ''''''
+        FileClose(25)
+        ' Output mode replaces any earlier vmint.ou2, so each call starts the file again with only
+        ' its header.
+        FileOpen(25, Rundirectory2 & "\vmint.ou2", OpenMode.Output)
+        WriteLine(25, "Sweep output")
+        If response = "Y" Then
+            Exit Sub
+        End If
+        Beenhere = False
+
+        Call Reinitiate_Therest()
+        Call maind()
+
+
+GetExecuteTime:
+        endtime = Timer
+        Mintruntime = endtime - Mintrunstarttime
+        ' Writes Sweepvalue(1) to Sweepvalue(Countess) as comma-separated fields, then Ermsg, and
+        ' WriteLine ends the record. If Countess is 0, only Ermsg is written.
+        For i = 1 To Countess
+            Write(25, Sweepvalue(i))
+        Next
+        Write(25, Ermsg)
+        WriteLine(25, " ")
+        ' Frees number 3 before it is reused for executime.dat.
+        FileClose(3)
+        FileClose(25)
+        FileOpen(3, Rundirectory2 & "\executime.dat", OpenMode.Output)
+        WriteLine(3, Mintruntime)
+        ' With no argument this closes every open file number, including inputs 1 and 7, which
+        ' stay open while the calculation runs.
+        FileClose()
+
+        GoTo EndofProgram
+
+        Select Case Err.Number
+            Case 53
+                response = "The required file " & strFILE_NAME & " is not present in the correct folder. Consult the installation instructions"
+                MsgBox(response, MsgBoxStyle.Critical, "Mintrun_BL error")
+            Case 58
+                response = "The file " & strFILE_NAME & " already exists in your folder. Rename it to some other name or move it and try again."
+                MsgBox(response, MsgBoxStyle.Critical, "Mintrun_BL error")
+            Case Else
+                response = "There was an error when the file " & strFILE_NAME & " was accessed"
+                MsgBox(response, MsgBoxStyle.Critical, "Mintrun_BL error")
+        End Select
+        response = "Y"
+
+        Resume Next
+
+
+        'get here to end program execution
+EndofProgram:
+
+
+    End Sub
+End Class

@@ -1,0 +1,2520 @@
+Module modSolve
+    ''' <summary>
+    ''' Module-level state shared by the solver routines and kept between calls.
+    ''' </summary>
+    Dim mLambda As Double
+    Dim mOscillation As Integer
+    Dim mW As Double
+    Dim mYfacex As Double
+    Dim mYfact As Double
+    Dim mYfactkoll As Boolean
+    Dim mGka() As Double
+    Dim my() As Double
+    Dim mGelold(11) As Double
+    Dim mGelolder(11) As Double
+    ''' <summary>
+    ''' Gx history of the worst row for oscillation detection, newest at index 0.
+    ''' </summary>
+    Dim mGxwlast(5) As Double
+    Dim mCnvft(11) As Double
+    ''' <summary>
+    ''' Per surface, the component indices of the 0, b and d plane potentials.
+    ''' </summary>
+    Dim mM0(11) As Integer
+    Dim mM1(11) As Integer
+    Dim mM2(11) As Integer
+    Dim mPsi0(11) As Double
+    Dim mPsib(11) As Double
+    Dim mPsid(11) As Double
+    Dim mPsip(11) As Double
+    Dim mRop(11) As Double
+    Dim mShapecorr(11) As Double
+    Dim mSig0(11) As Double
+    Dim mSigb(11) As Double
+    Dim mSigd(11) As Double
+    Dim mSigddl(11) As Double
+    ''' <summary>
+    ''' Set to +1 on each entry, flipped to -1 once for permanent interlayer charge.
+    ''' </summary>
+    Dim mSign(11) As Integer
+    Dim mSigfix(11) As Double
+    Dim mSigrest(11) As Double
+    Dim mWaterratio(11) As Double
+
+
+    Sub solve()
+        Dim notries As Integer
+        Dim citer As Integer
+        Dim chargeoptimized As Boolean
+        Dim systemtemp As String
+        Dim nc As Integer
+        Dim ph As Integer
+        Dim faqq As Double
+        Dim finfactor(6, 3) As Double
+        Dim gcij(), ra(), gk(), rg(), rx(), gx(), rc(), tcopy() As Double
+        Dim nicaflag() As Boolean
+
+        Dim notrg As Integer
+        Dim tdissolved As String
+        Dim dissolvedfound As Boolean
+        Dim ij As Integer
+        Dim ik As Integer
+        Dim counterionaccounting As String
+        Dim alkchk(100) As Integer
+
+        Dim namchng As String
+        Dim imaxa As Integer
+        Dim iptaa As Integer
+        Dim jmaxa As Integer
+        Dim jpta As Integer
+        Dim ielchrg As Integer
+        Dim inocount As Integer
+
+        Dim coln As Integer
+        Dim colm As Integer
+        Dim noct As Integer
+
+        Dim chargecorr As Boolean
+        Dim faqq2 As Double
+        Dim residold As Double
+        Dim resmax As Double
+        Dim r As Double
+        Dim myh As Double
+        Dim ii As Integer
+        Dim nameident As String
+        Dim oscount As Integer
+        Dim oscount2 As Integer
+        Dim poscharge(9) As Double
+        Dim negcharge(9) As Double
+        Dim iary(modGlodek.Itmax + 1) As Double
+        Dim rowname(modGlodek.Itmax + 1) As String
+
+        nc = modGlodek.Nn(1) + modGlodek.Nn(2)
+        ReDim mGka(nc)
+        ReDim rc(nc)
+        ReDim ra(nc)
+        ReDim gk(nc)
+        ReDim rg(nc)
+        ReDim nicaflag(nc)
+        ReDim modGlodek.Z(modGlodek.Nnn, modGlodek.Nnn)
+
+        If modGlodek.Idom = 6 Then
+            ReDim modGlodek.Iso_adsconc(nc)
+            For i As Integer = 1 To nc
+                If modGlodek.Idy(i) >= 13410000 And modGlodek.Idy(i) <= 13649999 Then
+                    nicaflag(i) = True
+                End If
+            Next
+        End If
+
+        ' finfactor(k, n) is site total k of finite-adsorption surface n as a fraction of its
+        ' solid concentration, so SC_FiniteAdsorption can rescale the totals when Solcon changes.
+        ' Example: T = 2e-6 with Solcon 1e-3 gives 0.002.
+        If modGlodek.SC_AdsorptionFiniteOption = True Then
+            For i As Integer = 1 To 3
+                If modGlodek.SC_AdsorptionFiniteNo(i) >= 1 Then
+                    ph = modGlodek.SC_AdsorptionFiniteNo(i)
+                    For ijk As Integer = 1 To 6
+                        ' Component id pattern: surface n, site k gives 1610 + k + (n - 1)*20,
+                        ' e.g. n = 2, k = 3 gives 1633.
+                        ph = 1610 + ijk + ((modGlodek.SC_AdsorptionFiniteNo(i) - 1) * 20)
+                        Call iadxx(ph)
+                        If Iadx > 0 Then
+                            finfactor(ijk, i) = modGlodek.T(Iadx) / modGlodek.SC_Solcon(modGlodek.SC_AdsorptionFiniteNo(i))
+                        Else
+                            finfactor(ijk, i) = 0
+                        End If
+                    Next
+                End If
+            Next
+        End If
+
+
+        ' notrg is the number of mass-balance rows that are solved. With fewer than one there is
+        ' nothing to iterate, so the run stops with Ierr 12.
+        notrg = modGlodek.Nnn - modGlodek.Nn(3) - modGlodek.Nn(4)
+        If notrg < 1 Then
+            modGlodek.Ierr = 12
+            Erreur()
+            Exit Sub
+        End If
+        ReDim rx(notrg), gx(notrg), tcopy(notrg)
+
+        ' Snapshot of the starting state, restored on each restart. With finite adsorption,
+        ' Gk_Orig2 is added to the matching species once, before the snapshot, so restores keep
+        ' it.
+        For i As Integer = 1 To nc
+            If modGlodek.Idy(i) > 16010000 And modGlodek.Idy(i) < 16999999 Then
+                If modGlodek.SC_AdsorptionFiniteOption = True Then
+                    modGlodek.Gk(i) = modGlodek.Gk(i) + modGlodek.Gk_Orig2(i)
+                    modGlodek.Gk1(i) = modGlodek.Gk(i)
+                End If
+            End If
+
+            ra(i) = modGlodek.Gc(i)
+            gk(i) = modGlodek.Gk(i)
+            rg(i) = modGlodek.Gk1(i)
+            rc(i) = modGlodek.C(i)
+        Next
+
+        For i As Integer = 1 To notrg
+            citer = modGlodek.Idx(i)
+            gx(i) = modGlodek.Gx(i)
+            rx(i) = modGlodek.X(i)
+            tcopy(i) = modGlodek.T(i)
+        Next
+
+        ' Step scale for newx, shrunk by 0.9 on each restart. After three restarts it is 0.729.
+        mYfacex = 1
+
+L0:
+
+        ' Restart path: restores the snapshot taken before the first iteration, rebalances charge,
+        ' shrinks the step scale by 0.9 and resets the counters. notries bounds how often this can
+        ' happen.
+        If chargecorr = True Then
+            For i As Integer = 1 To nc
+                modGlodek.Gc(i) = ra(i)
+                modGlodek.C(i) = rc(i)
+                modGlodek.Gk(i) = gk(i)
+                modGlodek.Gk1(i) = rg(i)
+            Next
+            For i As Integer = 1 To notrg
+                modGlodek.T(i) = tcopy(i)
+                modGlodek.X(i) = rx(i)
+                modGlodek.Gx(i) = gx(i)
+            Next
+            ' From here on any runtime error jumps to L4, which restarts while notries < 8 and
+            ' Idom > 1. Otherwise solve returns.
+            On Error GoTo L4
+            ChargeBalance()
+            mYfacex = mYfacex * 0.9
+            modGlodek.Iter = 0
+            ij = 0
+            ik = 0
+            notries += 1
+        End If
+
+        ' ielchrg is 1 after the increment below on every entry through L0. L1 passes leave it
+        ' unchanged, so the alkalinity correction runs on every iteration of a pass.
+        If modGlodek.Iter = 0 Then ielchrg = 0
+        chargeoptimized = False
+        systemtemp = "n"
+
+        For j As Integer = 1 To 7
+            mSign(j) = 1
+        Next
+        tdissolved = "n"
+        counterionaccounting = "n"
+        namchng = "n"
+        If modGlodek.SHM_FAcalc Then
+            faqq = modGlodek.SC_Solcon(6)
+            faqq2 = modGlodek.SC_Solcon(7)
+        End If
+
+        ' namchng was just set to "n", so this block runs on the first pass of a call, not on
+        ' restarts. It flushes the previous sweep values to file 25 and resets them.
+        If modGlodek.Iter = 0 And namchng = "n" And chargecorr = False Then
+            If modGlodek.Beenhere = True Then
+                For i As Integer = 1 To modGlodek.Countess
+                    Write(25, modGlodek.Sweepvalue(i))
+                Next
+                Write(25, modGlodek.Ermsg)
+                Print(25, vbCrLf)
+                For i As Integer = 1 To modGlodek.Countess
+                    modGlodek.Sweepvalue(i) = 0
+                    modGlodek.Ermsg = "no"
+                Next
+            End If
+            modGlodek.Beenhere = True
+        End If
+
+        ielchrg += 1
+
+L1:
+        For k As Integer = 1 To notrg
+            If modGlodek.Tdissolved(k) = "t" Then
+                dissolvedfound = True
+            End If
+            ' A component X within 1e-310 of zero cannot be used, since the Jacobian divides by X.
+            ' The run restarts up to 5 times when Idom > 1, otherwise it stops with Ierr 10.
+            If Math.Abs(modGlodek.X(k)) <= 10 ^ -310 Then
+                If modGlodek.Idom > 1 And notries < 6 Then
+                    modGlodek.Converged = "n"
+                    chargecorr = True
+                    GoTo L0
+                Else
+                    modGlodek.Ierr = 10
+                    Erreur()
+                    Exit Sub
+                End If
+            End If
+        Next
+
+        ' Z is only added to while it is built, so it must be cleared every iteration.
+        Array.Clear(modGlodek.Z, 0, modGlodek.Z.Length)
+        noct = 1440000
+        colm = 1499999
+
+
+        ' Finite adsorption is rescaled only after 10 iterations, once concentrations have settled
+        ' somewhat.
+        If modGlodek.SC_AdsorptionFiniteOption = True And modGlodek.Iter > 10 Then Call SC_FiniteAdsorption(ij, finfactor, gk)
+
+
+        If chargeoptimized = True Then
+            If modGlodek.Idom <> 6 Then
+                chargecorr = False
+                chargeoptimize(systemtemp, ij, nc, notries, chargecorr)
+                If chargecorr And modGlodek.Idom > 1 Then GoTo L0
+            End If
+        End If
+
+        If chargeoptimized = True And modGlodek.Idom = 6 Then
+            ' And binds tighter than Or: the test is (ij >= 10 And Iter < 300) Or ij >= 40.
+            If ij >= 10 And modGlodek.Iter < 300 Or ij >= 40 Then
+                chargecorr = False
+                chargeoptimize(systemtemp, ij, nc, notries, chargecorr)
+                If chargecorr And modGlodek.Idom > 1 Then GoTo L0
+            End If
+        End If
+
+        ' Mass action: log C = log K + sum of a*log X. Gc is floored at -300 so 10^Gc stays a
+        ' normal Double; above 300 it is treated as divergence.
+        inocount = 0
+        For i As Integer = 1 To nc
+            If chargeoptimized = True Then
+                ' After a charge step, the species with Idy 330 keeps the Gc and C that
+                ' chargeoptimize set.
+                If modGlodek.Idy(i) = 330 Then
+                    GoTo L3
+                End If
+            End If
+
+            If modGlodek.Idy(i) > 17990000 And modGlodek.Idy(i) < 17999999 Or modGlodek.Idy(i) > 18990000 And modGlodek.Idy(i) < 18999999 _
+        Or modGlodek.Idy(i) > 19990000 And modGlodek.Idy(i) < 19999999 Or modGlodek.Idy(i) > 20990000 And modGlodek.Idy(i) < 20999999 _
+        Or modGlodek.Idy(i) > 21990000 And modGlodek.Idy(i) < 21999999 Or modGlodek.Idy(i) > 22990000 And modGlodek.Idy(i) < 22999999 Then
+                ' Gel species map to surfaces 6..11. Example: Idy 17995000 gives Int(6005000 /
+                ' 1000000) = 6, and imaxa for surface 6 is 1799.
+                coln = Int((modGlodek.Idy(i) - 11990000) / 1000000)
+                If modGlodek.SHM_M1398(coln) <> 0 Then
+                    imaxa = (coln + 11) * 100 + 99
+                    Call iadyy(imaxa)
+                    ' The correction is applied only while the total exceeds the looked-up
+                    ' concentration, so the Log10 argument stays positive.
+                    If modGlodek.T(modGlodek.SHM_M1398(coln)) > modGlodek.C(Iady) Then
+                        modGlodek.Gk(i) = modGlodek.Gk(i) - (modGlodek.Spcz(i) - 1) * Log10(modGlodek.T(modGlodek.SHM_M1398(coln)) - modGlodek.C(Iady))
+                    End If
+                End If
+            End If
+
+            If (Right(modGlodek.Namn(i), 1) = "D" Or Right(modGlodek.Namn(i), 4) = "D(s)") And modGlodek.Idy(i) > 1040 Then
+                Call DL_GainesThomasK(i, r, negcharge, poscharge)
+            ElseIf modGlodek.Idy(i) > 13010000 And modGlodek.Idy(i) < 13649999 And (modGlodek.Isomodeltype = "Langmuir-Freundlich" Or modGlodek.Isomodeltype = "NICA" Or modGlodek.Isomodeltype = "Temkin" Or modGlodek.Idom = 6 Or modGlodek.Isooption = "Total dissolved") Then
+                If modGlodek.Idom = 6 Then
+                    inocount += 1
+                    alkchk(inocount) = i
+                    GoTo L3
+                End If
+                Call Iso_CorrectlogK(i, nc, r, gk)
+            ElseIf modGlodek.Idy(i) > 13010000 And modGlodek.Idy(i) < 13649999 And modGlodek.Isomodeltype = "Extended Freundlich" And modGlodek.Isooption = "Activity" Then
+
+                For iptaa = 1 To modGlodek.Iso_elcount
+                    ' jmaxa keeps the last matching element index.
+                    If modGlodek.Iso_id1(i) = modGlodek.Iso_elid(iptaa) Then jmaxa = iptaa
+                Next
+                modGlodek.Gk(i) = gk(i) + Math.Log10(modGlodek.Iso_unitconv(jmaxa))
+                r = modGlodek.Gk(i)
+            Else
+                r = modGlodek.Gk(i)
+            End If
+            For jpta = 1 To modGlodek.Jmax(i)
+                r += modGlodek.a(i, modGlodek.Jpta(i, jpta)) * modGlodek.Gx(modGlodek.Jpta(i, jpta))
+            Next
+            If r < -300.0# Then
+                modGlodek.Gc(i) = -300.0#
+            Else
+                modGlodek.Gc(i) = r
+            End If
+            If modGlodek.Gc(i) > 300.0# Then
+                modGlodek.Converged = "n"
+                If notries < 4 And modGlodek.Idom > 1 Then
+                    chargecorr = True
+                    GoTo L0
+                Else
+                    modGlodek.Ierr = 9
+                    Erreur()
+                End If
+            End If
+            modGlodek.C(i) = 10 ^ modGlodek.Gc(i)
+
+L3:
+            ' The GoTo L3 jumps land inside the loop, so the queued isotherm species are still
+            ' evaluated when the last species was itself skipped.
+            If i = nc And modGlodek.Idom = 6 Then
+                For ijk As Integer = 1 To inocount
+                    ' Iso_CorrectlogK returns the corrected log K in r, and the mass-action sum is
+                    ' added to it.
+                    Call Iso_CorrectlogK(alkchk(ijk), nc, r, gk)
+                    For jpta = 1 To modGlodek.Jmax(alkchk(ijk))
+                        r += modGlodek.a(alkchk(ijk), modGlodek.Jpta(alkchk(ijk), jpta)) * modGlodek.Gx(modGlodek.Jpta(alkchk(ijk), jpta))
+                    Next
+                    If r < -300.0# Then
+                        modGlodek.Gc(alkchk(ijk)) = -300.0#
+                    Else
+                        modGlodek.Gc(alkchk(ijk)) = r
+                    End If
+                    If modGlodek.Gc(alkchk(ijk)) > 300.0# Then
+                        modGlodek.Converged = "n"
+                        If notries < 4 And modGlodek.Idom > 1 Then
+                            chargecorr = True
+                            GoTo L0
+                        Else
+                            modGlodek.Ierr = 9
+                            Erreur()
+                            Exit Sub
+                        End If
+                    End If
+                    modGlodek.C(alkchk(ijk)) = 10 ^ modGlodek.Gc(alkchk(ijk))
+                Next
+            End If
+
+        Next
+
+        ' Idom is an Integer, so this covers 1..4. Species in the noct..colm id range take Gc and
+        ' C from GAU_composit instead of mass action.
+        If modGlodek.Idom > 0 And modGlodek.Idom < 4.5 Then
+            For j As Integer = 1 To nc
+                If modGlodek.Idy(j) >= noct And modGlodek.Idy(j) <= colm Then
+                    Call modGaussDOM.GAU_composit(j, modGlodek.GAU_Gclig)
+                    modGlodek.Gc(j) = modGlodek.GAU_Gclig
+                    modGlodek.C(j) = 10 ^ modGlodek.GAU_Gclig
+
+                End If
+            Next
+        End If
+
+        If modGlodek.Icoralk <> 0 And ielchrg = 1 Then
+            alkcor()
+        End If
+
+        ' Surface charges are recomputed before the mass-balance sums because SC_adsorb1 writes
+        ' the totals T of the potential rows.
+        If modGlodek.SC_Iads(1) > 1 Or modGlodek.SC_Iads(6) > 1 Then Call SC_adsorb1(counterionaccounting, nc, negcharge, poscharge)
+
+        ' my is reallocated every iteration because simq overwrites it with the step, and
+        ' chargeoptimize releases it.
+        ReDim my(notrg), gcij(notrg)
+
+        ' Row i of the mass balance: the residual is the sum of B*C over the species in the row
+        ' minus the total T(i). Because C is proportional to X(j)^a, dC/dX(j) = a*C/X(j), so each
+        ' Z(i,j) term is the Jacobian entry. Z must be zero before this loop, since entries are
+        ' only added to.
+        For i As Integer = 1 To notrg
+            r = 0
+            If modGlodek.Tdissolved(i) = "y" Or modGlodek.Tdissolved(i) = "t" Then
+                For k As Integer = 1 To modGlodek.Imaxdiss(i)
+                    imaxa = modGlodek.Iptadiss(i, k)
+                    residold = modGlodek.C(imaxa) * modGlodek.B(imaxa, i)
+                    For jpta = 1 To modGlodek.Jmaxdiss(imaxa)
+                        modGlodek.Z(i, modGlodek.Jptadiss(imaxa, jpta)) = modGlodek.Z(i, modGlodek.Jptadiss(imaxa, jpta)) + modGlodek.a(imaxa, modGlodek.Jptadiss(imaxa, jpta)) * residold / modGlodek.X(modGlodek.Jptadiss(imaxa, jpta))
+                    Next
+                    r += residold
+                Next
+            Else
+                For k As Integer = 1 To modGlodek.Imax(i)
+                    imaxa = modGlodek.Ipta(i, k)
+                    residold = modGlodek.C(imaxa) * modGlodek.B(imaxa, i)
+                    namchng = modGlodek.Namn(imaxa)
+
+                    For jpta = 1 To modGlodek.Jmax(imaxa)
+                        modGlodek.Z(i, modGlodek.Jpta(imaxa, jpta)) = modGlodek.Z(i, modGlodek.Jpta(imaxa, jpta)) + modGlodek.a(imaxa, modGlodek.Jpta(imaxa, jpta)) * residold / modGlodek.X(modGlodek.Jpta(imaxa, jpta))
+                    Next
+                    r += residold
+                Next
+            End If
+            my(i) = r - modGlodek.T(i)
+        Next
+
+        ' Adds the electrostatic parts of the residual and of the Jacobian after the chemical
+        ' parts are built.
+        If modGlodek.SC_Numads > 0.5 Or modGlodek.Idom = 5 Then Call SC_adsorb2()
+
+        ' Provisional. Any failing row below sets "n".
+        modGlodek.Converged = "y"
+        If modGlodek.Chargeoption = True And modGlodek.SkipChargeopt = False Then
+            chargeoptimized = True
+            ChargeBalance()
+        End If
+
+        ' Charge imbalance tolerance: 1e-5, or 2e-4 when SHM_FAcalc is on.
+        Dim onumb2 As Single = 0.00001
+
+        If modGlodek.SHM_FAcalc Then
+            onumb2 = 0.0002
+        End If
+        If ij > 10 And modGlodek.SHM_FAcalc Then
+            Call SHM_wssr9(nc, faqq, faqq2, tcopy)
+        End If
+
+
+        ' Convergence is judged relative to a scale: the larger of |T(i)| and the largest |B*C| in
+        ' the row. Example: |my| = 5e-9 with scale 1e-4 gives 5e-5, which is below 1e-4 and
+        ' passes.
+        For i As Integer = 1 To notrg
+            residold = Math.Abs(modGlodek.T(i))
+            For j As Integer = 1 To 7
+                ' For the mM2 potential rows of Iads 3, 5 and 6, the scale is |T| alone, floored
+                ' at 1e-10, so a near-zero charge total does not inflate the ratio.
+                If modGlodek.SC_Solcon(j) > 10 ^ -310 And i = mM2(j) Then
+                    If modGlodek.SC_Iads(j) = 3 Or modGlodek.SC_Iads(j) = 6 Or modGlodek.SC_Iads(j) = 5 Then
+                        If residold < 10 ^ -10 Then residold = 10 ^ -10
+                        GoTo L10
+                    End If
+                End If
+            Next
+            For jpta = 1 To modGlodek.Imax(i)
+                ii = modGlodek.Ipta(i, jpta)
+                myh = Math.Abs(modGlodek.B(ii, i) * modGlodek.C(ii))
+                If myh >= residold Then
+                    residold = myh
+                End If
+            Next
+L10:
+            ' Rows whose scale is 1e-310 or less are not tested and keep gcij = 0.
+            If residold > 10 ^ -310 Then
+                gcij(i) = Math.Abs(my(i)) / residold
+                ' Idom 6, or any "t" dissolved total, forces at least 7 iterations before
+                ' convergence can be accepted.
+                If modGlodek.Idom = 6 And modGlodek.Iter <= 6 Then modGlodek.Converged = "n"
+                If dissolvedfound And modGlodek.Iter <= 6 Then modGlodek.Converged = "n"
+                If modGlodek.Chargeoption = False Or modGlodek.SkipChargeopt = True Then
+                    ' Without charge optimisation, every row must be within 1e-4 relative and at
+                    ' least 3 iterations must have run.
+                    If gcij(i) > 0.0001F Or modGlodek.Iter <= 2 Then modGlodek.Converged = "n"
+                Else
+                    ' With charge optimisation, convergence follows the charge imbalance Diff. A
+                    ' row residual above 1e-4 only clears chargeoptimized, so the charge step is
+                    ' not taken on that pass.
+                    If modGlodek.Diff > onumb2 Then
+                        modGlodek.Converged = "n"
+                        If gcij(i) > 0.0001F Then chargeoptimized = False
+                    ElseIf modGlodek.Iter <= 2 Then
+                        modGlodek.Converged = "n"
+                    Else
+                        modGlodek.Chargeoptimized = True
+                    End If
+                End If
+                ' From here on gcij is an absolute tolerance (1e-4 times the scale), used to find
+                ' the worst row below.
+                gcij(i) = 0.0001F * residold
+            End If
+        Next
+
+
+        If modGlodek.Converged = "y" Then
+            ' Under Idom 5, convergence before the 7th iteration is not accepted. The run restarts
+            ' with a 0.9 smaller step, up to 8 tries.
+            If modGlodek.Idom = 5 And modGlodek.Iter < 7 And notries < 8 Then
+                chargecorr = True
+                mYfacex = mYfacex * 0.9
+                GoTo L0
+            End If
+
+            If tdissolved = "y" Then
+                modGlodek.Isopt = 0
+                tdissolved = "n"
+                ik = 0
+            ElseIf modGlodek.DL_PermanentInt Then
+                ' With permanent interlayer charge, a surface with Psi0 < Psip flips mSign to -1
+                ' once and iterates again, which changes the sign of mSigfix.
+                For i As Integer = 1 To 7
+                    If mPsi0(i) < mPsip(i) And mSign(i) = 1 Then
+                        mSign(i) = -1
+                        modGlodek.Converged = "n"
+                    End If
+                Next
+            End If
+
+            If tdissolved <> "y" And modGlodek.Converged <> "n" Then
+                Exit Sub    'Exit subroutine solve since charge is optimized
+            End If
+        End If
+
+        ' Counters advance only for passes that did not converge.
+        modGlodek.Iter += 1
+        ij += 1
+
+
+        ' c2 ends as the last row whose residual exceeds its tolerance, and iary(Iter) records
+        ' that excess for newx.
+        Dim c2 As Integer = 0
+        For i As Integer = 1 To notrg
+            If Math.Abs(my(i)) - gcij(i) > 0 Then
+                c2 = i
+                resmax = Math.Abs(my(i)) - gcij(i)
+                iary(modGlodek.Iter) = resmax
+            End If
+        Next
+        If c2 > 0 Then
+            iadyy(modGlodek.Idx(c2))
+            ii = Iady
+            rowname(modGlodek.Iter) = modGlodek.Namn(ii)
+            ' nameident is "y" when the worst row's species changed since the previous iteration.
+            ' A change also resets the oscillation counters below.
+            If modGlodek.Iter > 10 Then
+                If rowname(modGlodek.Iter) <> rowname(modGlodek.Iter - 1) Then
+                    nameident = "y"
+                Else
+                    nameident = "n"
+                End If
+            End If
+            ' Oscillation detection for Idom 5. mGxwlast keeps the last six Gx of the worst row,
+            ' newest at index 0. Period 2 means x0≈x2 and x1≈x3 within 1% of the neighbouring
+            ' jumps. Period 3 means x0≈x3, x1≈x4 and x2≈x5.
+            If modGlodek.Idom = 5 And modGlodek.Iter > 10 Then
+                ' mOscillation is cleared every iteration, so the gel-charge averaging acts only
+                ' in the iteration where a counter reaches 10.
+                mOscillation = 0
+                For jk As Integer = 5 To 1 Step -1
+                    mGxwlast(jk) = mGxwlast(jk - 1)
+                Next jk
+                mGxwlast(0) = modGlodek.Gx(c2)
+                If (ij = 0) Or (nameident = "y") Then
+                    oscount = 0
+                    oscount2 = 0
+                End If
+                Dim En As Double = Math.Abs(mGxwlast(0) - mGxwlast(2))
+                Dim [To] As Double = Math.Abs(mGxwlast(1) - mGxwlast(3))
+                Dim Tre As Double = Math.Abs(mGxwlast(1) - mGxwlast(2))
+                Dim Fire As Double = Math.Abs(mGxwlast(3) - mGxwlast(4))
+                If En < 0.01 * Tre And [To] < 0.01 * Fire Then
+                    oscount += 1
+                Else
+                    oscount = 0
+                End If
+                En = Math.Abs(mGxwlast(0) - mGxwlast(3))
+                [To] = Math.Abs(mGxwlast(1) - mGxwlast(4))
+                Tre = Math.Abs(mGxwlast(2) - mGxwlast(5))
+                Fire = Math.Abs(mGxwlast(1) - mGxwlast(2))
+                Dim femten As Double = Math.Abs(mGxwlast(1) - mGxwlast(3))
+                Dim sexten As Double = Math.Abs(mGxwlast(2) - mGxwlast(3))
+                Dim sjutton As Double = Math.Abs(mGxwlast(2) - mGxwlast(4))
+                Dim atten As Double = Math.Abs(mGxwlast(3) - mGxwlast(4))
+                Dim nitten As Double = Math.Abs(mGxwlast(3) - mGxwlast(5))
+                Dim tjugo As Double = Math.Abs(mGxwlast(4) - mGxwlast(5))
+                If En < 0.01 * Fire And En < 0.01 * femten And En < 0.01 * sexten And [To] < 0.01 * femten And [To] < 0.01 * sexten And [To] < 0.01 * sjutton And Tre < 0.01 * sjutton And Tre < 0.01 * atten And Tre < 0.01 * nitten And Tre < 0.01 * tjugo Then
+                    oscount2 += 1
+                Else
+                    oscount2 = 0
+                End If
+                ' Ten consecutive detections select averaging over the last 2 (mode 2) or 3 (mode
+                ' 3) gel totals in SHM_Gelcharge.
+                If oscount = 10 Then
+                    oscount = 0
+                    mOscillation = 2
+                End If
+                If oscount2 = 10 Then
+                    oscount2 = 0
+                    mOscillation = 3
+                End If
+            End If
+        End If
+
+
+        ' iary and rowname hold Itmax + 1 entries. Iter is incremented and written before this
+        ' check, so the last write still fits.
+        If modGlodek.Iter > modGlodek.Itmax Then
+            modGlodek.Ierr = 13
+            Erreur()
+            Exit Sub
+        End If
+        Call simq(notries)
+        ' A failed elimination restarts from the snapshot while notries < 8 and Idom > 1.
+        ' Otherwise the run stops with the error.
+        If modGlodek.Ierr <> 0 And notries < 8 And modGlodek.Idom > 1 Then
+            modGlodek.Ierr = 0
+            modGlodek.Converged = "n"
+            chargecorr = True
+            GoTo L0
+        ElseIf modGlodek.Ierr <> 0 Then
+            Erreur()
+            Exit Sub
+        End If
+
+
+        newx(ij, nameident, iary)
+
+        ' Activity coefficients are refreshed from the new X before the next pass recomputes C.
+        actvty()
+
+        ik += 1
+
+        GoTo L1
+
+L4:
+        If notries < 8 And modGlodek.Idom > 1 Then
+            chargecorr = True
+            GoTo L0
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Solves Z*dx = my in place by Gaussian elimination with partial pivoting over the first kk
+    ''' rows (1-based). Z is destroyed, and my is replaced by the Newton step that newx subtracts
+    ''' from X.
+    ''' </summary>
+    Sub simq(ByRef notries As Integer)
+        Dim i, j, k, l, m, n As Integer
+        Dim kk As Integer
+        Dim mat As Integer
+        Dim r As Double
+        kk = modGlodek.Nnn - modGlodek.Nn(3) - modGlodek.Nn(4)
+        If kk = 1 Then
+            my(1) = my(1) / modGlodek.Z(1, 1)
+            Exit Sub
+        End If
+        mat = kk - 1
+        For i = 1 To mat
+            r = 0
+            j = 0
+            ' Pivot search: j is the row with the largest |Z(l,i)| in column i. If j stays 0, the
+            ' whole column below the diagonal is zero and the system is singular.
+            For l = i To kk
+                If Math.Abs(modGlodek.Z(l, i)) > r Then
+                    j = l
+                    r = Math.Abs(modGlodek.Z(l, i))
+                End If
+            Next l
+            ' With retries left, only Ierr is set and Erreur is not called, so solve can restart
+            ' with a damped step.
+            If j = 0 And notries < 8 And modGlodek.Idom > 1 Then
+                modGlodek.Ierr = 9
+                Exit Sub
+            ElseIf j = 0 Then
+                modGlodek.Ierr = 9
+                Erreur()
+                Exit Sub
+            End If
+            If j = i Then GoTo 30
+            r = my(i)
+            my(i) = my(j)
+            my(j) = r
+            ' Only columns i..kk are swapped, because both rows are already zero left of column i
+            ' after the earlier eliminations.
+            For l = i To kk
+                r = modGlodek.Z(i, l)
+                modGlodek.Z(i, l) = modGlodek.Z(j, l)
+                modGlodek.Z(j, l) = r
+            Next l
+30:         n = i + 1
+            For j = n To kk
+                If modGlodek.Z(j, i) = 0 Then GoTo 20
+                r = modGlodek.Z(j, i) / modGlodek.Z(i, i)
+                my(j) = my(j) - r * my(i)
+                For l = i To kk
+                    modGlodek.Z(j, l) -= r * modGlodek.Z(i, l)
+                Next l
+20:         Next j
+
+        Next i
+
+        ' Back substitution, from the last row upward.
+        my(kk) = my(kk) / modGlodek.Z(kk, kk)
+        mat = kk - 1
+        For m = 1 To mat
+            j = kk - m
+            k = j + 1
+            For i = k To kk
+                my(j) -= my(i) * modGlodek.Z(j, i)
+            Next i
+
+
+            my(j) = my(j) / modGlodek.Z(j, j)
+        Next m
+    End Sub
+
+    Sub SC_adsorb1(ByRef adspass As String, ByRef nc As Integer, ByRef sumnegcharge() As Double, ByRef sumposcharge() As Double)
+        Dim ij As Integer
+        Dim elsplu As Integer
+        Dim iq As Integer
+        Dim sum As Double
+        Dim leapchk(6) As Integer
+
+        If modGlodek.Iter = 0 Then
+            Array.Clear(modGlodek.DL_M40, 0, modGlodek.DL_M40.Length)
+            Array.Clear(modGlodek.DL_M998, 0, modGlodek.DL_M998.Length)
+            Array.Clear(modGlodek.DL_M999, 0, modGlodek.DL_M999.Length)
+        End If
+
+
+        ' The setup below runs once and then sets adspass to "y". With finite adsorption it is not
+        ' set, so the lookups repeat on every call.
+        If adspass = "y" Then GoTo L5
+        ' Econv = ln(10)*R*T/F turns log10 X into a potential: psi = -Econv*Gx. At 298.15 K this
+        ' is about 0.05916 V, so Gx = -2 gives 0.1183 V. mW = F/(2RT) is about 19.5 per volt.
+        modGlodek.Econv = Math.Log(10) * 8.314F * modGlodek.Tempk / 96487
+        mLambda = 8.314F * modGlodek.Tempk / 96487
+        mW = 1 / (2 * mLambda)
+        If adspass = "n" And modGlodek.SC_AdsorptionFiniteOption = False Then adspass = "y"
+
+        For i As Integer = 1 To 5
+            If modGlodek.SC_Solcon(i) > 10 ^ -310 Or modGlodek.SC_Iads(i) = 99 Then
+                ' mCnvft = SSA * Solcon / F turns a surface charge density into a molar total.
+                ' Example: SSA 600 with Solcon 1 gives 0.00622.
+                mCnvft(i) = modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i) / 96487.0#
+                If modGlodek.DL_PermanentSurf = True Or modGlodek.DL_PermanentInt = True Then
+
+                    If modGlodek.DL_PermanentSurf = True Then
+                        ' Each surface i uses a block of 20 ids starting at 1601 + (i - 1)*20.
+                        ' Offsets 0, 1 and 2 are the components whose Gx give Psi0, Psib and Psid
+                        ' below.
+                        ij = 1607 + ((i - 1) * 20)
+                        iadxx(ij)
+                        modGlodek.DL_M40(i) = Iadx
+                    ElseIf modGlodek.DL_PermanentInt = True Then
+                        ij = 1608 + ((i - 1) * 20)
+                        iadxx(ij)
+                        modGlodek.DL_M40(i) = Iadx
+                    End If
+
+
+                    If modGlodek.DL_M40(i) = 0 Then
+                        mSigfix(i) = 0
+                    ElseIf modGlodek.SC_Iads(i) <> 99 And modGlodek.DL_PermanentSurf = True Then
+                        ' Permanent surface charge as a density: T*F / (Solcon*SSA), the inverse
+                        ' of the mCnvft conversion.
+                        mSigfix(i) = modGlodek.T(modGlodek.DL_M40(i)) * 96487 / (modGlodek.SC_Solcon(i) * modGlodek.SC_Ssa(i))
+                    ElseIf modGlodek.SC_Iads(i) <> 99 And modGlodek.DL_PermanentInt = True Then
+                        mRop(i) = -modGlodek.T(modGlodek.DL_M40(i)) / modGlodek.DL_IntWaterRatio(i)
+                    ElseIf modGlodek.SC_Iads(i) = 99 Then
+                        ij = 998 + ((i - 1) * 2)
+                        iadxx(ij)
+                        modGlodek.DL_M998(i) = Iadx
+                        modGlodek.T(modGlodek.DL_M998(i)) = modGlodek.T(modGlodek.DL_M40(i))
+                        sumnegcharge(i) = modGlodek.T(modGlodek.DL_M40(i))
+                    End If
+
+                End If
+
+                ij = 1601 + ((i - 1) * 20)
+                iadxx(ij)
+                mM0(i) = Iadx
+                If modGlodek.DL_Diffuse = True And modGlodek.SC_Iads(i) <> 99 Then
+                    If modGlodek.DL_Counterionvalue(i) <> 0 Then
+                        ij = 998 + ((i - 1) * 2)
+                        iadxx(ij)
+                        modGlodek.DL_M998(i) = Iadx
+                    End If
+                    If modGlodek.DL_Counterionvalue(i) <> 0 Then
+                        ij = 999 + ((i - 1) * 2)
+                        iadxx(ij)
+                        modGlodek.DL_M999(i) = Iadx
+                    End If
+                End If
+
+                If modGlodek.SC_Iads(i) = 3 Or modGlodek.SC_Iads(i) = 6 Then
+                    ij = 1602 + ((i - 1) * 20)
+                    iadxx(ij)
+                    mM1(i) = Iadx
+                    ij = 1603 + ((i - 1) * 20)
+                    iadxx(ij)
+                    mM2(i) = Iadx
+                ElseIf modGlodek.SC_Iads(i) = 5 Then
+                    ij = 1603 + ((i - 1) * 20)
+                    iadxx(ij)
+                    mM2(i) = Iadx
+                End If
+
+                If modGlodek.SC_Iabq(i) = 8 Or modGlodek.SC_Iabq(i) = 9 Or modGlodek.SC_Iabq(i) = 60 Then
+                    For iq = 1 To modGlodek.SC_Nosurfsites(i)
+                        ij = 1610 + iq + ((i - 1) * 20)
+                        iadyy(ij)
+                        leapchk(iq) = Iady
+
+                        If leapchk(iq) <> 0 Then modGlodek.Spcz(leapchk(iq)) = modGlodek.SC_Refcharge(iq, i)
+                    Next
+                End If
+            End If
+        Next
+
+
+        For i As Integer = 6 To 11
+            If modGlodek.SC_Solcon(i) > 10 ^ -310 Then
+                If modGlodek.DL_Counterionvalue(i) = 1 Then
+                    ij = 1008 + ((i - 6) * 2)
+                    iadxx(ij)
+                    modGlodek.DL_M998(i) = Iadx
+                    If modGlodek.Idom = 5 Then
+                        elsplu = ij + 1
+                        iadxx(elsplu)
+                        modGlodek.DL_M999(i) = Iadx
+
+                    End If
+                End If
+
+                mCnvft(i) = modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i) / 96487
+                If modGlodek.Idom = 5 Then
+                    ' Surfaces 6..11 under Idom 5: potentials at (i + 11)*100 + 3 and + 5, gel
+                    ' total at 1799 + (i - 6)*100. For example, surface 6 uses 1703, 1705 and
+                    ' 1799.
+                    ij = ((i + 11) * 100) + 3
+                    iadxx(ij)
+                    mM0(i) = Iadx
+                    elsplu = ij + 2
+                    iadxx(elsplu)
+                    mM2(i) = Iadx
+                    ij = 1799 + ((i - 6) * 100)
+                    iadxx(ij)
+                    modGlodek.SHM_M1398(i) = Iadx
+                End If
+            End If
+        Next
+
+L5:
+        For i As Integer = 1 To 5
+
+            If modGlodek.SC_Solcon(i) > 10 ^ -310 Then
+                mPsi0(i) = -modGlodek.Econv * modGlodek.Gx(mM0(i))
+                If modGlodek.SC_Iads(i) = 3 Or modGlodek.SC_Iads(i) = 6 Then
+                    mPsib(i) = -modGlodek.Econv * modGlodek.Gx(mM1(i))
+                    mPsid(i) = -modGlodek.Econv * modGlodek.Gx(mM2(i))
+                ElseIf modGlodek.SC_Iads(i) = 5 Then
+                    mPsid(i) = -modGlodek.Econv * modGlodek.Gx(mM2(i))
+                End If
+
+
+                If modGlodek.DL_PermanentInt = True And modGlodek.SC_Iads(i) <> 99 And modGlodek.Xmu > 0 Then
+                    ' The potential for the fixed interlayer charge, then the charge density of a
+                    ' pore filled with permanent water. mSigrest is whatever permanent charge that
+                    ' density leaves.
+                    mPsip(i) = mLambda * arcsinh(mRop(i) / (2 * modGlodek.Xmu))                  ' calculation of electrical potential (Psi_o)
+                    mSigfix(i) = mSign(i) * modGlodek.SC_Eep * Math.Sqrt(1000.0# * modGlodek.Xmu * (cosh(2 * mW * mPsi0(i)) - cosh(2 * mW * mPsip(i))) + -1000 * mRop(i) / 2 * 2 * mW * (mPsi0(i) - mPsip(i))) ' One Pore Filled with Permanent Water Molecules
+                    mSigrest(i) = modGlodek.T(modGlodek.DL_M40(i)) * 96487 / (modGlodek.SC_Solcon(i) * modGlodek.SC_Ssa(i)) - mSigfix(i)
+                End If
+
+                SC_shapecorrection(i)
+                ' Iads 2: charge is capacitance times Psi0.
+                If modGlodek.SC_Iads(i) = 2 Then
+                    mSig0(i) = mPsi0(i) * modGlodek.SC_Cap1(i)
+                    modGlodek.T(mM0(i)) = mSig0(i) * mCnvft(i)
+
+                ElseIf modGlodek.SC_Iads(i) = 3 Then
+                    ' Iads 3: the three plane charges sum to zero, so the b-plane total is the
+                    ' negative of the other two.
+                    mSig0(i) = modGlodek.SC_Cap1(i) * (mPsi0(i) - mPsib(i))
+                    mSigd(i) = modGlodek.SC_Cap2(i) * (mPsid(i) - mPsib(i))
+                    mSigb(i) = -mSig0(i) - mSigd(i)
+                    modGlodek.T(mM0(i)) = mSig0(i) * mCnvft(i)
+                    modGlodek.T(mM2(i)) = mSigd(i) * mCnvft(i)
+                    modGlodek.T(mM1(i)) = -modGlodek.T(mM0(i)) - modGlodek.T(mM2(i))
+
+                ElseIf modGlodek.SC_Iads(i) = 4 Then
+                    ' The diffuse charge Ee*sqrt(I)*sinh(F*psi/(2RT)), scaled by the shape factor.
+                    ' mW*psi is that sinh argument.
+                    mSig0(i) = mShapecorr(i) * modGlodek.SC_Ee * Math.Sqrt(modGlodek.Xmu) * sinh(mW * mPsi0(i))  ' Formulation for a diffuse charge layer in proximity to a charged particle; uncoated surface
+                    mSigddl(i) = -mSig0(i)
+                    modGlodek.T(mM0(i)) = mSig0(i) * mCnvft(i)
+                    If modGlodek.DL_PermanentSurf = True Or modGlodek.DL_PermanentInt = True Then
+                        modGlodek.T(mM0(i)) = (mSig0(i) + mSigfix(i)) * mCnvft(i)
+                    End If
+                ElseIf modGlodek.SC_Iads(i) = 5 Then
+                    ' Iads 5: site charges (Refcharge * site total) are converted to a density and
+                    ' removed from the 0-plane total. mSigd is what balances sig0 and the diffuse
+                    ' charge.
+                    mSig0(i) = (mPsi0(i) - mPsid(i)) * modGlodek.SC_Cap1(i)
+                    mSigddl(i) = -modGlodek.SC_Ee * mShapecorr(i) * Math.Sqrt(modGlodek.Xmu) * sinh(mW * mPsid(i))    ' Formulation for a diffuse charge layer in proximity to a charged particle; uncoated surface
+                    mSigd(i) = -mSig0(i) - mSigddl(i)
+                    sum = 0
+                    For iq = 1 To modGlodek.SC_Nosurfsites(i)
+                        ij = 1610 + (iq + (i - 1) * 20)
+                        iadxx(ij)
+                        leapchk(iq) = Iadx
+                        sum += modGlodek.SC_Refcharge(iq, i) * modGlodek.T(leapchk(iq))
+
+                    Next
+                    modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) - (96487 * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
+                    If modGlodek.DL_PermanentSurf = True Or modGlodek.DL_PermanentInt = True Then
+                        modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) + mSigfix(i) - (96487 * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
+                    End If
+                    modGlodek.T(mM2(i)) = mSigd(i) * mCnvft(i)
+                ElseIf modGlodek.SC_Iads(i) = 6 Then
+                    mSig0(i) = modGlodek.SC_Cap1(i) * (mPsi0(i) - mPsib(i))
+                    mSigddl(i) = -modGlodek.SC_Ee * mShapecorr(i) * Math.Sqrt(modGlodek.Xmu) * sinh(mW * mPsid(i))    ' Formulation for a diffuse charge layer in proximity to a charged particle; uncoated surface
+                    Dim En As Double = modGlodek.SC_Cap2(i) * (mPsid(i) - mPsib(i))
+                    mSigd(i) = En - mSigddl(i)
+                    mSigb(i) = -mSig0(i) - En
+                    ' A b-plane charge below 1e-10 is treated as zero, and then its total is set
+                    ' to zero too.
+                    If Math.Abs(mSigb(i)) < 10 ^ -10 Then mSigb(i) = 0
+                    sum = 0
+                    For iq = 1 To modGlodek.SC_Nosurfsites(i)
+                        ij = 1610 + (iq + (i - 1) * 20)
+                        iadxx(ij)
+                        leapchk(iq) = Iadx
+                        sum += modGlodek.SC_Refcharge(iq, i) * modGlodek.T(leapchk(iq))
+
+                    Next
+
+                    modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) - (96487 * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
+                    If modGlodek.DL_PermanentSurf = True Or modGlodek.DL_PermanentInt = True Then
+                        modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) + mSigfix(i) - (96487 * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
+                    End If
+                    modGlodek.T(mM2(i)) = En * mCnvft(i)    ' Head group layer for inner Helmholtz plane
+                    En = mSig0(i) * mCnvft(i)
+                    modGlodek.T(mM1(i)) = -En - modGlodek.T(mM2(i))
+                    If mSigb(i) = 0 Then
+                        modGlodek.T(mM1(i)) = 0
+                    End If
+                End If
+
+
+            End If
+
+        Next
+
+        For i As Integer = 6 To 11
+            If modGlodek.SC_Solcon(i) > 10 ^ -310 And modGlodek.Idom <> 6 Then
+                mPsi0(i) = -modGlodek.Econv * modGlodek.Gx(mM0(i))
+                mPsid(i) = -modGlodek.Econv * modGlodek.Gx(mM2(i))
+                SC_shapecorrection(i)
+                mSig0(i) = (mPsi0(i) - mPsid(i)) * modGlodek.SC_Cap1(i)
+                mSigddl(i) = -modGlodek.SC_Ee * mShapecorr(i) * Math.Sqrt(modGlodek.Xmu) * (sinh(mW * mPsid(i)))   ' Formulation for a diffuse charge layer in proximity to a charged particle; uncoated surface
+                mSigd(i) = (mPsid(i) - mPsi0(i)) * modGlodek.SC_Cap1(i) + modGlodek.SC_Ee * mShapecorr(i) * Math.Sqrt(modGlodek.Xmu) * sinh(mW * mPsid(i))
+                ' A d-plane charge below 1e-7 of the other two is set to exactly zero.
+                If Math.Abs(mSigd(i)) < 10 ^ -7 * Math.Abs(mSigddl(i) - mSig0(i)) Then mSigd(i) = 0
+                modGlodek.T(mM0(i)) = mSig0(i) * mCnvft(i)
+                modGlodek.T(mM2(i)) = mSigd(i) * mCnvft(i)
+
+            End If
+        Next
+
+        Call SC_Particlecharge(sumnegcharge, sumposcharge)
+
+
+        'Charge balance optimization
+        If modGlodek.Idom = 6 Then     'If at least one surface species is present, count diffuse layer charge for chargebalance
+            ' Under Idom 6, the negative counter-charge of each surface is minus the sum of z*C of
+            ' its bound species. A zero total is stored as 1e-16.
+            For i As Integer = 6 To 11
+                If modGlodek.SC_Solcon(i) > 10 ^ -16 Then
+
+                    sumnegcharge(i) = 0
+                    sumposcharge(i) = 0
+
+
+                    For j As Integer = 1 To nc
+
+                        If i = 6 Then
+                            If modGlodek.Idy(j) > 13410000 And modGlodek.Idy(j) < 13429999 Or (modGlodek.Idy(j) >= 1341 And modGlodek.Idy(j) <= 1342) Then
+                                sumnegcharge(i) = sumnegcharge(i) - modGlodek.Spcz(j) * modGlodek.C(j)
+                            End If
+                        ElseIf i = 7 Then
+                            If modGlodek.Idy(j) > 13430000 And modGlodek.Idy(j) < 13449999 Or (modGlodek.Idy(j) >= 1343 And modGlodek.Idy(j) <= 1344) Then
+                                sumnegcharge(i) = sumnegcharge(i) - modGlodek.Spcz(j) * modGlodek.C(j)
+                            End If
+                        ElseIf i = 8 Then
+                            If modGlodek.Idy(j) > 13510000 And modGlodek.Idy(j) < 13529999 Or (modGlodek.Idy(j) >= 1351 And modGlodek.Idy(j) <= 1352) Then
+                                sumnegcharge(i) = sumnegcharge(i) - modGlodek.Spcz(j) * modGlodek.C(j)
+                            End If
+                        ElseIf i = 9 Then
+                            If modGlodek.Idy(j) > 13530000 And modGlodek.Idy(j) < 13549999 Or (modGlodek.Idy(j) >= 1353 And modGlodek.Idy(j) <= 1354) Then
+                                sumnegcharge(i) = sumnegcharge(i) - modGlodek.Spcz(j) * modGlodek.C(j)
+                            End If
+                        ElseIf i = 10 Then
+                            If modGlodek.Idy(j) > 13610000 And modGlodek.Idy(j) < 13629999 Or (modGlodek.Idy(j) >= 1361 And modGlodek.Idy(j) <= 1362) Then
+                                sumnegcharge(i) = sumnegcharge(i) - modGlodek.Spcz(j) * modGlodek.C(j)
+                            End If
+                        ElseIf i = 11 Then
+                            ' Taking account the charge of protons/ positively charged species
+                            If modGlodek.Idy(j) > 13630000 And modGlodek.Idy(j) < 13649999 Or (modGlodek.Idy(j) >= 1363 And modGlodek.Idy(j) <= 1364) Then
+                                sumnegcharge(i) = sumnegcharge(i) - modGlodek.Spcz(j) * modGlodek.C(j)
+                            End If
+                        End If
+                    Next
+                    If modGlodek.DL_M998(i) > 0 Then
+                        modGlodek.T(modGlodek.DL_M998(i)) = sumnegcharge(i)
+                        If modGlodek.T(modGlodek.DL_M998(i)) = 0.0 Then modGlodek.T(modGlodek.DL_M998(i)) = 1.0E-16
+                    End If
+
+                End If
+
+
+            Next
+        End If
+        If modGlodek.Idom = 5 Then Call SHM_Gelcharge(nc)
+
+    End Sub
+
+
+
+    ''' <summary>
+    ''' For |U5| above about 709, Math.Exp overflows to infinity.
+    ''' </summary>
+    Function sinh(ByRef U5 As Double) As Double
+        sinh = (Math.Exp(U5) - Math.Exp(-U5)) / 2
+    End Function
+
+    Function cosh(ByRef U5 As Double) As Double
+        cosh = (Math.Exp(U5) + Math.Exp(-U5)) / 2
+    End Function
+
+    Sub SC_adsorb2()
+        Dim kchrg As Integer
+        For kchrg = 1 To 11
+            If modGlodek.SC_Solcon(kchrg) > 10 ^ -310 Then
+                If modGlodek.SC_Iads(kchrg) = 3 Or modGlodek.SC_Iads(kchrg) = 6 Then
+                    ' The diffuse-layer charge of Iads 3 and 6 surfaces is added to the d-plane
+                    ' residual, in molar units.
+                    my(mM2(kchrg)) = my(mM2(kchrg)) + (-modGlodek.SC_Ee * mShapecorr(kchrg) * Math.Sqrt(modGlodek.Xmu)) * sinh(mW * mPsid(kchrg)) * mCnvft(kchrg)
+                End If
+            End If
+        Next
+
+        For kchrg = 1 To 11
+            If modGlodek.SC_Solcon(kchrg) > 10 ^ -310 Then
+                If modGlodek.SC_Iads(kchrg) = 2 Then
+                    ' Since psi = -lambda*ln X, a capacitance charge C*psi has derivative
+                    ' magnitude C*lambda/X with respect to X. Off-diagonal terms carry the
+                    ' opposite sign.
+                    modGlodek.Z(mM0(kchrg), mM0(kchrg)) = modGlodek.Z(mM0(kchrg), mM0(kchrg)) + (modGlodek.SC_Cap1(kchrg) * mLambda / modGlodek.X(mM0(kchrg))) * mCnvft(kchrg)
+                ElseIf modGlodek.SC_Iads(kchrg) = 5 Then
+                    modGlodek.Z(mM0(kchrg), mM0(kchrg)) = modGlodek.Z(mM0(kchrg), mM0(kchrg)) + (modGlodek.SC_Cap1(kchrg) * mLambda / modGlodek.X(mM0(kchrg))) * mCnvft(kchrg)
+                    modGlodek.Z(mM0(kchrg), mM2(kchrg)) = modGlodek.Z(mM0(kchrg), mM2(kchrg)) - (modGlodek.SC_Cap1(kchrg) * mLambda / modGlodek.X(mM2(kchrg))) * mCnvft(kchrg)
+                    modGlodek.Z(mM2(kchrg), mM0(kchrg)) = modGlodek.Z(mM2(kchrg), mM0(kchrg)) - (modGlodek.SC_Cap1(kchrg) * mLambda / modGlodek.X(mM0(kchrg))) * mCnvft(kchrg)
+                    ' The diffuse term adds mW*Ee*sqrt(I)*cosh(mW*psi), the derivative of the sinh
+                    ' charge with respect to psi.
+                    modGlodek.Z(mM2(kchrg), mM2(kchrg)) = modGlodek.Z(mM2(kchrg), mM2(kchrg)) + (modGlodek.SC_Cap1(kchrg) + mW * modGlodek.SC_Ee * Math.Sqrt(modGlodek.Xmu) * cosh(mW * mPsid(kchrg))) * mLambda / modGlodek.X(mM2(kchrg)) * mCnvft(kchrg)
+
+                ElseIf modGlodek.SC_Iads(kchrg) = 6 Then
+                    modGlodek.Z(mM0(kchrg), mM0(kchrg)) = modGlodek.Z(mM0(kchrg), mM0(kchrg)) + (modGlodek.SC_Cap1(kchrg) * mLambda / modGlodek.X(mM0(kchrg))) * mCnvft(kchrg)
+                    modGlodek.Z(mM1(kchrg), mM2(kchrg)) = modGlodek.Z(mM1(kchrg), mM2(kchrg)) - (modGlodek.SC_Cap2(kchrg) * mLambda / modGlodek.X(mM2(kchrg))) * mCnvft(kchrg)
+                    modGlodek.Z(mM2(kchrg), mM1(kchrg)) = modGlodek.Z(mM2(kchrg), mM1(kchrg)) - (modGlodek.SC_Cap2(kchrg) * mLambda / modGlodek.X(mM1(kchrg))) * mCnvft(kchrg)
+                    modGlodek.Z(mM2(kchrg), mM2(kchrg)) = modGlodek.Z(mM2(kchrg), mM2(kchrg)) + (modGlodek.SC_Cap2(kchrg) + mW * modGlodek.SC_Ee * Math.Sqrt(modGlodek.Xmu) * cosh(mW * mPsid(kchrg))) * mLambda / modGlodek.X(mM2(kchrg)) * mCnvft(kchrg)
+                    modGlodek.Z(mM0(kchrg), mM1(kchrg)) = modGlodek.Z(mM0(kchrg), mM1(kchrg)) - (modGlodek.SC_Cap1(kchrg) * mLambda / modGlodek.X(mM1(kchrg))) * mCnvft(kchrg)
+                    modGlodek.Z(mM1(kchrg), mM0(kchrg)) = modGlodek.Z(mM1(kchrg), mM0(kchrg)) - (modGlodek.SC_Cap1(kchrg) * mLambda / modGlodek.X(mM0(kchrg))) * mCnvft(kchrg)
+                    modGlodek.Z(mM1(kchrg), mM1(kchrg)) = modGlodek.Z(mM1(kchrg), mM1(kchrg)) + (modGlodek.SC_Cap1(kchrg) + modGlodek.SC_Cap2(kchrg)) * mLambda / modGlodek.X(mM1(kchrg)) * mCnvft(kchrg)
+
+                ElseIf modGlodek.SC_Iads(kchrg) = 3 Then
+
+                    modGlodek.Z(mM0(kchrg), mM0(kchrg)) = modGlodek.Z(mM0(kchrg), mM0(kchrg)) + (modGlodek.SC_Cap1(kchrg) * mLambda / modGlodek.X(mM0(kchrg))) * mCnvft(kchrg)
+                    modGlodek.Z(mM1(kchrg), mM2(kchrg)) = modGlodek.Z(mM1(kchrg), mM2(kchrg)) - (modGlodek.SC_Cap2(kchrg) * mLambda / modGlodek.X(mM2(kchrg))) * mCnvft(kchrg)
+                    modGlodek.Z(mM2(kchrg), mM1(kchrg)) = modGlodek.Z(mM2(kchrg), mM1(kchrg)) - (modGlodek.SC_Cap2(kchrg) * mLambda / modGlodek.X(mM1(kchrg))) * mCnvft(kchrg)
+                    modGlodek.Z(mM2(kchrg), mM2(kchrg)) = modGlodek.Z(mM2(kchrg), mM2(kchrg)) + (modGlodek.SC_Cap2(kchrg) + mW * modGlodek.SC_Ee * Math.Sqrt(modGlodek.Xmu) * cosh(mW * mPsid(kchrg))) * mLambda / modGlodek.X(mM2(kchrg)) * mCnvft(kchrg)
+                    modGlodek.Z(mM0(kchrg), mM1(kchrg)) = modGlodek.Z(mM0(kchrg), mM1(kchrg)) - (modGlodek.SC_Cap1(kchrg) * mLambda / modGlodek.X(mM1(kchrg))) * mCnvft(kchrg)
+                    modGlodek.Z(mM1(kchrg), mM0(kchrg)) = modGlodek.Z(mM1(kchrg), mM0(kchrg)) - (modGlodek.SC_Cap1(kchrg) * mLambda / modGlodek.X(mM0(kchrg))) * mCnvft(kchrg)
+                    modGlodek.Z(mM1(kchrg), mM1(kchrg)) = modGlodek.Z(mM1(kchrg), mM1(kchrg)) + (modGlodek.SC_Cap1(kchrg) + modGlodek.SC_Cap2(kchrg)) * mLambda / modGlodek.X(mM1(kchrg)) * mCnvft(kchrg)
+
+                ElseIf modGlodek.SC_Iads(kchrg) = 4 Then
+                    modGlodek.Z(mM0(kchrg), mM0(kchrg)) = modGlodek.Z(mM0(kchrg), mM0(kchrg)) + (mW * modGlodek.SC_Ee * Math.Sqrt(modGlodek.Xmu) * cosh(mW * mPsi0(kchrg))) * mLambda / modGlodek.X(mM0(kchrg)) * mCnvft(kchrg)
+                End If
+            End If
+        Next
+    End Sub
+    Sub SC_adsprnt()
+        Dim kg, mg As Integer
+
+        For kg = 1 To 11
+            If modGlodek.SC_Solcon(kg) > 10 ^ -310 Or modGlodek.SC_Iabq(kg) = 99 Then
+                For ia As Integer = 1 To Countess
+                    If Left(Coname(ia), 3) = "Psi" Then
+                        ' The 7th character of the name is read as the surface number, so only
+                        ' surfaces 1..9 are reported. Potentials are stored as 1000 times the volt
+                        ' value, i.e. millivolts.
+                        mg = CInt(Mid(Coname(ia), 7, 1))
+                        If mg = kg Then
+                            If Left(Coname(ia), 5) = "Psi-o" Then
+                                Sweepvalue(ia) = 1000 * mPsi0(kg)
+                            ElseIf Left(Coname(ia), 5) = "Psi-b" Then
+                                Sweepvalue(ia) = 1000 * mPsib(kg)
+                            ElseIf Left(Coname(ia), 5) = "Psi-d" Then
+                                Sweepvalue(ia) = 1000 * mPsid(kg)
+                            End If
+                        End If
+                    End If
+                Next
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Alkalinity correction. dg, g, nrt and alkconc0 are Static, so values read on Iter 0 are kept
+    ''' across calls.
+    ''' </summary>
+    Sub alkcor()
+        Static dg(10) As Double
+        Static g(10) As Integer
+        Static nrt As Integer
+        Static alkconc0 As Double
+        Dim U1 As Double
+        Dim ds As Double
+        Dim ftemp As Double
+        Dim x1, x2 As Double
+        Dim fact As Double
+        Dim intrs As Double
+        Dim ka As Integer
+        Dim ia As Integer
+        Dim k As Integer
+        Dim ca, lams As Integer
+        Dim lam As Integer
+        Dim ce As Integer
+        Dim de As Integer
+        Dim fe As Integer
+        Dim chks As Integer
+        Dim U2 As Integer
+        Dim zero9 As Integer
+        iadxx(140)
+        ka = Iadx
+        iadyy(140)
+        ca = Iady
+        iadyy(3301401)
+        de = Iady
+
+        If modGlodek.Icoralk = 2 And modGlodek.Iter >= 1 Then
+            iadyy(3301400)
+            ce = Iady
+            iadyy(5001400)
+            fe = Iady
+            iadyy(5001401)
+            chks = Iady
+            iadyy(1501401)
+            lam = Iady
+            iadyy(1501400)
+            lams = Iady
+            ds = Math.Sqrt(modGlodek.Xmu)
+            ftemp = modGlodek.Tempk - 273.16
+            ' U1 interpolates between the quadratic fits in sqrt(I) at the two 5-degree bounds.
+            ' Example: 22.5 degrees gives fact 0.5, the mean of the 20 and 25 fits. Outside 0..40
+            ' degrees, x1, x2 and fact stay 0, so U1 = 0.
+            If ftemp >= 0 And ftemp <= 5 Then
+                x2 = -0.0016693 * ds ^ 2 + 0.0077376 * ds + 0.0083237
+                x1 = -0.0019454 * ds ^ 2 + 0.0089764 * ds + 0.0095942
+                fact = (ftemp - 0) / (5 - 0)
+            ElseIf ftemp > 5 And ftemp <= 10 Then
+                x2 = -0.0019454 * ds ^ 2 + 0.0089764 * ds + 0.0095942
+                x1 = -0.0022202 * ds ^ 2 + 0.010197 * ds + 0.010825
+                fact = (ftemp - 5) / (5)
+            ElseIf ftemp > 10 And ftemp <= 15 Then
+                x2 = -0.0022202 * ds ^ 2 + 0.010197 * ds + 0.010825
+                x1 = -0.0024859 * ds ^ 2 + 0.011367 * ds + 0.01198
+                fact = (ftemp - 10) / (5)
+            ElseIf ftemp > 15 And ftemp <= 20 Then
+                x2 = -0.0024859 * ds ^ 2 + 0.011367 * ds + 0.01198
+                x1 = -0.0027362 * ds ^ 2 + 0.012459 * ds + 0.013029
+                fact = (ftemp - 15) / (5)
+            ElseIf ftemp > 20 And ftemp <= 25 Then
+                x2 = -0.0027362 * ds ^ 2 + 0.012459 * ds + 0.013029
+                x1 = -0.0029625 * ds ^ 2 + 0.013445 * ds + 0.013948
+                fact = (ftemp - 20) / (5)
+            ElseIf ftemp > 25 And ftemp <= 30 Then
+                x2 = -0.0029625 * ds ^ 2 + 0.013445 * ds + 0.013948
+                x1 = -0.0031628 * ds ^ 2 + 0.014311 * ds + 0.014719
+                fact = (ftemp - 25) / (5)
+            ElseIf ftemp > 30 And ftemp <= 35 Then
+                x2 = -0.0031628 * ds ^ 2 + 0.014311 * ds + 0.014719
+                x1 = -0.0033343 * ds ^ 2 + 0.015043 * ds + 0.015333
+                fact = (ftemp - 30) / (5)
+            ElseIf ftemp > 35 And ftemp <= 40 Then
+                x2 = -0.0033343 * ds ^ 2 + 0.015043 * ds + 0.015333
+                x1 = -0.0034752 * ds ^ 2 + 0.015635 * ds + 0.015782
+                fact = (ftemp - 35) / (5)
+
+            End If
+
+            U1 = fact * x1 + (1 - fact) * x2
+
+            modGlodek.Alkfct(ce) = 1 - (U1)
+
+            modGlodek.Alkfct(ca) = 1 + (1 - U1)
+            modGlodek.Alkfct(de) = -U1
+            modGlodek.Alkfct(fe) = 1 + (1 - U1)
+            modGlodek.Alkfct(chks) = 1 - (U1)
+            modGlodek.Alkfct(lam) = 1 + (1 - U1)
+            modGlodek.Alkfct(lams) = 1 - (U1)
+        End If
+        If modGlodek.Alkoptin = Nothing And modGlodek.Iter = 0 And modGlodek.Iprob = 1 Then
+            alkconc0 = modGlodek.T(ka) * 2
+            modGlodek.Alkfct(ca) = 2
+        ElseIf modGlodek.Alkoptin = "ir" And modGlodek.Iter = 0 Then
+            alkconc0 = modGlodek.T(ka) * 2
+            modGlodek.Alkfct(ca) = 2
+
+        End If
+        intrs = 0
+        zero9 = modGlodek.Nn(1) + modGlodek.Nn(2)
+        For ia = 1 To zero9
+            ' Species with a factor below 1e-5 do not count.
+            If modGlodek.Alkfct(ia) < 10 ^ -5 Then
+                GoTo 200
+            End If
+            intrs += modGlodek.C(ia) * (modGlodek.Alkfct(ia) - modGlodek.a(ia, ka))
+200:    Next ia
+
+        ' ChDir changes the working directory of the whole process.
+        ChDir(modGlodek.Rundirectory2)
+        If modGlodek.Iter = 0 Then
+            Dim gsm As Double
+            Dim nameprint As String
+            ia = 0
+            ' Layout: one header value, then triples (id, name, factor) ending at id 0, at most
+            ' 100. Only ids that iadyy finds are kept.
+            FileOpen(10, modGlodek.Rundirectory2 & "\alk.vdb", OpenMode.Input)
+            Input(10, nameprint)
+
+            For j As Integer = 1 To 100
+                Input(10, k)
+                Input(10, nameprint)
+                Input(10, gsm)
+
+                If k = 0 Then Exit For
+                Call iadyy(k)
+                U2 = Iady
+                If U2 > 0 Then
+                    ia += 1
+                    g(ia) = U2
+                    dg(ia) = gsm
+                End If
+            Next j
+            FileClose(10)
+            nrt = ia
+        End If
+
+        modGlodek.Noncrb = 0
+        If nrt = 0 Then Exit Sub
+        For ia = 1 To nrt
+            ' Values of 1e37 or more are left out so an overflowed concentration cannot swamp the
+            ' total.
+            If Math.Abs(modGlodek.C(g(ia))) < 1.0E+37 Then
+                modGlodek.Noncrb += modGlodek.C(g(ia)) * dg(ia)
+            End If
+        Next ia
+
+        ' Adjusted total: starting value minus the counted species and the extra species, plus the
+        ' concentration at index de.
+        If intrs < 1.0E+37 And modGlodek.C(de) < 1.0E+37 Then
+            modGlodek.T(ka) = alkconc0 - intrs - modGlodek.Noncrb + modGlodek.C(de)
+        Else
+            modGlodek.T(ka) = alkconc0
+        End If
+
+    End Sub
+
+    Sub newx(ByRef citer As Integer, ByRef namnchange As String, ByRef resid() As Double)
+        Dim i As Integer
+        Dim alkalinityepass As Boolean
+        Dim waterchargeoptimize As Boolean
+        Dim chargestart As Integer
+        Dim chargeend As Integer
+        Dim q As Integer
+
+        mYfact = 1
+        If modGlodek.Idom = 5 Then
+            waterchargeoptimize = True
+            chargestart = modGlodek.Nn(1) + modGlodek.Nn(2) + 1
+            chargeend = modGlodek.Nn(1) + modGlodek.Nn(2) + modGlodek.Nn(3)
+            ' If charge balance is fully optimized already, do not change gainesthomas parameter.
+            For i = chargestart To chargeend
+                If modGlodek.Idy(i) = 330 Then
+                    waterchargeoptimize = False
+                End If
+            Next
+        End If
+        For i = 1 To modGlodek.Nn(1)
+            If modGlodek.Tdissolved(i) = "t" Then alkalinityepass = True
+        Next
+
+        q = modGlodek.Nnn - modGlodek.Nn(3) - modGlodek.Nn(4)
+        If modGlodek.Iter = 1 Then
+            mYfact = 1
+            mYfactkoll = False
+        End If
+        ' Later assignments override earlier ones, so the order of these rules sets the final
+        ' factor.
+        If modGlodek.Isomodeltype = "Temkin" Then mYfact = 0.1  'Due to logarithms in Temkin model value should be low
+        If modGlodek.Iter > 1000 And modGlodek.Chargeoption = True And modGlodek.Idom <> 5 And modGlodek.Idom <> 6 Then mYfact = 0.25
+        If modGlodek.Idom = 5 And modGlodek.SHM_Mode = "Aqueous" And (waterchargeoptimize = True Or modGlodek.Chargeoption = True) Then
+            mYfact = 0.3
+
+        ElseIf modGlodek.Idom = 5 And modGlodek.SHM_Mode = "Aqueous" And modGlodek.Iter > 500 And modGlodek.Kkdav <> 3 Then
+            mYfact = 0.3
+
+        End If
+        For i = 1 To q
+            If (modGlodek.DL_Diffuse = True Or (modGlodek.Idom = 5 And modGlodek.SHM_Mode = "Suspension")) And modGlodek.Idom <> 6 Then
+                ' In diffuse-layer or suspension runs, mYfact is reassigned for every row. The
+                ' halving below is applied only when i = 1, so it affects the first row's step
+                ' only.
+                If modGlodek.Iter < 50 Or citer < 10 Then
+                    mYfact = 0.3
+                Else
+                    If modGlodek.Idom = 5 And modGlodek.DL_Diffuse = True And modGlodek.SC_Solcon(1) > 10 ^ -310 And citer < 200 Then
+                        mYfact = 0.35
+                    ElseIf modGlodek.Idom = 5 And modGlodek.DL_Diffuse = True And modGlodek.SC_Solcon(1) > 10 ^ -310 And citer < 500 Then
+                        mYfact = 0.36
+                    ElseIf modGlodek.Idom = 5 And modGlodek.DL_Diffuse = True And modGlodek.SC_Solcon(1) > 10 ^ -310 Then
+                        mYfact = 0.44
+                    ElseIf citer < 300 And modGlodek.Idom <> 5 And modGlodek.Idom <> 6 Then
+                        mYfact = 1
+                    Else
+                        If citer < 400 Then mYfact = 0.35
+                        If citer >= 400 Then mYfact = 0.32
+                    End If
+                    If modGlodek.Nn(4) + modGlodek.Nn(5) = 0 Then
+                        ' Iter is at least 50 in this branch, so resid(Iter - 2) is always a
+                        ' filled entry. A growing worst residual halves the step.
+                        If resid(modGlodek.Iter) > resid(modGlodek.Iter - 2) And i = 1 And citer < 300 Then
+                            If mYfactkoll = False Then mYfactkoll = True
+                            If mYfactkoll = True Then
+                                mYfact = mYfact * 0.5
+                            End If
+                        End If
+                    End If
+                End If
+
+                ' Damped Newton update. mYfacex drops by 0.9 on each restart and mYfact is chosen
+                ' above. Example: after two restarts (0.81) with mYfact 0.3, only 0.243 of the
+                ' full step is taken.
+                modGlodek.X(i) = modGlodek.X(i) - mYfacex * mYfact * my(i)
+
+            Else
+                modGlodek.X(i) = modGlodek.X(i) - mYfacex * mYfact * my(i)
+
+            End If
+
+            ' If the damped step drives X negative, X becomes (X + my)/Cnv_fact. With a step
+            ' factor of 1 this is the previous X divided by Cnv_fact, so the sign never flips. Gx
+            ' stays 0 when X is within 1e-310 of zero, which keeps Log10 away from zero.
+            If modGlodek.X(i) <= -10 ^ -310 Then
+                modGlodek.X(i) = (modGlodek.X(i) + my(i)) / modGlodek.Cnv_fact
+                If Math.Abs(modGlodek.X(i)) <= 10 ^ -310 Then
+                    modGlodek.Gx(i) = 0
+                Else
+                    modGlodek.Gx(i) = Log10(modGlodek.X(i))
+                End If
+            Else
+                If Math.Abs(modGlodek.X(i)) <= 10 ^ -310 Then
+                    modGlodek.Gx(i) = 0
+                Else
+                    modGlodek.Gx(i) = Log10(modGlodek.X(i))
+                End If
+            End If
+
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Math.Log gives -Infinity at 0 and NaN below 0.
+    ''' </summary>
+    Function Log10(ByRef U5 As Double) As Double
+        Log10 = Math.Log(U5) / Math.Log(10)
+    End Function
+
+
+    ''' <summary>
+    ''' Shape factor for the diffuse-layer charge. "Plane" and zero ionic strength give 1. Any other
+    ''' shape name keeps the previous value.
+    ''' </summary>
+    Sub SC_shapecorrection(ByRef i As Integer)
+        Dim mFs As Double
+        Dim mConst As Double
+        Dim mik0 As Double
+        Dim mPsi As Double
+        Dim arg As Double
+        Dim besselratio As Double
+        Dim term1 As Double
+        Dim term2 As Double
+
+        'Plane has ShapeCorr=1.  No need to compute.
+        If modGlodek.SC_Shape(i) = "Plane" Then
+            mShapecorr(i) = 1
+            Exit Sub
+        End If
+
+
+        'Check to see whether there is any ionic strength.
+        If modGlodek.Xmu = 0 Then
+            mShapecorr(i) = 1
+            Exit Sub
+        End If
+
+
+        'Compute shape correction for diffuse charge layer potential.
+        mFs = modGlodek.SC_Radius(i) / 1000000000    'Convert radius to meters.
+        ' Iads 4 has no separate d plane, so Psi0 drives the correction.
+        If modGlodek.SC_Iads(i) = 4 Then
+            mPsi = mPsi0(i)
+        Else
+            mPsi = mPsid(i)
+        End If
+
+        ' mik0 is the product of mConst and the radius in metres, a dimensionless size that
+        ' selects the series in the two functions below.
+        mConst = Math.Sqrt(2 * modGlodek.Xmu * 1000000 * 96487 ^ 2 / (modGlodek.SC_Ere0 * 8.314F * modGlodek.Tempk))
+        mik0 = mConst * mFs
+        arg = mW * mPsi
+
+        If modGlodek.SC_Shape(i) = "Cylinder" Then
+            besselratio = SC_Besk0(mik0) / SC_Besk1(mik0)
+            term1 = 1 / cosh(arg / 2) ^ 2
+            term2 = 1 / besselratio ^ 2 - 1
+            mShapecorr(i) = Math.Sqrt(1 + term1 * term2)
+        ElseIf modGlodek.SC_Shape(i) = "Sphere" Then
+            term1 = 2 / (mik0 * cosh(arg / 2) ^ 2)
+            term2 = 8 * Math.Log(cosh(arg / 2)) / (mik0 ^ 2 * sinh(arg) ^ 2)
+            mShapecorr(i) = Math.Sqrt(1 + term1 + term2)
+        End If
+
+
+    End Sub
+
+    Function SC_Besk0(ByRef xk0 As Double) As Double
+        Dim ck0 As Double
+        Dim bk0 As Double
+        Dim inate As Integer
+        ' Four ranges, each a Horner polynomial in a shifted variable. Middle range example: x = 2
+        ' gives ck0 = -0.5, inate = Int(4.5) = 4, local variable 0.5, coefficients from offset 56.
+        If xk0 < 0.86 Then
+            ck0 = xk0 ^ 2
+            bk0 = ((((((modGlodek.SC_Ak0(0) * ck0 + modGlodek.SC_Ak0(1)) * ck0 + modGlodek.SC_Ak0(2)) * ck0 + modGlodek.SC_Ak0(3)) * ck0 + modGlodek.SC_Ak0(4)) * ck0 + modGlodek.SC_Ak0(5)) * ck0 + modGlodek.SC_Ak0(6)) * ck0 + modGlodek.SC_Ak0(7)
+            bk0 = ((((((modGlodek.SC_Ak0(8) * ck0 + modGlodek.SC_Ak0(9)) * ck0 + modGlodek.SC_Ak0(10)) * ck0 + modGlodek.SC_Ak0(11)) * ck0 + modGlodek.SC_Ak0(12)) * ck0 + modGlodek.SC_Ak0(13)) * ck0 + modGlodek.SC_Ak0(14)) * ck0 + modGlodek.SC_Ak0(15) - bk0 * Math.Log(xk0)
+        ElseIf xk0 < 4.15 Then
+            ck0 = xk0 - 5 / xk0
+            inate = CInt(Int(ck0 + 5))
+            ck0 = inate - 4 - ck0
+            inate = inate * 14
+
+            bk0 = ((((((((((((modGlodek.SC_Bk0(inate) * ck0 + modGlodek.SC_Bk0(inate + 1)) * ck0 + modGlodek.SC_Bk0(inate + 2)) * ck0 + modGlodek.SC_Bk0(inate + 3)) * ck0 + modGlodek.SC_Bk0(inate + 4)) * ck0 + modGlodek.SC_Bk0(inate + 5)) * ck0 + modGlodek.SC_Bk0(inate + 6)) * ck0 + modGlodek.SC_Bk0(inate + 7)) * ck0 + modGlodek.SC_Bk0(inate + 8)) * ck0 + modGlodek.SC_Bk0(inate + 9)) * ck0 + modGlodek.SC_Bk0(inate + 10)) * ck0 + modGlodek.SC_Bk0(inate + 11)) * ck0 + modGlodek.SC_Bk0(inate + 12)) * ck0 + modGlodek.SC_Bk0(inate + 13)
+        ElseIf xk0 < 12.5 Then
+            inate = CInt(Int(xk0))
+            ck0 = inate + 1 - xk0
+            inate = 15 * (inate - 4)
+            bk0 = (((((((((((((modGlodek.SC_Ck0(inate) * ck0 + modGlodek.SC_Ck0(inate + 1)) * ck0 + modGlodek.SC_Ck0(inate + 2)) * ck0 + modGlodek.SC_Ck0(inate + 3)) * ck0 + modGlodek.SC_Ck0(inate + 4)) * ck0 + modGlodek.SC_Ck0(inate + 5)) * ck0 + modGlodek.SC_Ck0(inate + 6)) * ck0 + modGlodek.SC_Ck0(inate + 7)) * ck0 + modGlodek.SC_Ck0(inate + 8)) * ck0 + modGlodek.SC_Ck0(inate + 9)) * ck0 + modGlodek.SC_Ck0(inate + 10)) * ck0 + modGlodek.SC_Ck0(inate + 11)) * ck0 + modGlodek.SC_Ck0(inate + 12)) * ck0 + modGlodek.SC_Ck0(inate + 13)) * ck0 + modGlodek.SC_Ck0(inate + 14)
+        Else
+            ' Above 12.5, 60/x is below 4.8, so offsets 0..32 plus 7. The result carries
+            ' sqrt(60/x)*exp(-x).
+            ck0 = 60 / xk0
+            inate = CInt(8 * Int(ck0))
+            bk0 = (((((((modGlodek.SC_Dk0(inate) * ck0 + modGlodek.SC_Dk0(inate + 1)) * ck0 + modGlodek.SC_Dk0(inate + 2)) * ck0 + modGlodek.SC_Dk0(inate + 3)) * ck0 + modGlodek.SC_Dk0(inate + 4)) * ck0 + modGlodek.SC_Dk0(inate + 5)) * ck0 + modGlodek.SC_Dk0(inate + 6)) * ck0 + modGlodek.SC_Dk0(inate + 7)) * Math.Sqrt(ck0) * Math.Exp(-xk0)
+        End If
+        SC_Besk0 = bk0
+    End Function
+
+
+    Function SC_Besk1(ByRef xk1 As Double) As Double
+        Dim ck1 As Double
+        Dim bk1 As Double
+        Dim tk1 As Double
+        Dim inate As Integer
+        ' Same layout with different breaks. Below 0.8: polynomial/x plus a log term. Up to 5.5: x
+        ' - 3/x gives offsets 0..105 plus 14, scaled by 3/x. Up to 12.5: offsets 15*(Int(x) - 5).
+        If xk1 < 0.8 Then
+            ck1 = xk1 ^ 2
+            tk1 = (((((((modGlodek.SC_Ak1(0) * ck1 + modGlodek.SC_Ak1(1)) * ck1 + modGlodek.SC_Ak1(2)) * ck1 + modGlodek.SC_Ak1(3)) * ck1 + modGlodek.SC_Ak1(4)) * ck1 + modGlodek.SC_Ak1(5)) * ck1 + modGlodek.SC_Ak1(6)) * ck1 + modGlodek.SC_Ak1(7)) * xk1
+            tk1 = (((((((modGlodek.SC_Ak1(8) * ck1 + modGlodek.SC_Ak1(9)) * ck1 + modGlodek.SC_Ak1(10)) * ck1 + modGlodek.SC_Ak1(11)) * ck1 + modGlodek.SC_Ak1(12)) * ck1 + modGlodek.SC_Ak1(13)) * ck1 + modGlodek.SC_Ak1(14)) * ck1 + modGlodek.SC_Ak1(15)) / xk1 + tk1 * Math.Log(xk1)
+        ElseIf xk1 < 5.5 Then
+            bk1 = 3 / xk1
+            ck1 = xk1 - bk1
+            inate = CInt(Int(ck1 + 3))
+            ck1 = inate - 2 - ck1
+            inate = inate * 15
+            tk1 = ((((((((((((((modGlodek.SC_Bk1(inate) * ck1 + modGlodek.SC_Bk1(inate + 1)) * ck1 + modGlodek.SC_Bk1(inate + 2)) * ck1 + modGlodek.SC_Bk1(inate + 3)) * ck1 + modGlodek.SC_Bk1(inate + 4)) * ck1 + modGlodek.SC_Bk1(inate + 5)) * ck1 + modGlodek.SC_Bk1(inate + 6)) * ck1 + modGlodek.SC_Bk1(inate + 7)) * ck1 + modGlodek.SC_Bk1(inate + 8)) * ck1 + modGlodek.SC_Bk1(inate + 9)) * ck1 + modGlodek.SC_Bk1(inate + 10)) * ck1 + modGlodek.SC_Bk1(inate + 11)) * ck1 + modGlodek.SC_Bk1(inate + 12)) * ck1 + modGlodek.SC_Bk1(inate + 13)) * ck1 + modGlodek.SC_Bk1(inate + 14)) * bk1
+        ElseIf xk1 < 12.5 Then
+            inate = CInt(Int(xk1))
+            ck1 = inate + 1 - xk1
+            inate = 15 * (inate - 5)
+            tk1 = (((((((((((((modGlodek.SC_Ck1(inate) * ck1 + modGlodek.SC_Ck1(inate + 1)) * ck1 + modGlodek.SC_Ck1(inate + 2)) * ck1 + modGlodek.SC_Ck1(inate + 3)) * ck1 + modGlodek.SC_Ck1(inate + 4)) * ck1 + modGlodek.SC_Ck1(inate + 5)) * ck1 + modGlodek.SC_Ck1(inate + 6)) * ck1 + modGlodek.SC_Ck1(inate + 7)) * ck1 + modGlodek.SC_Ck1(inate + 8)) * ck1 + modGlodek.SC_Ck1(inate + 9)) * ck1 + modGlodek.SC_Ck1(inate + 10)) * ck1 + modGlodek.SC_Ck1(inate + 11)) * ck1 + modGlodek.SC_Ck1(inate + 12)) * ck1 + modGlodek.SC_Ck1(inate + 13)) * ck1 + modGlodek.SC_Ck1(inate + 14)
+        Else
+            ck1 = 60 / xk1
+            inate = CInt(8 * Int(ck1))
+            tk1 = (((((((modGlodek.SC_Dk1(inate) * ck1 + modGlodek.SC_Dk1(inate + 1)) * ck1 + modGlodek.SC_Dk1(inate + 2)) * ck1 + modGlodek.SC_Dk1(inate + 3)) * ck1 + modGlodek.SC_Dk1(inate + 4)) * ck1 + modGlodek.SC_Dk1(inate + 5)) * ck1 + modGlodek.SC_Dk1(inate + 6)) * ck1 + modGlodek.SC_Dk1(inate + 7)) * Math.Sqrt(ck1) * Math.Exp(-xk1)
+        End If
+        SC_Besk1 = tk1
+    End Function
+
+    ''' <summary>
+    ''' Clears surface inputs and the step state. Shape factors are reset only for surfaces 1..7.
+    ''' </summary>
+    Sub inite()
+
+        Array.Clear(modGlodek.SC_Solcon, 0, modGlodek.SC_Solcon.Length)
+        Array.Clear(modGlodek.SC_Ssa, 0, modGlodek.SC_Ssa.Length)
+        Array.Clear(modGlodek.SC_Cap1, 0, modGlodek.SC_Cap1.Length)
+        Array.Clear(modGlodek.SC_Cap2, 0, modGlodek.SC_Cap2.Length)
+        For i As Integer = 1 To 7
+            mShapecorr(i) = 1
+        Next
+
+        mYfact = 0
+        mYfactkoll = False
+
+    End Sub
+
+
+    ''' <summary>
+    ''' For large negative U5, the sum inside the logarithm loses precision.
+    ''' </summary>
+    Function arcsinh(ByRef U5 As Double) As Double
+        arcsinh = Math.Log(U5 + Math.Sqrt((U5 ^ 2) + 1))
+    End Function
+
+    Sub chargeoptimize(ByRef chargepass As String, ByRef citer As Integer, ByRef nc As Integer, ByRef notries As Integer, ByRef tryagain As Boolean)
+
+        Dim anions As Double
+        Dim cations As Double
+        Dim ssm As Single
+        Dim sm As Single
+
+        Dim df As Double
+        Dim jf As Double
+        Dim pb As Double
+        Dim faqq As Double
+        Dim g1 As Double
+        Static diffnegative As Double
+        Static g As Double
+        Dim gis As Double
+        Dim ichrg As Integer
+        Dim pa As Double
+
+        ' g and diffnegative are Static. g is cleared only when Iter equals the counter passed in.
+        If modGlodek.Iter = citer Then
+            g = 0
+            g1 = 0
+        End If
+        df = modGlodek.Diff
+
+
+        If chargepass = "y" Then
+            jf = diffnegative
+            anions = modGlodek.Anionsum
+            cations = modGlodek.Cationsum
+            diffnegative = anions - cations
+        Else
+            diffnegative = modGlodek.Anionsum - modGlodek.Cationsum
+        End If
+
+        ' Step sizes: 0.1 when Nn(3), Nn(4) or Nn(5) are present, otherwise 1.0. Aqueous Idom 5
+        ' with at most two Nn(3) entries uses 0.4.
+        If modGlodek.Nn(3) + modGlodek.Nn(4) + modGlodek.Nn(5) > 0 Then
+            ssm = 0.1
+            sm = 0.1
+        Else
+            ssm = 1.0#
+            sm = 1.0#
+        End If
+        If modGlodek.Nn(3) <= 2 And modGlodek.Nn(4) + modGlodek.Nn(5) = 0 And modGlodek.Idom = 5 And modGlodek.SHM_Mode = "Aqueous" Then
+            ssm = 0.4
+            sm = 0.4
+        End If
+
+        For i As Integer = 1 To nc
+            If modGlodek.Idy(i) = 330 Then
+                If chargepass = "y" Then
+                    g1 = g
+                    g = modGlodek.Gk(i)
+
+                    ' Secant step on the log K of the species with Idy 330, from the last two
+                    ' imbalances. Example: g1 = -7, g = -7.2, jf = 0.002, diffnegative = -0.001
+                    ' gives gis = -7.2 + 0.0667 = -7.133, so pb = 0.067. It is taken when |pb| <
+                    ' sm.
+                    gis = g - (g - g1) * diffnegative / (diffnegative - jf)
+                    pb = gis - g
+
+                    faqq = pb
+                    If Math.Abs(pb) < sm Then
+                        modGlodek.Gk(i) = gis
+                    ElseIf Math.Abs(pb) < 1.0# And (modGlodek.Iter > 200 And modGlodek.Iter < 300) Then
+                        modGlodek.Gk(i) = gis
+                        faqq = sm
+                    End If
+                End If
+
+                ' Otherwise a fixed step of ssm is taken: down when cations exceed anions, up
+                ' otherwise.
+                If chargepass <> "y" Or Math.Abs(faqq) > sm Then
+                    g = modGlodek.Gk(i)
+                    If modGlodek.Cationsum > modGlodek.Anionsum Then
+                        pb = -modGlodek.Diff / 3.0#
+                        If pb < -ssm Then pb = -ssm
+                        pb = -ssm
+                    Else
+                        pb = modGlodek.Diff / 3.0#
+                        If pb > ssm Then pb = ssm
+                        pb = ssm
+
+                    End If
+
+                    modGlodek.Gk(i) = g + pb
+                End If
+                modGlodek.Gk1(i) = modGlodek.Gk1(i) + pb
+                modGlodek.Gc(i) = modGlodek.Gk(i)
+                ' A log concentration above 200 aborts the step. tryagain asks solve to restart
+                ' while notries < 4 and Idom > 1.
+                If modGlodek.Gc(i) > 200 Then
+                    If notries < 4 And modGlodek.Idom > 1 Then
+                        tryagain = True
+                    End If
+                    modGlodek.Converged = "n"
+                    Exit Sub
+                End If
+                modGlodek.C(i) = 10 ^ modGlodek.Gc(i)
+
+                iadxx(330)
+                modGlodek.Gx(Iadx) = modGlodek.Gk1(i)
+                modGlodek.X(Iadx) = 10 ^ modGlodek.Gx(Iadx)
+
+                modGlodek.Systemph = -modGlodek.Gk1(i)
+
+            End If
+        Next i
+        ' Zeroing citer resets ij in solve (passed ByRef). ij gates the next Idom 6 charge step
+        ' (ij >= 10) and SHM_wssr9 (ij > 10).
+        citer = 0
+        For y As Integer = modGlodek.Nn(1) + modGlodek.Nn(2) To (modGlodek.Nn(1) + modGlodek.Nn(2) + modGlodek.Nn(3))
+            If modGlodek.Idy(y) = 330 Then
+                ichrg = y
+            End If
+        Next
+        For j As Integer = 1 To nc
+            If modGlodek.Idy(j) <> 330 Then
+
+                ' Every other species' log K moves by its stoichiometry relative to the Idy 330
+                ' species, so mass action stays consistent with the shifted activity. Iadx still
+                ' holds the lookup made for id 330 above.
+                pa = modGlodek.a(j, Iadx) * pb / modGlodek.a(ichrg, Iadx)
+                modGlodek.Gk(j) += pa
+                modGlodek.Gk1(j) += pa
+            End If
+        Next j
+
+        ' The residual array is released. solve reallocates it before its next use.
+        my = Nothing
+        chargepass = "y"
+        modGlodek.Chargeoptimized = True
+
+    End Sub
+
+
+    ''' <summary>
+    ''' Returns in v the log K used for a diffuse-layer species. lgamh is the log activity
+    ''' coefficient of "H+1" times the charge of the original species.
+    ''' </summary>
+    Sub DL_GainesThomasK(ByRef i As Integer, ByRef v As Double, ByRef sumnegcharge() As Double, ByRef sumposcharge() As Double)
+        Dim k As Integer
+        Dim lgamh As Double
+
+        For k = 1 To modGlodek.Nn(1) + modGlodek.Nn(2)
+            If modGlodek.Namn(k) = "H+1" Then
+                lgamh = modGlodek.Gamma(k)
+            End If
+
+        Next
+        lgamh = lgamh * modGlodek.Spcz(modGlodek.DL_Origplace(i))
+        Dim j As Integer
+        ' Under Idom 6, names "(6)".."(11)" carry the surface number. The water-ratio term uses
+        ' mWaterratio only after Iso_CorrectlogK has set it nonzero.
+        If (Left(modGlodek.Namn(i), 3) = "(6)" Or Left(modGlodek.Namn(i), 3) = "(7)" Or Left(modGlodek.Namn(i), 3) = "(8)" Or Left(modGlodek.Namn(i), 3) = "(9)" Or Left(modGlodek.Namn(i), 4) = "(10)" Or Left(modGlodek.Namn(i), 4) = "(11)") And modGlodek.Idom = 6 Then
+            j = CInt(Mid(modGlodek.Namn(i), 2, 1))
+            If Left(modGlodek.Namn(i), 4) = "(10)" Or Left(modGlodek.Namn(i), 4) = "(11)" Then j = CInt(Mid(modGlodek.Namn(i), 2, 2))
+            v = modGlodek.Gk(i) - modGlodek.Gamma(modGlodek.DL_Origplace(i)) + lgamh
+            If Right(modGlodek.Namn(i), 3) = "(s)" Then v += Log10(modGlodek.Maxgk(i))
+            If modGlodek.Xmu > 0 Then
+                If mWaterratio(j) <> 0 Then
+                    Dim cf As Double
+                    If modGlodek.NICA_fvd(j) > 0 Then
+                        cf = Log10(modGlodek.NICA_fvd(j))
+                    Else
+                        cf = modGlodek.NICA_b(j) * (1 - Log10(modGlodek.Xmu)) - 1
+                    End If
+
+                    mWaterratio(j) = 1 / ((10 ^ cf) * (modGlodek.SC_Solcon(j) * 0.001))
+                    v += (modGlodek.Spcz(modGlodek.DL_Origplace(i)) - 1) * Log10(mWaterratio(j))
+                End If
+            End If
+            Exit Sub
+        End If
+
+        j = Val(Mid(modGlodek.Namn(i), 2, 1))
+        ' No counter-charge on either side, or Xmu = 4, gives log K 0.
+        If sumposcharge(j) = 0.0# And sumnegcharge(j) = 0.0# Or modGlodek.Xmu = 4 Then
+            mGka(i) = 0.0#
+            v = mGka(i)
+            Exit Sub
+        End If
+        If modGlodek.Spcz(modGlodek.DL_Origplace(i)) > 0.0# Then
+            Dim za As Single = Math.Abs(modGlodek.Spcz(i))
+            If za = 0 Then za = Math.Abs(modGlodek.Spcz(modGlodek.DL_Origplace(i)))
+            If sumnegcharge(j) <= 0.0# Then
+                mGka(i) = 0.0#
+            Else
+                ' Cation: log K + log(1/z) - (z - 1)*log(sum negative) + z*log Maxgk. Example: z =
+                ' 2, sum 1e-3, Maxgk 1 gives Gk + 2.699.
+                Dim uo3 As Double = Log10(1 / za)
+                Dim uo4 As Double = uo3 - Log10(sumnegcharge(j) ^ (za - 1))
+                Dim uo5 As Double = za * Log10(modGlodek.Maxgk(i))
+                mGka(i) = modGlodek.Gk(i) + uo4 + uo5
+                If Math.Abs(mGka(i)) < 10 ^ -10 Then
+                    mGka(i) = 0
+                End If
+            End If
+            v = mGka(i)
+            Exit Sub
+        End If
+        If modGlodek.Spcz(modGlodek.DL_Origplace(i)) < 0.0# Then
+            Dim za As Single = Math.Abs(modGlodek.Spcz(i))
+            If sumposcharge(j) = 0.0# Then
+                mGka(i) = 0.0#
+            Else
+                Dim uo0 As Double = Log10(1 / za)
+                Dim uo1 As Double = uo0 - Log10(sumposcharge(j) ^ (za - 1))
+                Dim uo2 As Double = za * Log10(modGlodek.Maxgk(i))
+                mGka(i) = modGlodek.Gk(i) + uo1 + uo2
+                If Math.Abs(mGka(i)) < 10 ^ -10 Then
+                    mGka(i) = 0
+                End If
+            End If
+            v = mGka(i)
+            Exit Sub
+        End If
+    End Sub
+
+    Sub Iso_CorrectlogK(ByRef i As Integer, ByRef nc As Integer, ByRef v As Double, ByRef gkorig() As Double)
+        Dim atotarray(8) As Double
+        Dim unitconv_iso As Double
+        Dim loop_iso As Integer
+        Dim iso As Integer
+        Dim r1 As Double
+        Dim r As Double
+        Dim t As Double
+        Dim U6 As Double
+        Dim qrz As Double
+        Dim i3 As Double
+        Dim k0 As Double
+        Dim m1 As Double
+        Dim yfac As Double
+        Dim cfree As Double
+        Dim sact As Double
+        Dim cdiff As Double
+        Dim wratio As Double
+        Dim unit As Double
+        Dim valt As Single
+        Dim pnica As Single
+        Dim mref As Single
+        Dim j0 As Double
+        Dim Aiso1 As Integer
+        Dim Aisoptr As Integer
+        Dim atotcond As Integer
+        Dim atotcond2 As Integer
+        Dim atotcond3 As Integer
+        Dim atotcond4 As Integer
+        Dim chgt As Integer
+        Dim aquind As Integer
+        Dim mm As Integer
+        Dim i1 As Double
+        Dim aiso2 As Integer
+        unitconv_iso = 1
+        ' For "Total dissolved", log K is shifted by the total-to-free ratio, raised to Iso_Expm
+        ' for the Freundlich forms. The simple models end here.
+        If modGlodek.Isooption = "Total dissolved" Then
+            Iso_Total_Calcratio(modGlodek.Iso_id1(i), unitconv_iso)
+            If modGlodek.Isomodeltype = "Freundlich" Or modGlodek.Isomodeltype = "Extended Freundlich" Or modGlodek.Isomodeltype = "Ext Freundlich, Sauvé" Then
+                modGlodek.Gk(i) = gkorig(i) + Math.Log10(unitconv_iso ^ (modGlodek.Iso_Expm(i)))
+            ElseIf modGlodek.Isomodeltype = "Linear Kd" Then
+                modGlodek.Gk(i) = gkorig(i) + Math.Log10(unitconv_iso)
+            End If
+
+            For loop_iso = 1 To modGlodek.Iso_elcount
+                If modGlodek.Iso_id1(i) = modGlodek.Iso_elid(loop_iso) Then Aisoptr = loop_iso
+            Next
+            modGlodek.Gk(i) = modGlodek.Gk(i) + Math.Log10(modGlodek.Iso_unitconv(Aisoptr))
+            v = modGlodek.Gk(i)
+            If modGlodek.Isomodeltype = "Linear Kd" Or modGlodek.Isomodeltype = "Freundlich" Or modGlodek.Isomodeltype = "Langmuir" Or modGlodek.Isomodeltype = "Extended Freundlich" Or modGlodek.Isomodeltype = "Ext Freundlich, Sauvé" Then Exit Sub
+        End If
+
+        qrz = 1.0#
+        ' Langmuir-Freundlich: i3 sums K*activity over every species sharing the group id Idy \
+        ' 10000. Bound = valt*(own K*a / i3)*(i3^n / (1 + i3^n)). Example: valt 1e-3, own K*a 2,
+        ' i3 4, n 1 gives 1e-3*0.5*0.8 = 4e-4.
+        If modGlodek.Isomodeltype = "Langmuir-Freundlich" Then
+            Aiso1 = modGlodek.Idy(i) \ 10000
+            i3 = 0
+            iadxx(Aiso1)
+            valt = modGlodek.T(Iadx)
+            For loop_iso = 1 To nc
+                If modGlodek.Idy(loop_iso) >= 13110000 And modGlodek.Idy(loop_iso) <= 13299999 Then
+                    Aisoptr = modGlodek.Idy(loop_iso) \ 10000
+                    iadyy(modGlodek.Iso_id1(loop_iso))
+                    atotcond = Iady
+                    If i = loop_iso Then aiso2 = Iady
+                    If modGlodek.Iso_ncomp(loop_iso) = 2 Then
+                        iadyy(modGlodek.Iso_id2(loop_iso))
+                        atotcond2 = Iady
+                        If i = loop_iso Then atotcond4 = Iady
+                    End If
+                    If Aiso1 = Aisoptr Then
+                        If modGlodek.Iso_ncomp(loop_iso) = 1 Then
+                            k0 = (modGlodek.C(atotcond) * unitconv_iso * 10 ^ modGlodek.Gamma(atotcond)) 'unitconv added as we are in concentration units, as are solcon and brutot
+                        ElseIf modGlodek.Iso_ncomp(loop_iso) = 2 Then
+                            If modGlodek.Iso_id1(loop_iso) = 211 Then
+                                Call iadyy(2113300)
+                                atotcond3 = Iady
+                            ElseIf modGlodek.Iso_id1(loop_iso) = 361 Then
+                                Call iadyy(3613300)
+                                atotcond3 = Iady
+                            End If
+
+                            k0 = (modGlodek.C(atotcond3) * unitconv_iso * 10 ^ modGlodek.Gamma(atotcond3)) ' multiply with concentration of the second species bound to the aquous one. Concentration of the first aquous one will be accounted for later due to another specie in the mass balance table.
+
+                        End If
+                        i3 += (10.0# ^ modGlodek.Iso_logk(loop_iso)) * k0
+                    End If
+                End If
+            Next
+            sact = modGlodek.C(aiso2) * 10 ^ modGlodek.Gamma(aiso2)
+            t = sact
+            If modGlodek.Iso_ncomp(i) = 2 Then
+                If modGlodek.Iso_id1(i) = 211 Then
+                    Call iadyy(2113300)
+                    atotcond3 = Iady
+                ElseIf modGlodek.Iso_id1(i) = 361 Then
+                    Call iadyy(3613300)
+                    atotcond3 = Iady
+                End If
+                t = modGlodek.C(atotcond3) * 10 ^ modGlodek.Gamma(atotcond3)
+            End If
+            U6 = (10.0# ^ modGlodek.Iso_logk(i)) * t
+            r1 = (i3 ^ modGlodek.Iso_Expm(i))
+            r = r1 / (1.0# + r1)
+            r = valt * (U6 / i3) * r
+            If modGlodek.Iso_ncomp(i) = 2 Then
+                r *= 10.0# ^ modGlodek.Gk_Orig(atotcond3)
+            End If
+            iadyy(Aiso1)
+
+
+        ElseIf modGlodek.Isomodeltype = "NICA" Or modGlodek.Idom = 6 Then
+            Aiso1 = modGlodek.Idy(i) \ 10000
+            i3 = 0.0#
+            ' The competition sums in atotarray are cleared once per iteration.
+            If mm <> modGlodek.Iter Then
+                Array.Clear(atotarray, 0, atotarray.Length)
+                mm = modGlodek.Iter
+            End If
+            iadxx(Aiso1)
+            If modGlodek.Iadx = 0 Then Exit Sub
+            valt = modGlodek.T(modGlodek.Iadx)
+            If Aiso1 = 1321 Then
+                pnica = modGlodek.Iso_p(1)
+            ElseIf Aiso1 = 1322 Then
+                pnica = modGlodek.Iso_p(2)
+            ElseIf Aiso1 = 1341 Then
+                pnica = modGlodek.NICA_p1(6)
+            ElseIf Aiso1 = 1342 Then
+                pnica = modGlodek.NICA_p2(6)
+            ElseIf Aiso1 = 1343 Then
+                pnica = modGlodek.NICA_p1(7)
+            ElseIf Aiso1 = 1344 Then
+                pnica = modGlodek.NICA_p2(7)
+            ElseIf Aiso1 = 1351 Then
+                pnica = modGlodek.NICA_p1(8)
+            ElseIf Aiso1 = 1352 Then
+                pnica = modGlodek.NICA_p2(8)
+            ElseIf Aiso1 = 1353 Then
+                pnica = modGlodek.NICA_p1(9)
+            ElseIf Aiso1 = 1354 Then
+                pnica = modGlodek.NICA_p2(9)
+            ElseIf Aiso1 = 1361 Then
+                pnica = modGlodek.NICA_p1(10)
+            ElseIf Aiso1 = 1362 Then
+                pnica = modGlodek.NICA_p2(10)
+            ElseIf Aiso1 = 1363 Then
+                pnica = modGlodek.NICA_p1(11)
+            ElseIf Aiso1 = 1364 Then
+                pnica = modGlodek.NICA_p2(11)
+
+            End If
+            ' Water ratio = 1 / (10^ab * Solcon * 0.001), with ab = log10(NICA_fvd) when that is
+            ' set, else b*(1 - log10 I) - 1. Example: b = 0.5, I = 0.01, Solcon 20 gives ab = 0.5,
+            ' 10^0.5*0.02 = 0.0632, ratio 15.8.
+            If modGlodek.Idom = 6 And modGlodek.Xmu > 0 Then  ' Surface Complexation Limit to Specific Binding Ions.
+                If Aiso1 = 1341 Or Aiso1 = 1342 Then
+                    Dim ab As Double
+                    If modGlodek.NICA_fvd(6) > 0 Then
+                        ab = Log10(modGlodek.NICA_fvd(6))
+                    Else
+                        ab = modGlodek.NICA_b(6) * (1 - Log10(modGlodek.Xmu)) - 1
+                    End If
+                    mWaterratio(6) = 1 / ((10 ^ ab) * (modGlodek.SC_Solcon(6) * 0.001))
+                    wratio = mWaterratio(6)
+                ElseIf Aiso1 = 1343 Or Aiso1 = 1344 Then
+                    Dim ab As Double
+                    If modGlodek.NICA_fvd(7) > 0 Then
+                        ab = Log10(modGlodek.NICA_fvd(7))
+                    Else
+                        ab = modGlodek.NICA_b(7) * (1 - Log10(modGlodek.Xmu)) - 1
+                    End If
+                    mWaterratio(7) = 1 / ((10 ^ ab) * (modGlodek.SC_Solcon(7) * 0.001))
+                    wratio = mWaterratio(7)
+                ElseIf Aiso1 = 1351 Or Aiso1 = 1352 Then
+                    Dim ab As Double
+                    If modGlodek.NICA_fvd(8) > 0 Then
+                        ab = Log10(modGlodek.NICA_fvd(8))
+                    Else
+                        ab = modGlodek.NICA_b(8) * (1 - Log10(modGlodek.Xmu)) - 1
+                    End If
+                    mWaterratio(8) = 1 / ((10 ^ ab) * (modGlodek.SC_Solcon(8) * 0.001))
+                    wratio = mWaterratio(8)
+                ElseIf Aiso1 = 1353 Or Aiso1 = 1354 Then
+                    Dim ab As Double
+                    If modGlodek.NICA_fvd(9) > 0 Then
+                        ab = Log10(modGlodek.NICA_fvd(9))
+                    Else
+                        ab = modGlodek.NICA_b(9) * (1 - Log10(modGlodek.Xmu)) - 1
+                    End If
+                    mWaterratio(9) = 1 / ((10 ^ ab) * (modGlodek.SC_Solcon(9) * 0.001))
+                    wratio = mWaterratio(9)
+                ElseIf Aiso1 = 1361 Or Aiso1 = 1362 Then
+                    Dim ab As Double
+                    If modGlodek.NICA_fvd(10) > 0 Then
+                        ab = Log10(modGlodek.NICA_fvd(10))
+                    Else
+                        ab = modGlodek.NICA_b(10) * (1 - Log10(modGlodek.Xmu)) - 1
+                    End If
+                    mWaterratio(10) = 1 / ((10 ^ ab) * (modGlodek.SC_Solcon(10) * 0.001))
+                    wratio = mWaterratio(10)
+                ElseIf Aiso1 = 1363 Or Aiso1 = 1364 Then
+                    Dim ab As Double
+                    If modGlodek.NICA_fvd(11) > 0 Then
+                        ab = Log10(modGlodek.NICA_fvd(11))
+                    Else
+                        ab = modGlodek.NICA_b(11) * (1 - Log10(modGlodek.Xmu)) - 1
+                    End If
+                    mWaterratio(11) = 1 / ((10 ^ ab) * (modGlodek.SC_Solcon(11) * 0.001))
+                    wratio = mWaterratio(11)
+                End If
+            End If
+
+            iadyy(modGlodek.Iso_id1(i))
+            aiso2 = Iady
+            If modGlodek.Iso_ncomp(i) = 2 Then
+                iadyy(modGlodek.Iso_id2(i))
+                atotcond4 = Iady
+            End If
+            If Aiso1 = 1341 Or Aiso1 = 1342 Then chgt = 6
+            If Aiso1 = 1343 Or Aiso1 = 1344 Then chgt = 7
+            If Aiso1 = 1351 Or Aiso1 = 1352 Then chgt = 8
+            If Aiso1 = 1353 Or Aiso1 = 1354 Then chgt = 9
+            If Aiso1 = 1361 Or Aiso1 = 1362 Then chgt = 10
+            If Aiso1 = 1363 Or Aiso1 = 1364 Then chgt = 11
+            DL_diffuseplaces(chgt)
+            For loop_iso = 1 To nc
+                If modGlodek.Idy(loop_iso) >= 13110000 And modGlodek.Idy(loop_iso) <= 13299999 Or modGlodek.Idy(loop_iso) >= 13410000 And modGlodek.Idy(loop_iso) <= 13649999 Then
+                    aquind = modGlodek.Idy(loop_iso) \ 10000
+                    iadyy(modGlodek.Iso_id1(loop_iso))
+                    atotcond = Iady
+                    If modGlodek.Iso_ncomp(loop_iso) = 2 Then
+                        iadyy(modGlodek.Iso_id2(loop_iso))
+                        atotcond2 = Iady
+                    End If
+                    If Aiso1 = aquind Then
+                        If modGlodek.Iso_ncomp(loop_iso) = 1 Or modGlodek.Aqflag2(loop_iso) = 2 Then
+                            ' For the first iterations, and for groups below 1341, bulk activities
+                            ' are used. Later the concentration at the diffuse-layer place times
+                            ' the water ratio is used.
+                            If aquind < 1341 Or modGlodek.Iter < 3 Then
+                                k0 = (modGlodek.C(atotcond) * unitconv_iso * 10 ^ modGlodek.Gamma(atotcond)) 'unitconv added as we are in concentration units, as are solcon and brutot
+                            Else
+                                If modGlodek.SHM_HFAstate(chgt) = "Solid" Then
+                                    m1 = modGlodek.C(modGlodek.DL_Diffuseplace2(atotcond))
+                                Else
+                                    m1 = modGlodek.C(modGlodek.DL_Diffuseplace(atotcond))
+                                End If
+                                cfree = modGlodek.C(atotcond) * 10 ^ modGlodek.Gamma(atotcond)
+                                k0 = m1 * wratio
+                            End If
+                            If modGlodek.Aqflag2(loop_iso) = 2 Then
+                                yfac = modGlodek.C(atotcond4) * 10 ^ modGlodek.Gamma(atotcond4)
+                            End If
+                        ElseIf modGlodek.Iso_ncomp(loop_iso) = 2 Then
+                            If modGlodek.Iso_id1(loop_iso) = 211 Then
+                                Call iadyy(2113300)
+                                atotcond3 = Iady
+                            ElseIf modGlodek.Iso_id1(loop_iso) = 361 Then
+                                Call iadyy(3613300)
+                                atotcond3 = Iady
+                            End If
+                            If aquind < 1341 Or modGlodek.Iter < 3 Then
+                                k0 = (modGlodek.C(atotcond3) * 10 ^ modGlodek.Gamma(atotcond3)) ' multiply with concentration of the second species bound to the aquous one. Concentration of the first aquous one will be accounted for later due to another specie in the mass balance table.
+                            Else
+                                If modGlodek.SHM_HFAstate(chgt) = "Solid" Then
+                                    m1 = modGlodek.C(modGlodek.DL_Diffuseplace2(atotcond3))
+                                Else
+                                    m1 = modGlodek.C(modGlodek.DL_Diffuseplace(atotcond3))
+                                End If
+                                cfree = modGlodek.C(atotcond3) * 10 ^ modGlodek.Gamma(atotcond3)
+                                k0 = m1 * wratio
+                            End If
+                        End If
+                        unit = modGlodek.Iso_logk(loop_iso)
+
+
+                        If modGlodek.Aqflag2(loop_iso) = 2 Then
+                            i3 += (10.0# ^ modGlodek.Iso_logk(loop_iso) * k0 * yfac) ^ modGlodek.Iso_Expm(loop_iso)
+                        Else
+                            i3 += (10.0# ^ modGlodek.Iso_logk(loop_iso) * k0) ^ modGlodek.Iso_Expm(loop_iso)
+                        End If
+                    End If
+                End If
+            Next
+
+            If modGlodek.Iso_ncomp(i) = 2 And modGlodek.Aqflag2(i) <> 2 Then
+                If modGlodek.Iso_id1(i) = 211 Then
+                    Call iadyy(2113300)
+                    atotcond3 = Iady
+                ElseIf modGlodek.Iso_id1(i) = 361 Then
+                    Call iadyy(3613300)
+                    atotcond3 = Iady
+                End If
+            End If
+            If Aiso1 < 1341 Or modGlodek.Iter < 4 Then
+                t = modGlodek.C(aiso2) * unitconv_iso * 10 ^ modGlodek.Gamma(aiso2)
+                If modGlodek.Aqflag2(i) = 2 Then
+                    t = t * modGlodek.C(atotcond4) * 10 ^ modGlodek.Gamma(atotcond4)
+                End If
+                If modGlodek.Iso_ncomp(i) = 2 Then
+                    t = modGlodek.C(atotcond3) * 10 ^ modGlodek.Gamma(atotcond3)
+                End If
+                U6 = t
+            ElseIf modGlodek.Iso_ncomp(i) = 1 Or modGlodek.Aqflag2(i) = 2 Then
+                If modGlodek.SHM_HFAstate(chgt) = "Solid" Then
+                    cdiff = modGlodek.C(modGlodek.DL_Diffuseplace2(aiso2))
+                Else
+                    cdiff = modGlodek.C(modGlodek.DL_Diffuseplace(aiso2))
+                End If
+                t = modGlodek.C(aiso2) * 10 ^ modGlodek.Gamma(aiso2)
+                If modGlodek.Aqflag2(i) = 2 Then
+                    t = t * modGlodek.C(atotcond4) * 10 ^ modGlodek.Gamma(atotcond4)
+                End If
+                i1 = modGlodek.C(aiso2)
+                If modGlodek.Aqflag2(i) = 2 Then
+                    i1 = i1 * modGlodek.C(atotcond4)
+                End If
+                U6 = cdiff * wratio
+            ElseIf modGlodek.Iso_ncomp(i) = 2 Then
+                If modGlodek.SHM_HFAstate(chgt) = "Solid" Then
+                    cdiff = modGlodek.C(modGlodek.DL_Diffuseplace2(atotcond3))
+                Else
+                    cdiff = modGlodek.C(modGlodek.DL_Diffuseplace(atotcond3))
+                End If
+                t = modGlodek.C(atotcond3) * 10 ^ modGlodek.Gamma(atotcond3)
+                i1 = modGlodek.C(atotcond3)
+                U6 = cdiff * wratio
+            End If
+            r1 = (((10.0# ^ modGlodek.Iso_logk(i)) * U6) ^ modGlodek.Iso_Expm(i))
+            j0 = i3 ^ pnica
+            r = j0 / (1.0# + j0)
+            If Aiso1 = 1321 Or Aiso1 = 1322 Then
+                mref = modGlodek.Maxgk(i)
+            ElseIf Aiso1 = 1341 Then
+                mref = modGlodek.NICA_mref1(6)
+            ElseIf Aiso1 = 1342 Then
+                mref = modGlodek.NICA_mref2(6)
+            ElseIf Aiso1 = 1343 Then
+                mref = modGlodek.NICA_mref1(7)
+            ElseIf Aiso1 = 1344 Then
+                mref = modGlodek.NICA_mref2(7)
+            ElseIf Aiso1 = 1351 Then
+                mref = modGlodek.NICA_mref1(8)
+            ElseIf Aiso1 = 1352 Then
+                mref = modGlodek.NICA_mref2(8)
+            ElseIf Aiso1 = 1353 Then
+                mref = modGlodek.NICA_mref1(9)
+            ElseIf Aiso1 = 1354 Then
+                mref = modGlodek.NICA_mref2(9)
+            ElseIf Aiso1 = 1361 Then
+                mref = modGlodek.NICA_mref1(10)
+            ElseIf Aiso1 = 1362 Then
+                mref = modGlodek.NICA_mref2(10)
+            ElseIf Aiso1 = 1363 Then
+                mref = modGlodek.NICA_mref1(11)
+            ElseIf Aiso1 = 1364 Then
+                mref = modGlodek.NICA_mref2(11)
+            End If
+            ' Bound = n/mref * valt * (own (K*a)^n / i3) * (i3^p / (1 + i3^p)), where i3 sums
+            ' (K*a)^n over the group.
+            r = modGlodek.Iso_Expm(i) / (mref) * valt * (r1 / i3) * r
+            If modGlodek.Iso_ncomp(i) = 2 Then
+                r *= 10.0# ^ modGlodek.Gk_Orig(atotcond3)
+            End If
+            iadyy(Aiso1)
+        ElseIf modGlodek.Isomodeltype = "Temkin" Then
+            iadyy(modGlodek.Iso_id1(i))
+            atotcond = Iady
+            iadxx(modGlodek.Iso_id1(i))
+            iso = Iadx
+            sact = (modGlodek.C(atotcond) * unitconv_iso * 10 ^ modGlodek.Gamma(atotcond)) ^ modGlodek.a(i, iso)
+            U6 = sact
+            If modGlodek.Iso_ncomp(i) = 2 Then
+                iadyy(modGlodek.Iso_id2(i))
+                atotcond2 = Iady
+                iadxx(modGlodek.Iso_id2(i))
+                iso = Iadx
+                qrz = (modGlodek.C(atotcond2) * 10 ^ modGlodek.Gamma(atotcond2)) ^ modGlodek.a(i, iso)
+                U6 = sact * qrz
+            End If
+            r = (10.0# ^ modGlodek.Iso_logk(i)) * Math.Log(U6) + modGlodek.Iso_Expm(i)
+            Iady = 0
+        End If
+        mm = modGlodek.Nn(1) + modGlodek.Nn(2) + 1
+        Aiso1 = modGlodek.Nn(1) + modGlodek.Nn(2) + modGlodek.Nn(3)
+        ' Non-positive bound amounts and activities are floored at 1e-16 so Log10 stays finite.
+        If r <= 0.0# Then r = 1.0E-16
+        If t < 0.0# Then t = 1.0E-16
+        If qrz < 0.0# Then qrz = 1.0E-16
+        If modGlodek.C(Iady) < 0.0# Then modGlodek.C(Iady) = 1.0E-16
+        If Iady <> 0 Then
+            ' Converts the bound amount r back into a conditional log K: log r minus the log free
+            ' terms, plus the shift of Gk from Gk_Orig. Temkin sets Iady to 0 so that its own
+            ' activity terms are used instead.
+            v = Log10(r) - Log10(modGlodek.C(Iady)) - Log10(t) + modGlodek.Gk(i) - modGlodek.Gk_Orig(i)
+        Else
+            v = Log10(r) - Log10(sact) - Log10(qrz) + modGlodek.Gk(i) - modGlodek.Gk_Orig(i)
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Gel total for surfaces 6..11: minus Gelfraction times the sum of z*C over the surface's
+    ''' species. Example for surface 6: ids 17000001..17989999 and 1701..1799. mGelold keeps the
+    ''' value from before this update for the averaging below.
+    ''' </summary>
+    Sub SHM_Gelcharge(ByRef nc As Integer)
+        Dim sm As Double
+        Dim j As Integer
+        Dim i As Integer
+        Dim uly As Long
+        For iz As Integer = 6 To 11
+            mGelolder(iz) = mGelold(iz)
+            mGelold(iz) = modGlodek.T(modGlodek.SHM_M1398(iz))
+            sm = 0
+            If modGlodek.SC_Solcon(iz) > 0.0# And modGlodek.SHM_M1398(iz) <> 0 Then
+                uly = (iz + 11) * 1000000
+                j = (iz + 11) * 100 + 1
+                For i = 1 To nc
+                    If (modGlodek.Idy(i) > uly And modGlodek.Idy(i) < uly + 989999) Or ((modGlodek.Idy(i) >= j And modGlodek.Idy(i) < j + 99)) Then
+                        sm += modGlodek.Spcz(i) * modGlodek.C(i)
+                    End If
+                Next
+                If modGlodek.SHM_Gelfraction(iz) > 0 Then
+                    modGlodek.T(modGlodek.SHM_M1398(iz)) = modGlodek.SHM_Gelfraction(iz) * -sm
+
+                End If
+                ' A positive sum stores 1e-16 instead of a negative total.
+                If sm > 0 Then
+                    modGlodek.T(modGlodek.SHM_M1398(iz)) = 10 ^ -16
+                End If
+                If mOscillation = 2 Then
+                    modGlodek.T(modGlodek.SHM_M1398(iz)) = (modGlodek.T(modGlodek.SHM_M1398(iz)) + mGelold(iz)) / 2
+                ElseIf mOscillation = 3 Then
+                    modGlodek.T(modGlodek.SHM_M1398(iz)) = (modGlodek.T(modGlodek.SHM_M1398(iz)) + mGelold(iz) + mGelolder(iz)) / 3
+                End If
+
+            End If
+
+
+        Next iz
+    End Sub
+
+
+    Sub SC_Particlecharge(ByRef sumnegcharge() As Double, ByRef sumposcharge() As Double)
+        Dim iz As Integer
+
+        For iz = 1 To 11
+            If modGlodek.SC_Solcon(iz) <= 10 ^ -310 Then
+                GoTo NextSurface
+            End If
+            If modGlodek.SHM_Mode = "Suspension" And iz = 6 And modGlodek.DL_Counterionvalue(6) = 0 Then
+                GoTo NextSurface
+            End If
+            If iz >= 6 Then
+                ' Under Idom 6, surfaces 6..11 are handled by the charge sums in SC_adsorb1, so
+                ' the loop stops here.
+                If modGlodek.Idom = 6 Then
+                    Exit For
+                End If
+            End If
+
+
+            ' Keeps mSigddl nonzero.
+            If mSigddl(iz) = 0 Then
+                mSigddl(iz) = 10 ^ -16
+            End If
+
+
+            'Make sure that counterion accounting is done at only one surface (i.e. DL_counterAcc=1).  Then find if Diffuse layer is present for other surfaces.
+            'If present, the counterion accounting is done at this surface.  If absent, no counterion accounting is done at this surface.
+            If modGlodek.DL_Diffuse = True And modGlodek.Xmu > 0 Then
+                'If NOT diffuse then no counterion accounting is necessary.
+                If modGlodek.DL_Counterionvalue(iz) = Nothing Then GoTo NextSurface
+                ' DL_Counteracc = 1 limits counter-ion accounting to surfaces 1..5, and 2 limits
+                ' it to 6..11.
+                If iz < 5.5 And modGlodek.DL_Counteracc = 2 Then GoTo NextSurface
+                If iz > 5.5 And modGlodek.DL_Counteracc = 1 Then GoTo NextSurface
+                If modGlodek.SC_Iads(iz) = 99 Then GoTo NextSurface
+
+                'Now find total number of species in the master list
+                Dim totalcond As Integer = modGlodek.Nn(1) + modGlodek.Nn(2) + modGlodek.Nn(3) + modGlodek.Nn(4) + modGlodek.Nn(5) + modGlodek.Nn(6)
+                sumposcharge(iz) = 0
+                sumnegcharge(iz) = 0
+                ' Starting counter-charge: the diffuse-layer charge plus any fixed remainder, in
+                ' molar units via mCnvft. The sign decides which side receives it.
+                If mSigrest(iz) + mSigddl(iz) < 0 Then
+                    sumposcharge(iz) = Math.Abs(mSigddl(iz) * mCnvft(iz))
+                Else
+                    sumnegcharge(iz) = (mSigddl(iz) + mSigrest(iz)) * mCnvft(iz)
+                End If
+                For iat As Integer = 1 To totalcond
+                    ' Only the leading run of names ending in "D" or "D(s)" is summed. The scan
+                    ' stops at the first other name, so diffuse-layer species must come first in
+                    ' the list.
+                    If Not Right(modGlodek.Namn(iat), 1) = "D" And Not Right(modGlodek.Namn(iat), 4) = "D(s)" Then Exit For
+                    ' A Double compared with Nothing is compared with 0, so zero-charge species
+                    ' are skipped. The same rule applies to the other Nothing tests in this
+                    ' routine.
+                    If modGlodek.Spcz(iat) = Nothing Then GoTo theend
+                    If modGlodek.Spcz(iat) > 0 Then
+                        sumposcharge(iz) = sumposcharge(iz) + (modGlodek.Spcz(iat) * modGlodek.C(iat))
+                    ElseIf modGlodek.Spcz(iat) < 0 Then
+                        sumnegcharge(iz) = sumnegcharge(iz) + (Math.Abs(modGlodek.Spcz(iat)) * modGlodek.C(iat))
+                    End If
+theend:
+                Next
+
+                'If overall integer is too small, need negative counter ions.
+                If sumnegcharge(iz) < 0 Then
+                    sumposcharge(iz) = -sumnegcharge(iz)
+                    sumnegcharge(iz) = 10 ^ -16
+                End If
+
+                'Debye-Huckel theory fails if a surface is fully covered, then fully saturated with counterions.  Then numneg = 0.  
+                'In this case numneg = 1.0e-16 and no more counterions are added to anions.  
+                If sumnegcharge(iz) = Nothing Then
+                    sumnegcharge(iz) = 10 ^ -16
+                End If
+
+                modGlodek.T(modGlodek.DL_M998(iz)) = sumnegcharge(iz)
+                modGlodek.T(modGlodek.DL_M999(iz)) = sumposcharge(iz)
+                If modGlodek.T(modGlodek.DL_M998(iz)) = Nothing Then modGlodek.T(modGlodek.DL_M998(iz)) = 10 ^ -16
+                If modGlodek.T(modGlodek.DL_M999(iz)) = Nothing Then modGlodek.T(modGlodek.DL_M999(iz)) = 10 ^ -16
+
+
+            End If
+NextSurface:
+        Next
+
+
+    End Sub
+
+    Sub SC_FiniteAdsorption(ByRef citer As Integer, ByRef finfactor(,) As Double, ByRef gkorig() As Double)
+        Dim B1, buih, buini, BuajladdW As Double
+        Dim buadsite2 As Double
+        Dim bu As Integer
+        Dim pexx1, iph, pexx2 As Integer
+        Dim adsorbmatrix As Integer
+        Dim surfaddW, Innerbeta_stern As Integer
+        Dim adsorbW, noonanecomp As Long
+        Dim adsorbdiff As Integer
+        Dim scjaga4 As Integer
+        Dim scjaga5 As Integer
+        Dim scc1cond As Integer
+        Dim minsorberfin As Integer
+
+        ' Indexes: species 1..Nn(1)+Nn(2), and the Nn(4) block follows the first three groups.
+        scc1cond = modGlodek.Nn(1) + modGlodek.Nn(2)
+        scjaga4 = modGlodek.Nn(1) + modGlodek.Nn(2) + modGlodek.Nn(3) + 1
+        scjaga5 = modGlodek.Nn(1) + modGlodek.Nn(2) + modGlodek.Nn(3) + modGlodek.Nn(4)
+        For AdsorpNo As Integer = 1 To 3
+
+            If modGlodek.SC_AdsorptionFiniteNo(AdsorpNo) >= 1 Then
+                If modGlodek.Nn(4) = 0 Then
+                    modGlodek.SC_Solcon(modGlodek.SC_AdsorptionFiniteNo(AdsorpNo)) = 10 ^ -16
+                Else
+                    For scc2 As Integer = scjaga4 To scjaga5
+                        If modGlodek.Namn(scc2) = modGlodek.SC_AdsorptionFiniteName(AdsorpNo) Then
+                            B1 = 0.0#
+                            pexx1 = modGlodek.SC_AdsorptionFiniteFirstComp(AdsorpNo)
+                            iadxx(pexx1)
+                            minsorberfin = Iadx
+                            If minsorberfin = 0 Then
+                                ' A missing component ends the routine, so later finite surfaces
+                                ' are skipped for this call.
+                                Exit Sub
+                            End If
+                            For scc3 As Integer = 1 To scc1cond
+                                If Math.Abs(modGlodek.B(scc3, minsorberfin)) <= 0.001 Then
+                                    GoTo Och
+                                End If
+                                B1 = B1 + (modGlodek.C(scc3) * modGlodek.B(scc3, minsorberfin))
+Och:                        Next
+
+                            ' Solid concentration is recomputed from the free part of the
+                            ' adsorber's mass balance, times its molar weight, and floored at
+                            ' 1e-16.
+                            modGlodek.SC_Solcon(modGlodek.SC_AdsorptionFiniteNo(AdsorpNo)) = ((modGlodek.T(minsorberfin) - B1) * modGlodek.SC_AdsorptionFiniteMolWt(AdsorpNo)) ' Bruttomass balance in Mintrun is moles/L while for adsorption it is "site unit" used for reference sorber. Thus we multiply with adsorber's molar weight.
+
+                            If modGlodek.SC_Solcon(modGlodek.SC_AdsorptionFiniteNo(AdsorpNo)) < 10 ^ -16 Then modGlodek.SC_Solcon(modGlodek.SC_AdsorptionFiniteNo(AdsorpNo)) = 10 ^ -16
+                        End If
+                    Next
+
+                End If
+                For iph = 1 To 6
+                    If finfactor(iph, AdsorpNo) > 0 Then
+
+                        pexx2 = 1610 + iph + ((modGlodek.SC_AdsorptionFiniteNo(AdsorpNo) - 1) * 20)
+                        iadxx(pexx2)
+                        ' Site totals follow the new solid concentration through the fractions
+                        ' stored at the start.
+                        modGlodek.T(Iadx) = modGlodek.SC_Solcon(modGlodek.SC_AdsorptionFiniteNo(AdsorpNo)) * finfactor(iph, AdsorpNo)
+                    End If
+                Next
+                ' A surface at the 1e-16 floor gets no log K correction.
+                If modGlodek.SC_Solcon(modGlodek.SC_AdsorptionFiniteNo(AdsorpNo)) = 10 ^ -16 Then GoTo NextAdsorp
+
+                surfaddW = 1611 + (modGlodek.SC_AdsorptionFiniteNo(AdsorpNo) - 1) * 20
+                adsorbW = surfaddW * 10000
+                ' Species of surface n lie strictly between (1611 + (n - 1)*20)*10000 and that
+                ' value plus 50000.
+                noonanecomp = (surfaddW + 5) * 10000
+                For adsorbmatrix = 1 To scc1cond
+                    If modGlodek.Idy(adsorbmatrix) > adsorbW And modGlodek.Idy(adsorbmatrix) < noonanecomp Then
+                        adsorbdiff = modGlodek.Idy(adsorbmatrix) \ 10000
+                        iadxx(adsorbdiff)
+                        minsorberfin = Iadx
+                        If modGlodek.SC_Surf2 = 0 Then
+                            If modGlodek.B(adsorbmatrix, minsorberfin) > 1.5 Then
+                                modGlodek.Gk(adsorbmatrix) -= (modGlodek.B(adsorbmatrix, minsorberfin) - 1) * Log10(modGlodek.T(minsorberfin))
+                            End If
+
+                        ElseIf modGlodek.SC_Surf2 = 1 Then
+                            For bu = 1 To modGlodek.Nnn
+                                If bu <> minsorberfin Then
+                                    If modGlodek.B(adsorbmatrix, bu) > 0.5 Then
+                                        Innerbeta_stern = bu
+                                        Exit For
+                                    End If
+                                End If
+                            Next
+                            buih = Log10(modGlodek.T(minsorberfin))
+                            buini = Log10(modGlodek.T(Innerbeta_stern))
+                            BuajladdW = Log10(modGlodek.T(minsorberfin) + modGlodek.T(Innerbeta_stern))
+                            buadsite2 = (((modGlodek.B(adsorbmatrix, minsorberfin) * buih) + (modGlodek.B(adsorbmatrix, Innerbeta_stern) * buini)) - BuajladdW)
+                            modGlodek.Gk(adsorbmatrix) = modGlodek.Gk(adsorbmatrix) - buadsite2
+                        End If
+
+                    End If
+                Next adsorbmatrix
+            End If
+NextAdsorp:
+        Next AdsorpNo
+    End Sub
+
+    Sub SHM_wssr9(ByRef nc As Integer, ByRef sc6orig As Double, ByRef sc7orig As Double, ByRef torig() As Double)
+        Dim s, y, o As Double
+        Dim Sitconcatot As Double
+        Dim gsum As Double
+        Dim b1, fh, z1(10) As Double
+        Dim M, k, l As Integer
+        Dim Ne As Integer
+
+        ' Skipped above ionic strength 1. On the first call, zero originals capture the current
+        ' Solcon, and the ByRef arguments hold them.
+        If modGlodek.Xmu > 1 Then GoTo ret
+        If sc6orig = 0 Then sc6orig = modGlodek.SC_Solcon(6)
+        If sc7orig = 0 Then sc7orig = modGlodek.SC_Solcon(7)
+        Sitconcatot = modGlodek.SC_Solcon(6) + modGlodek.SC_Solcon(7)
+        s = modGlodek.SHM_Sitconca(6) / sc6orig * modGlodek.SC_Solcon(6) / Sitconcatot + (modGlodek.SHM_Sitconca(7) / sc7orig * modGlodek.SC_Solcon(7) / Sitconcatot)
+        y = (modGlodek.SC_Solcon(6) + modGlodek.SC_Solcon(7)) / modGlodek.SHM_Csolid
+        o = 0.001 * modGlodek.SHM_DHS0 / modGlodek.SHM_Csolid
+        gsum = 0
+        For M = 1 To 10
+            gsum += M ^ (modGlodek.SHM_GammaV)
+        Next
+        If gsum = 0 Then GoTo ret
+        Dim A, H As Double
+        Dim Nesum As Double
+        Nesum = 0.0#
+        For k = 6 To 7
+            If modGlodek.SC_Solcon(k) > 0 Then
+                Ne = (k + 11) * 1000000
+                l = (k + 11) * 100 + 1
+                For M = 1 To nc
+                    If (modGlodek.Idy(M) > Ne And modGlodek.Idy(M) < (Ne + 989999)) Or (modGlodek.Idy(M) >= l And modGlodek.Idy(M) < (l + 99)) Then
+                        Nesum = Nesum + modGlodek.Spcz(M) * modGlodek.C(M)
+                    End If
+                Next
+            End If
+        Next
+        Nesum = Nesum / Sitconcatot
+        ' z1(M) is the amount in class M of 10, weighted by M^GammaV/gsum and divided by 1 +
+        ' exp(Beta*1000*(0.1*s*M - |Nesum|))*Csolid.
+        For M = 1 To 10
+            b1 = 0.1 * s * M
+            b1 = modGlodek.SHM_Beta * 1000 * (b1 - Math.Abs(Nesum))
+            b1 = 1.0# + Math.Exp(b1) * modGlodek.SHM_Csolid
+            A = (M ^ (modGlodek.SHM_GammaV) * modGlodek.SHM_Csolid) * (y - o) / gsum
+            H = A / b1
+            z1(M) = H
+        Next
+        b1 = 0.0#
+        For M = 1 To 10
+            b1 += z1(M)
+        Next M
+        b1 += modGlodek.SHM_DHS0 * 0.001
+        ' Surface 7 never takes more than 99% of the combined amount.
+        If b1 >= Sitconcatot Then b1 = 0.99 * Sitconcatot
+        modGlodek.SC_Solcon(6) = Sitconcatot - b1
+        modGlodek.SC_Solcon(7) = b1
+        fh = modGlodek.SC_Solcon(6) / sc6orig
+        Dim fh2 As Double = modGlodek.SC_Solcon(7) / sc7orig
+
+        ' Totals of components 1710..1798 and 1810..1898 are rescaled from the originals by the
+        ' new share of each surface.
+        For M = 1 To modGlodek.Nnn
+            If modGlodek.Idx(M) >= 1710 And modGlodek.Idx(M) < 1799 Then
+                modGlodek.T(M) = torig(M) * fh
+            ElseIf modGlodek.Idx(M) >= 1810 And modGlodek.Idx(M) < 1899 Then
+                modGlodek.T(M) = torig(M) * fh2
+            End If
+        Next M
+        modGlodek.SHM_DOCcalc = (modGlodek.SC_Solcon(7) / (0.001 * modGlodek.SHM_HStoC))
+ret:
+
+    End Sub
+
+    Sub Iso_Total_Calcratio(ByRef id1 As Integer, ByRef korrkvot As Double)
+        Dim indx_ab As Integer
+        Dim id2 As Integer
+        Dim j As Integer
+        Dim totsumma As Double
+
+        'Calculates the sum of the total dissolved Cd or Zn bound diffuse or surface complexed.
+
+        iadxx(id1)
+        indx_ab = Iadx
+        iadyy(id1)
+        id2 = Iady
+        totsumma = 0.0#
+        For j = 1 To (modGlodek.Nn(1) + modGlodek.Nn(2))
+            If modGlodek.Aqflag2(j) = 0 Then totsumma += modGlodek.B(j, indx_ab) * modGlodek.C(j)
+        Next j
+        If modGlodek.C(indx_ab) = 0.0# Then
+            korrkvot = 1.0#
+        Else
+            ' Ratio of the dissolved total to the free activity. Example: total 2e-6, C 1e-6, log
+            ' gamma -0.1 gives 2e-6 / 7.94e-7 = 2.52. A zero C(indx_ab) gives 1.
+            korrkvot = totsumma / (modGlodek.C(id2) * (10 ^ modGlodek.Gamma(id2)))
+        End If
+
+    End Sub
+
+
+End Module
