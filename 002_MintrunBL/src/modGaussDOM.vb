@@ -702,7 +702,7 @@ L101:   FileClose(14)
             Next D1
         Next Jx
 
-        vlig = Log10(isum)
+        vlig = Math.Log10(isum)
 
     End Sub
 

@@ -3,7 +3,7 @@ using System.Data;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
-using TurfCalculator;
+using static Sylanix.Formulas.TurfCalculator;
 
 namespace Sylanix.Formulas
 {

@@ -54,7 +54,7 @@ namespace Sylanix.Spreadsheets {
 
         public ExcelWorksheet AddWorksheet(string title, int fontSize = 8, string fontName = "Trebuchet MS", Color? fontColor = null) {
             var worksheet = this.ExcelPackage.Workbook.Worksheets.Add(title);
-            ExcelController.Format(worksheet.Cells, ExcelController.Styles.Body, fontSize: fontSize, fontName: fontName, fontColor: fontColor);
+            ExcelController.Format(worksheet.Cells, ExcelController.Styles.Body, fontSize: fontSize, fontName: fontName, fontColour: fontColor);
             worksheet.Column(1).Width = 1.5;
             worksheet.Row(1).Height = 8;
             //Reset worksheet point of orgin and cursor
@@ -170,7 +170,7 @@ namespace Sylanix.Spreadsheets {
 
                 //Making sure header rows are formatted correctly.
                 for (int currHeaderLevel = 0; currHeaderLevel < colSpan; currHeaderLevel++) {
-                    ExcelController.Format(worksheet.Cells[WorksheetCursor.X + currHeaderLevel, rowCursorStartPoint, WorksheetCursor.X + currHeaderLevel, WorksheetCursor.Y - 1], ExcelController.Styles.ThHorizontal, "@", fontSize: colHeaderFontSize, fontColor: colHeaderFontColour, colorHexa: colHeaderBackgroundColour);
+                    ExcelController.Format(worksheet.Cells[WorksheetCursor.X + currHeaderLevel, rowCursorStartPoint, WorksheetCursor.X + currHeaderLevel, WorksheetCursor.Y - 1], ExcelController.Styles.ThHorizontal, "@", fontSize: colHeaderFontSize, fontColour: colHeaderFontColour, backgroundColour: colHeaderBackgroundColour);
                 }
 
                 WorksheetCursor = new Point(WorksheetCursor.X + (int)colSpan, WorksheetCursor.Y);
@@ -296,7 +296,7 @@ namespace Sylanix.Spreadsheets {
                                 }
 
                                 worksheet.Cells[WorksheetCursor.X, WorksheetCursor.Y].Value = doubleValue;
-                                ExcelController.Format(worksheet.Cells[WorksheetCursor.X, WorksheetCursor.Y], ExcelController.Styles.TdNumerical, bodyCellExcelFormat, fontSize: bodyFontSize, fontColor: bodyFontColour);
+                                ExcelController.Format(worksheet.Cells[WorksheetCursor.X, WorksheetCursor.Y], ExcelController.Styles.TdNumerical, bodyCellExcelFormat, fontSize: bodyFontSize, fontColour: bodyFontColour);
                             }
                             else {
                                 worksheet.Cells[WorksheetCursor.X, WorksheetCursor.Y].Value = theValue;
@@ -413,7 +413,7 @@ namespace Sylanix.Spreadsheets {
                     contextRightMarginPoint = WorksheetOrigin.Y + 5;
                 }
                 ExcelRange contextRange = worksheet.Cells[WorksheetOrigin.X, WorksheetOrigin.Y, row - 1, contextRightMarginPoint];
-                ExcelController.Format(contextRange, ExcelController.Styles.Context, "@", fontSize: fontSize, fontName: fontName, fontColor: fontColour, colorHexa: backgroundColour);
+                ExcelController.Format(contextRange, ExcelController.Styles.Context, "@", fontSize: fontSize, fontName: fontName, fontColour: fontColour, backgroundColour: backgroundColour);
                 // Highlighting Em minimum sample column label
                 if ((contextRange.End.Row - numOfSecondaryDetails + 1) <= contextRange.End.Row) {
                     ExcelRange emContextRange = worksheet.Cells[(contextRange.End.Row - numOfSecondaryDetails + 1), contextRange.Start.Column, contextRange.End.Row, contextRightMarginPoint];
