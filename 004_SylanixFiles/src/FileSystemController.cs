@@ -94,7 +94,7 @@ namespace Sylanix.Files
             string DotSplit = file;
             string[] SplitResult = DotSplit.Split('.');
 
-            string DownLoadFileName = Regex.Split(SplitResult[SplitResult.Length - 2], @"\\").Last().Replace(" ", "_").Replace(",", "_").Replace("'", "_").Replace("\"", "_");
+            string DownLoadFileName = Regex.Split(SplitResult[SplitResult.Length - 2], @"[\\/]").Last().Replace(" ", "_").Replace(",", "_").Replace("'", "_").Replace("\"", "_");
             string FileExtension = SplitResult.Last();
 
 
@@ -121,7 +121,7 @@ namespace Sylanix.Files
             string DotSplit = file;
             string[] SplitResult = DotSplit.Split('.');
 
-            string DownLoadFileName = Regex.Split(SplitResult[SplitResult.Length - 2], @"\\").Last().Replace(" ", "_");
+            string DownLoadFileName = Regex.Split(SplitResult[SplitResult.Length - 2], @"[\\/]").Last().Replace(" ", "_");
             string FileExtension = SplitResult.Last();
 
 
