@@ -189,8 +189,8 @@ namespace Sylanix.Formulas
             double.TryParse(Convert.ToString(n), out n2);
 
             // on calcule les écart-types en raison de binaire 0/1
-            double s1 = Math.Sqrt(p1 * (1 - p1) / n1);
-            double s2 = Math.Sqrt(p2 * (1 - p2) / n2);
+            double s1 = Math.Sqrt(p1 * (1 - p1));
+            double s2 = Math.Sqrt(p2 * (1 - p2));
 
             if (n1 < minN || n2 < minN)
                 return 0;

@@ -50,7 +50,7 @@ namespace Sylanix.Formulas
 
         static public void PopulateSurfCombinationsList(long startCombination, int numberOfProducts, List<TurfResult> finalResults)
         {
-            for (int i = 0; i <= numberOfProducts; i++)
+            for (int i = 0; i < numberOfProducts; i++)
             {
                 if ((startCombination & ((long)1 << i)) == 0)
                     finalResults.Add(new TurfResult(startCombination | ((long)1 << i), 0)); // SURF
