@@ -119,7 +119,7 @@ namespace Sylanix.Base
                 outputTable.Columns.Add(new DataColumn(c, pivotColumnValueType));
             });
 
-            DataView sortedView = inputTable.AsDataView();
+            DataView sortedView = new DataView(inputTable);
             sortedView.Sort = keyColumnName + " ASC";
             inputTable = sortedView.ToTable();
 
