@@ -32,6 +32,11 @@ public class FileSystemControllerTests
         Assert.False(File.Exists(v[2]));
     }
 
+    private static string TempFolder()
+    {
+        return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName;
+    }
+
     private static string Stamp(DateTime t)
     {
         return t.ToLongDateString() + "_" + t.ToLongTimeString().Replace(":", "_");
@@ -47,7 +52,7 @@ public class FileSystemControllerTests
     [InlineData("csv", "text/plain", false)]
     public void DownloadSendsTheFileAsAttachmentAndDeletesItWhenAsked(string extension, string contentType, bool delete)
     {
-        string file = Path.Combine(Path.GetTempPath(), "Sales, 'Q1' 2026." + extension);
+        string file = Path.Combine(TempFolder(), "Sales, 'Q1' 2026." + extension);
         File.WriteAllBytes(file, new byte[] { 0x50, 0x4B, 0x03, 0x04, 0x00, 0xFF });
         AspNetResponse response = delete
             ? AspNetRequest.Run(path => { FileSystemController.Download(path, true); return null; }, file)
@@ -58,13 +63,13 @@ public class FileSystemControllerTests
         Assert.StartsWith(contentType, response.Header("Content-Type"));
         Assert.Equal(new byte[] { 0x50, 0x4B, 0x03, 0x04, 0x00, 0xFF }, response.Body);
         Assert.Equal(!delete, File.Exists(file));
-        File.Delete(file);
+        Directory.Delete(Path.GetDirectoryName(file), true);
     }
 
     [Fact]
     public void FileAsOutputStreamGivesTheResponseStreamWithAttachmentHeadersAndDeleteRemovesTheFile()
     {
-        string file = Path.Combine(Path.GetTempPath(), "Monthly sales.xls");
+        string file = Path.Combine(TempFolder(), "Monthly sales.xls");
         File.WriteAllText(file, "kept until deleted");
         var response = AspNetRequest.Run(path =>
         {
@@ -79,5 +84,6 @@ public class FileSystemControllerTests
         Assert.StartsWith("application/vnd.ms-excel", response.Header("Content-Type"));
         Assert.Equal("kept until deleted", Encoding.ASCII.GetString(response.Body));
         Assert.False(File.Exists(file));
+        Directory.Delete(Path.GetDirectoryName(file));
     }
 }
