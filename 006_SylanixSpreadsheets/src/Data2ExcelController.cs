@@ -23,6 +23,10 @@ namespace Sylanix.Spreadsheets {
         /// </summary>
         protected ExcelPackage ExcelPackage { get; set; }
         /// <summary>
+        /// The workbook's file (the package forgets it when disposed).
+        /// </summary>
+        protected FileInfo ExcelFile { get; set; }
+        /// <summary>
         /// The point on the current worksheet from which data should originate from.  
         /// The X value relates to the column (1-indexed) and the Y value relates to the row (1-indexed).
         /// </summary>
@@ -41,6 +45,7 @@ namespace Sylanix.Spreadsheets {
 
         public Data2ExcelController(string title, FileInfo newFile, FileInfo templateFile = null) {
             this.ExcelPackage = ExcelController.Create(title, newFile, templateFile);
+            this.ExcelFile = newFile;
             if (this.Worksheets().Count > 0) {
                 this.WorksheetOrigin = new Point(2, 2);
                 this.WorksheetCursor = new Point(this.WorksheetOrigin.X, this.WorksheetOrigin.Y);
@@ -944,7 +949,7 @@ namespace Sylanix.Spreadsheets {
             if (this.ExcelPackage.Workbook.Worksheets.Count > 0) {
                 this.ExcelPackage.Save();
                 this.ExcelPackage.Dispose();
-                FileSystemController.Download(this.ExcelPackage.File.FullName, deleteFile);
+                FileSystemController.Download(this.ExcelFile.FullName, deleteFile);
             }
             else {
                 this.ExcelPackage.Dispose();
@@ -1072,11 +1077,11 @@ namespace Sylanix.Spreadsheets {
                 this.ExcelPackage.Save();
             }
             this.ExcelPackage.Dispose();
-            return this.ExcelPackage.File;
+            return this.ExcelFile;
         }
 
         public void DeleteFile() {
-            this.ExcelPackage.File.Delete();
+            this.ExcelFile.Delete();
         }
         public class ExcelDataTable {
 

@@ -1,0 +1,146 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Drawing;
+using System.IO;
+using System.Linq;
+using OfficeOpenXml;
+using OfficeOpenXml.ConditionalFormatting.Contracts;
+using OfficeOpenXml.Drawing.Chart;
+using OfficeOpenXml.Style;
+using Sylanix.Spreadsheets;
+using Xunit;
+using Detail = Sylanix.Spreadsheets.Data2ExcelController.DataContextDetail;
+using Ref = Sylanix.Spreadsheets.Data2ExcelController.FormatReference;
+
+// Each test builds a workbook with the controller, saves it and reads it back with EPPlus.
+// Columns of the tables: B label, C Total, D/E/F the sub-groups A/B/C.
+public class Data2ExcelControllerTests
+{
+    const string Grey = "FFEBEEEF", Higher = "FFC8F9CE", Lower = "FFF9CEC8", Blue = "FF0089C4";
+
+    static FileInfo Temp(string name)
+    {
+        return new FileInfo(Path.Combine(Path.GetTempPath(), "ss-" + name + "-" + Guid.NewGuid().ToString("N") + ".xlsx"));
+    }
+
+    static DataTable Table(string name, string[] columns, params string[][] rows)
+    {
+        var table = new DataTable(name);
+        foreach (string column in columns) table.Columns.Add(column);
+        foreach (string[] row in rows) table.Rows.Add(row);
+        return table;
+    }
+
+    static int RowOf(ExcelWorksheet ws, string label, int from = 1)
+    {
+        for (int row = from; row <= ws.Dimension.End.Row; row++)
+            if (ws.Cells[row, 2].Text == label) return row;
+        throw new Exception(label + " not found");
+    }
+
+    static string Bg(ExcelRange cell)
+    {
+        return cell.Style.Fill.BackgroundColor.Rgb;
+    }
+
+    [Fact]
+    public void WorkbookFromTemplateWithStylesIsNormalisedSavedAndDeleted()
+    {
+        FileInfo template = Temp("template"), file = Temp("book");
+        using (var package = new ExcelPackage(template))
+        {
+            package.Workbook.Worksheets.Add("Cover").Cells["A1"].Value = "cover";
+            package.Save();
+        }
+        var controller = new Data2ExcelController("Sales report", file, template);
+        ExcelWorksheet ws = controller.AddWorksheet("Data");
+        var styles = (ExcelController.Styles[])Enum.GetValues(typeof(ExcelController.Styles));
+        for (int i = 0; i < styles.Length; i++)
+        {
+            ws.Cells[i + 2, 3].Value = 0.25;
+            ExcelController.Format(ws.Cells[i + 2, 3], styles[i], "0.0%", i == 6 ? 9 : 0, null, i == 0 ? Color.Green : (Color?)null, i == 6 ? Color.Yellow : (Color?)null);
+        }
+        ws.Column(2).Width = 20;
+        ExcelController.Normalise(ws, 12, 20);
+        Assert.Equal(file.FullName, controller.SaveToFile().FullName);
+
+        using (var package = new ExcelPackage(file))
+        {
+            Assert.Equal("Sales report", package.Workbook.Properties.Title);
+            Assert.Equal("northwind-reports", package.Workbook.Properties.Author);
+            Assert.Equal(new[] { "Cover", "Data" }, package.Workbook.Worksheets.Select(w => w.Name));
+            Assert.Equal("cover", package.Workbook.Worksheets["Cover"].Cells["A1"].Text);
+            ws = package.Workbook.Worksheets["Data"];
+            ExcelStyle body = ws.Cells[2, 3].Style, context = ws.Cells[3, 3].Style, warning = ws.Cells[5, 3].Style, th = ws.Cells[8, 3].Style;
+            Assert.Equal("Trebuchet MS", ws.Cells[20, 9].Style.Font.Name);
+            Assert.Equal(8, ws.Cells[20, 9].Style.Font.Size);
+            Assert.Equal(new object[] { ExcelHorizontalAlignment.Right, ExcelVerticalAlignment.Top, "FF008000" }, new object[] { body.HorizontalAlignment, body.VerticalAlignment, body.Font.Color.Rgb });
+            Assert.Equal(new object[] { ExcelHorizontalAlignment.Left, "@", ExcelFillStyle.Solid, Blue, "FFFFFFFF" }, new object[] { context.HorizontalAlignment, context.Numberformat.Format, context.Fill.PatternType, context.Fill.BackgroundColor.Rgb, context.Font.Color.Rgb });
+            Assert.True(ws.Cells[4, 3].Style.Font.Italic);
+            Assert.True(warning.Font.Bold);
+            Assert.Equal("FFF70404", warning.Font.Color.Rgb);
+            Assert.Equal("25.0%", ws.Cells[6, 3].Text);
+            Assert.Equal(new object[] { ExcelHorizontalAlignment.Left, "@" }, new object[] { ws.Cells[7, 3].Style.HorizontalAlignment, ws.Cells[7, 3].Style.Numberformat.Format });
+            Assert.Equal(new object[] { true, "@", true, 9f, Blue, "FFFFFF00" }, new object[] { th.Font.Bold, th.Numberformat.Format, th.WrapText, th.Font.Size, th.Font.Color.Rgb, th.Fill.BackgroundColor.Rgb });
+            // Normalise: default widths and heights only; column A, row 1 (AddWorksheet), column B and the header row (custom height) keep theirs
+            Assert.Equal(new[] { 1.5, 20, 12 }, Enumerable.Range(1, 3).Select(c => ws.Column(c).Width));
+            Assert.Equal(new[] { 8d, 20, 20 }, new[] { 1, 2, 7 }.Select(r => ws.Row(r).Height));
+            Assert.NotEqual(20, ws.Row(8).Height);
+        }
+        controller.DeleteFile();
+        Assert.False(File.Exists(file.FullName));
+        template.Delete();
+    }
+
+    [Fact]
+    public void DataTablesWithMultiLevelHeadersSpecialRowsPatternsSpansCursorAndContext()
+    {
+        FileInfo file = Temp("tables");
+        var controller = new Data2ExcelController("Tables", file);
+        ExcelWorksheet ws = controller.AddWorksheet("Tables");
+        controller.AddDataContextInfo(ws, new List<Detail> { new Detail("Base", "all", true), new Detail("Survey", "S1") });
+        string[] levels = { "label", "Total", "G1__A", "G1__B", "G2__C" };
+        controller.AddDataTable(ws, Table("t1", levels, new[] { "{{UWN}}", "500", "250", "200", "50" },
+            new[] { "{{UWQN}}", "400", "200", "160", "40" }, new[] { "{{WQN}}", "410.4", "205.2", "164.8", "40.4" },
+            new[] { "Brand X", "0.25", "-", "0.2", "0.3" }, new[] { "Brand X", "0.125", "0.1", "0.15", "n/a" }, new[] { "Brand Y", "0.3", "0.4", "0.2", "0.1" },
+            new[] { "{{BB}}", "0.2", "0.1", "0.3", "0.4" }, new[] { "{{TB}}", "0.5", "0.6", "0.4", "0.2" },
+            new[] { "{{M}}", "3.214", "3.456", "3", "2" }, new[] { "{{SD}}", "1.1", "1.2", "1", "0.9" }), true);
+        Assert.Equal(new Point(21, 2), controller.RefreshWorksheetCursor());
+        var patterns = new Data2ExcelController.DataTableFormatPatterns();
+        patterns.ColsFormatPattern.AddRange(new[] { "0%", "0.0%" });
+        patterns.HeadRowsFormatPattern.Add("#,##0");
+        patterns.BodyRowsFormatPattern.AddRange(new[] { "", "0.000" });
+        patterns.FootRowsFormatPattern.Add("0.00%");
+        patterns.ColSpanPattern.AddRange(new uint[] { 1, 1, 1, 2 });
+        controller.AddDataTable(ws, Table("t2", new[] { "label", "Total", "A", "B" }, new[] { "{{UWQN}}", "1200", "700", "500" },
+            new[] { "r1", "0.25", "0.5", "0.75" }, new[] { "r2", "0.25", "0.5", "0.75" }, new[] { "{{TB}}", "0.25", "0.5", "0.75" },
+            new[] { "r3", "0.25", "0.5", "0.75" }), true, patterns);
+        Assert.Equal(new Point(21, 8), controller.RefreshWorksheetCursor(1, true, true));
+        controller.AddDataTable(ws, Table("t3", new[] { "k", "v" }, new[] { "z", "5" }), false);
+        Assert.Equal(new[] { "t1 B7:F11 B12:F18", "t2 B21:F22 B23:F26", "t3 H21:I21 H22:I22" },
+            controller.ExcelDataTables.Select(t => t.Key + " " + t.Value.HeadRange.Address + " " + t.Value.BodyRange.Address));
+        controller.SaveToFile();
+
+        using (var package = new ExcelPackage(file))
+        {
+            ws = package.Workbook.Worksheets["Tables"];
+            Func<int, string> row = r => string.Join("|", Enumerable.Range(2, 8).Select(c => ws.Cells[r, c].Text));
+            // context: primary details first, the secondary one in italics, two blank rows after
+            Assert.Equal(new[] { "Survey|S1||||||", "Base|all||||||", "|||||||" }, new[] { 2, 3, 4 }.Select(row));
+            Assert.Equal(new object[] { Blue, 10f, false, true, true }, new object[] { Bg(ws.Cells["G2"]), ws.Cells["B2"].Style.Font.Size, ws.Cells["B2"].Style.Font.Italic, ws.Cells["B3"].Style.Font.Italic, ws.Cells["G3"].Style.Font.Italic });
+            Assert.Equal(new[] {
+                "label|Total|G1||G2|||", "||A|B|C|||", "N (total, unweighted)|500|250|200|50|||", "N (question, unweighted)|400|200|160|40|||",
+                "N (question, weighted)|410|205|165|40|||", "Brand X|0|0|0|0|||", "Brand X|0|0|0|n/a|||", "Brand Y|0|0|0|0|||",
+                "bottom box|20%|10%|30%|40%|||", "top box|50%|60%|40%|20%|||", "mean|3.21|3.46|3.00|2.00|||", "standard deviation|1.10|1.20|1.00|0.90|||", "|||||||",
+                "|||||||", "label|Total|A|B|||k|v", "N (question, unweighted)|1,200|700|500|||z|5",
+                "r1|25%|50.0%|75%||||", "r2|0.250|0.500|0.750||||", "top box|25%|50%|75%||||", "r3|25.00%|50.00%|75.00%||||" },
+                Enumerable.Range(7, 20).Select(row));
+            Assert.Equal(0d, ws.Cells["D12"].Value);
+            Assert.Equal(new[] { "B12:B13", "D7:E7" }.Concat(Enumerable.Range(21, 6).Select(r => "E" + r + ":F" + r)), ws.MergedCells.OrderBy(a => a, StringComparer.Ordinal));
+            Assert.True(ws.Cells["F8"].Style.Font.Bold);
+            Assert.Equal(30, ws.Column(2).Width);
+        }
+        file.Delete();
+    }
+}
