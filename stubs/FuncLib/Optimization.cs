@@ -1,6 +1,7 @@
 // Stand-in for FuncLib's BFGS optimizer (FuncLib.Optimization), which NuGet does not serve: minimises a
 // Function over its Variables with MathNet.Numerics' BfgsMinimizer, fed the function's exact gradient.
-// Only the members the callers use.
+// Points where the function is undefined (non-finite value or gradient) count as worse than any other, so that
+// the line search steps back from them. Only the members the callers use.
 using System.Collections.Generic;
 using System.Linq;
 using FuncLib.Functions;
@@ -33,6 +34,7 @@ namespace FuncLib.Optimization
 
     public class BfgsOptimizer
     {
+        private const double OutsideDomain = 1e300;
         private List<Variable> _variables;
 
         public VariableCollection Variables { get; private set; }
@@ -58,12 +60,19 @@ namespace FuncLib.Optimization
             {
                 var gradient = new double[_variables.Count];
                 double value = ObjectiveFunction.Evaluate(ToPoint(x), _variables, gradient);
+                if (double.IsNaN(value) || double.IsInfinity(value) || gradient.Any(g => double.IsNaN(g) || double.IsInfinity(g)))
+                {
+                    value = OutsideDomain;
+                    gradient = new double[_variables.Count];
+                }
                 return (value, Vector<double>.Build.Dense(gradient));
             });
             try
             {
                 var result = new BfgsMinimizer(1e-8, 1e-10, 1e-10, MaxIterations).FindMinimum(objective, start);
-                return new OptimizerResult(ToPoint(result.MinimizingPoint), result.FunctionInfoAtMinimum.Value, true);
+                double optimalValue = result.FunctionInfoAtMinimum.Value;
+                bool defined = optimalValue < OutsideDomain;
+                return new OptimizerResult(ToPoint(result.MinimizingPoint), defined ? optimalValue : double.NaN, defined);
             }
             catch (OptimizationException)
             {

@@ -47,6 +47,9 @@ namespace Ecotoxicity.Business.Distributions
 
             this.Mean = logNormal.Mean;
             this.StdDev = Math.Sqrt(logNormal.Variance);
+            this.Parameters.Clear();
+            this.Parameters.Add("mean", this.Mean);
+            this.Parameters.Add("stddev", this.StdDev);
 
             this.Success = true;
         }
@@ -69,7 +72,7 @@ namespace Ecotoxicity.Business.Distributions
 
         public override double InverseCumulativeDistribution(double p)
         {
-            return MathNet.Numerics.Distributions.LogNormal.InvCDF(this.Mean, this.StdDev, p);
+            return Normal.InvCDF(this.Mean, this.StdDev, p);
         }
     }
 }
