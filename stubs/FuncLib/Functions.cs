@@ -78,11 +78,6 @@ namespace FuncLib.Functions
         {
             return new VariableAssignment(variable, value);
         }
-
-        public override string ToString()
-        {
-            return Name;
-        }
     }
 
     public class VariableAssignment
