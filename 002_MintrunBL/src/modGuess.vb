@@ -2333,7 +2333,7 @@ rehs2:
                     GoTo NextOneK
                 End If
                 'default coefficient from the charges of both species
-                If (((spcz(nni) > 0 And spcz(nnk) > 0) Or (spcz(nni) < 0 And spcz(nnk) < 0) Or spcz(nni) = 0) = 0 And spcz(nnk) <> 0) Then
+                If (spcz(nni) * spcz(nnk) >= 0) Then
                     sitparam(nni, nnk) = 0
                 Else
                     ' Example: a charge sum of -2 gives -0.15, 0 gives 0, 1 gives 0.2 and 2

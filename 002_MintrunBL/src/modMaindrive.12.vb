@@ -598,6 +598,7 @@ Partial Module modMaindrive
         modGlodek.Countess = 0
         modGlodek.Icoralk = 0
         modGlodek.Idom = 0
+        modGlodek.Kkdav = 0
         ' Erase sets an array to Nothing, so B, Gk_Orig2 and the DL_ maps must be ReDim'd
         ' before reuse. DL_diffuseplaces does this for DL_Diffuseplace and DL_Diffuseplace2.
         Erase modGlodek.B

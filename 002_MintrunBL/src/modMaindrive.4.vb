@@ -362,7 +362,7 @@ Counted:
 		nRows = Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5) + Nn(6)
 		' ReDim Preserve can change only the last bound, so the row bound of a must already be
 		' 4000. The row limit at the append step matches it.
-		ReDim Preserve a(4000, Nnn + 2)
+		ReDim Preserve a(4000, Math.Max(UBound(a, 2), Nnn + 2))
 		For row = 1 To nRows
 			For k = 1 To Nnn
 				If Idy(row) >= id1 And Idy(row) <= id2 Then

@@ -91,7 +91,7 @@ l30:
 				' sum must be positive here, because mstr sits in this denominator.
 				Osmcoeff = Math.Log(10) * (Aa) / (mstr * 3.375)
 				' Example: str = 1 gives 1 + 1.5 - 0.4 - 2 * 0.398 ≈ 1.304.
-				Phi = 1 + 1.5 * str - 1 / (1 + 1.5 * str) - 2 * System.Math.Log10(1 + 1.5 * str)
+				Phi = 1 + 1.5 * str - 1 / (1 + 1.5 * str) - 2 * System.Math.Log(1 + 1.5 * str)
 				Term = (1 / Math.Log(10)) * zz * mstr
 				Osmcoeff = 1 - Osmcoeff * Phi + Term
 				For s2 = 1 To Nnn
