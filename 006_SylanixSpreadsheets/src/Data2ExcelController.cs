@@ -821,14 +821,15 @@ namespace Sylanix.Spreadsheets {
                             sigDiffIndicatorNotesCell.Style.Fill.PatternType = ExcelFillStyle.Solid;
                             sigDiffIndicatorNotesCell.Style.Fill.BackgroundColor.SetColor(System.Drawing.Color.FromArgb(235, 238, 239));
                             string col2IndexAlphabetic = null;
+                            string col2SigDiffTestStr = null;
                             foreach (var col2Cell in sigDiffIndicatorCell) {
                                 if (col2Cell.Start.Column != rowDataRange.Start.Column && col2Cell.Start.Column != totalColOrdinal) {
                                     var col2Start = excelDataTable.HeadRange.Start.Column + 2;
                                     var col2End = excelDataTable.HeadRange.Start.Column + 2;
                                     if (siglevelrow >= excelDataTable.HeadRange.Start.Row) {
-                                        if (!string.IsNullOrWhiteSpace(rowDataRange.Worksheet.Cells[siglevelrow, col2Cell.Start.Column].Text)) { sigDiffTestStr = rowDataRange.Worksheet.Cells[siglevelrow, col2Cell.Start.Column].Text; }
+                                        if (!string.IsNullOrWhiteSpace(rowDataRange.Worksheet.Cells[siglevelrow, col2Cell.Start.Column].Text)) { col2SigDiffTestStr = rowDataRange.Worksheet.Cells[siglevelrow, col2Cell.Start.Column].Text; }
                                         foreach (var headerSelection in rowDataRange.Worksheet.Cells[siglevelrow, excelDataTable.HeadRange.Start.Column + 2, siglevelrow, excelDataTable.HeadRange.End.Column]) {
-                                            if (headerSelection.Text == sigDiffTestStr) {
+                                            if (headerSelection.Text == col2SigDiffTestStr) {
                                                 if (col2Start == excelDataTable.HeadRange.Start.Column + 2) {
                                                     col2Start = headerSelection.Start.Column;
                                                 }

@@ -143,4 +143,67 @@ public class Data2ExcelControllerTests
         }
         file.Delete();
     }
+
+    static readonly string[] Columns = { "label", "Total", "G1__A", "G1__B", "G2__C" };
+
+    static DataTable Survey()
+    {
+        return Table("survey", Columns, new[] { "{{UWN}}", "700", "350", "300", "50" }, new[] { "{{UWQN}}", "600", "300", "250", "50" },
+            new[] { "yes", "0.5", "0.56", "0.40", "0.70" }, new[] { "no", "0.5", "0.58", "0.50", "0.30" }, new[] { "rare", "0.04", "0.02", "0.06", "0.04" },
+            new[] { "{{M}}", "4", "3.7", "3.2", "3.6" }, new[] { "{{SD}}", "1", "0.9", "1.1", "1.2" });
+    }
+
+    // Expected highlights worked out by hand from the tests' definitions (z against 1.96, n >= 30):
+    // pooled two-proportion z for sub-group against total (TotalSigDiff) and within a header group (SubGroups),
+    // pooled-SD z for means (SubGroups), unpooled z against the reference data (ReferenceData).
+    [Fact]
+    public void DataWorksheetsHighlightAgainstTotalSubGroupsAndReferenceData()
+    {
+        FileInfo file = Temp("stats");
+        var controller = new Data2ExcelController("Stats", file);
+        var patterns = new Data2ExcelController.DataTableFormatPatterns();
+        patterns.ColsFormatPattern.Add("0%");
+        patterns.HeadRowsFormatPattern.Add("0");
+        controller.AddDataWorksheet("Total", Survey(), true, patterns, null, Ref.Total);
+        controller.AddDataWorksheet("TotalSigDiff", Survey(), true, patterns, null, Ref.TotalSigDiff, 100);
+        DataTable std = Table("std", Columns, new[] { "mean", "1", "0.9", "1.1", "1.2" });
+        std.PrimaryKey = new[] { std.Columns[0] };
+        controller.AddDataWorksheet("SubGroups", new Dictionary<string, DataTable> { { "main", Survey() }, { "std", std } }, true, patterns, null, Ref.SubGroups);
+        string[] n400 = { "n", "400", "400", "400", "400" }, n = { "n", "600", "300", "250", "50" }, rare = { "rare", "0.04", "0.04", "0.04", "0.04" };
+        DataTable reference = Table("ref", Columns, new[] { "yes", "0.45", "0.45", "0.5", "0.5" }, n400, new[] { "no", "0.5", "0.58", "0.5", "0.3" }, n400, rare, n400, rare, n400, rare, n400);
+        DataTable uwn = Table("uwn", Columns, n, n, n, n, n, n, n, n, n, n);
+        controller.AddDataWorksheet("ReferenceData", new Dictionary<string, DataTable> { { "main", Survey() }, { "ref", reference }, { "uwn", uwn } }, true, patterns, null, Ref.ReferenceData);
+        controller.SaveToFile();
+
+        using (var package = new ExcelPackage(file))
+        {
+            Func<ExcelWorksheet, string, string> fills = (ws, label) => string.Join("|", Enumerable.Range(3, 4).Select(c => Bg(ws.Cells[RowOf(ws, label), c])));
+            // Total: five rules on each sub-group cell of rows whose total is above 5%, on the ratio to the total; none on the SD row
+            ExcelWorksheet total = package.Workbook.Worksheets["Total"];
+            string[] tests = { " >= 1.3", " >= 1.1", " >= .9", " >= .7", " < .7" }, colours = { Blue, "FF43C6FF", "FFF4F9FB", "FFF9CEC8", "FFF08A7D" };
+            var ratios = new[] { "D6 1.12", "E6 0.8", "F6 1.4", "D7 1.16", "E7 1", "F7 0.6", "D9 0.925", "E9 0.8", "F9 0.9" };
+            Assert.Equal(ratios.SelectMany(r => tests.Select((t, i) => r + t + " " + colours[i])),
+                total.ConditionalFormatting.Select(r => r.Address + " " + ((IExcelConditionalFormattingExpression)r).Formula + " " + r.Style.Fill.BackgroundColor.Color.Value.ToArgb().ToString("X8")));
+            Assert.Equal("|" + Grey + "|" + Grey + "|" + Grey, fills(total, "rare"));
+            Assert.Equal("|||", fills(total, "standard deviation"));
+            // TotalSigDiff: yes B (z=-2.66) lower, no A (z=2.27) higher; C (n=50) is under the limit of 100, its N in warning
+            ExcelWorksheet sigDiff = package.Workbook.Worksheets["TotalSigDiff"];
+            Assert.Equal(new[] { "|" + Grey + "|" + Lower + "|" + Grey, "|" + Higher + "|" + Grey + "|" + Grey, "|" + Grey + "|" + Grey + "|" + Grey, "|||" },
+                new[] { "yes", "no", "rare", "mean" }.Select(l => fills(sigDiff, l)));
+            ExcelRange nC = sigDiff.Cells[RowOf(sigDiff, "N (question, unweighted)"), 6];
+            Assert.Equal(new object[] { true, "FFF70404", false }, new object[] { nC.Style.Font.Bold, nC.Style.Font.Color.Rgb, nC.Offset(0, -1).Style.Font.Bold });
+            // SubGroups: a row of letters under the head, under each row the letters of the columns that differ;
+            // percentages within the group G1 only (A-B: yes z=3.74, no 1.88, rare 2.44), means across all (A-B 5.86, A-C 0.69, B-C 2.31)
+            ExcelWorksheet subGroups = package.Workbook.Worksheets["SubGroups"];
+            Func<int, string> letters = r => string.Join("|", Enumerable.Range(4, 3).Select(c => subGroups.Cells[r, c].Text));
+            int head = RowOf(subGroups, "N (question, unweighted)") + 1;
+            Assert.Equal(new[] { "A|B|C", "B|A|", "||", "B|A|", "B|A,C|B" }, new[] { head }.Concat(new[] { "yes", "no", "rare", "mean" }.Select(l => RowOf(subGroups, l) + 1)).Select(letters));
+            Assert.Equal(new object[] { "FFFFFFFF", Blue, Blue, Grey }, new object[] { subGroups.Cells[head, 4].Style.Font.Color.Rgb, Bg(subGroups.Cells[head, 4]), subGroups.Cells[head + 2, 5].Style.Font.Color.Rgb, Bg(subGroups.Cells[head + 2, 5]) });
+            // ReferenceData: yes Total z=1.57, A 2.82 higher, B -2.54 lower, C 2.33 higher; no equals its reference; rare within 1.96
+            ExcelWorksheet referenceData = package.Workbook.Worksheets["ReferenceData"];
+            Assert.Equal(new[] { Grey + "|" + Higher + "|" + Lower + "|" + Higher, Grey + "|" + Grey + "|" + Grey + "|" + Grey, Grey + "|" + Grey + "|" + Grey + "|" + Grey, "|||" },
+                new[] { "yes", "no", "rare", "mean" }.Select(l => fills(referenceData, l)));
+        }
+        file.Delete();
+    }
 }
