@@ -259,13 +259,11 @@ l30:
 		ElseIf (mMulgen = "Titration/mixing") Then
 			mUvalue(1) = mStartval
 		ElseIf (mMulgen = "Sweep - no increment") Or (mMulgen = "Evaporation") Then
-			' The file must hold at least mNprob values, or Input fails at end of file. The
-			' mMulgen strings must match these labels exactly.
-			FileOpen(24, "sweepvalues.txt", OpenMode.Input)
+			' The values read from minin.vda into mSweepva. The mMulgen strings must match these
+			' labels exactly.
 			For s7 = 1 To mNprob
-				Input(24, mUvalue(s7))
+				mUvalue(s7) = mSweepva(s7)
 			Next s7
-			FileClose(24)
 		End If
 		
 		Titrate(s7, s10, 0) ' append Titrate values to *.tit file

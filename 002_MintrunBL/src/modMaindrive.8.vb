@@ -183,17 +183,8 @@ Partial Module modMaindrive
                 Gx(j) = -1.0# * mUvalue(Iprob)
                 X(j) = 10 ^ Gx(j)
             End If
-            If (mMulgen = "Sweep - increment") Then
-                Gk(i) = mUvalue(Iprob)
-            Else
-                ' mGkdiff holds the offset between the starting log K and the first value. For
-                ' example, Gk = 2 and mUvalue(1) = 3 give mGkdiff = 5; mUvalue(2) = 4 then gives
-                ' Gk = 1.
-                If (Iprob = 1) Then
-                    mGkdiff = Gk(i) + mUvalue(1)
-                End If
-                Gk(i) = -mUvalue(Iprob) + mGkdiff
-            End If
+            ' Both sweeps apply the value itself (for pH, 9 gives pH 9).
+            Gk(i) = mUvalue(Iprob)
             If (Aqflag(i) > 0.0 And Iprob > 1) Then Aqflag(i) = Aqflag(i) + mValinc
             If (DI_Diagram = True And pdinitial = 1) Then
                 Call iadxx(mDI_Compid)
