@@ -525,11 +525,11 @@ namespace Sylanix.Spreadsheets {
             ExcelWorksheet worksheet = this.AddWorksheet(title, 8);
             this.WorksheetOrigin = new Point(this.WorksheetOrigin.X, this.WorksheetOrigin.Y + 10);
             this.WorksheetCursor = new Point(this.WorksheetCursor.X, this.WorksheetCursor.Y + 10);
-            this.AddChart(worksheet, dataTable, chartType);
-
             if (dataContextInfo != null && dataContextInfo.Count > 0) {
                 worksheet = this.AddDataContextInfo(worksheet, dataContextInfo);
             }
+            this.AddChart(worksheet, dataTable, chartType);
+
             return ExcelController.Normalise(worksheet, 9, 15.5);
 
         }

@@ -206,4 +206,70 @@ public class Data2ExcelControllerTests
         }
         file.Delete();
     }
+
+    [Fact]
+    public void ChartWorksheetPlotsItsTableBelowTheContext()
+    {
+        FileInfo file = Temp("chart");
+        var controller = new Data2ExcelController("Charts", file);
+        controller.AddChartWorksheet("Fruit", Table("Fruit sold", new[] { "fruit", "count" }, new[] { "apple", "3" }, new[] { "pear", "5" }, new[] { "plum", "2" }),
+            eChartType.ColumnClustered, null, new List<Detail> { new Detail("Survey", "S1") });
+        controller.SaveToFile();
+
+        using (var package = new ExcelPackage(file))
+        {
+            ExcelWorksheet ws = package.Workbook.Worksheets["Fruit"];
+            var chart = (ExcelChart)ws.Drawings.Single();
+            Func<string, string> cells = address =>
+            {
+                var range = new ExcelAddress(address);
+                return string.Join("|", Enumerable.Range(range.Start.Row, range.Rows).Select(r => ws.Cells[r, range.Start.Column].Text));
+            };
+            Assert.Equal(new[] { "ColumnClustered", "Fruit sold", "3|5|2", "apple|pear|plum" },
+                new[] { chart.ChartType.ToString(), chart.Title.Text, cells(chart.Series[0].Series), cells(chart.Series[0].XSeries) });
+            Assert.Equal("Survey|S1", ws.Cells["L2"].Text + "|" + ws.Cells["M2"].Text);
+        }
+        file.Delete();
+    }
+
+    [Fact]
+    public void TablesAreReadBackByNameAndByIndex()
+    {
+        FileInfo file = Temp("read");
+        var writer = new Data2ExcelController("Read", file);
+        ExcelWorksheet ws = writer.AddWorksheet("Data");
+        writer.AddDataTable(ws, Table("first", new[] { "name", "score" }, new[] { "ann", "1" }, new[] { "bob", "2" }), false);
+        writer.RefreshWorksheetCursor();
+        writer.AddDataTable(ws, Table("second", new[] { "name", "score" }, new[] { "cat", "3" }), false);
+        writer.SaveToFile();
+
+        var reader = new Data2ExcelController("Read", file);
+        Func<DataTable, string> text = t => t.TableName + ":" + string.Join(",", t.Columns.Cast<DataColumn>().Select(c => c.ColumnName)) + ":"
+            + string.Join(";", t.Rows.Cast<DataRow>().Select(r => string.Join(",", r.ItemArray)));
+        Assert.Equal("Data:name,score:ann,1;bob,2", text(reader.GetDataTableFromWorksheet("Data", "B2:C20", true)));
+        Assert.Equal("Data:name,score:ann,1;bob,2;,;,;name,score;cat,3", text(reader.GetDataTableFromWorksheet(0u, "B2:C8")));
+        Assert.Equal("::", text(reader.GetDataTableFromWorksheet("Other", "B2:C8")));
+        Assert.Equal("::", text(reader.GetDataTableFromWorksheet(1u, "B2:C8")));
+        reader.SaveToFile();
+        file.Delete();
+    }
+
+    [Fact]
+    public void DownloadSendsTheSavedWorkbookInTheRequestAndDeletesIt()
+    {
+        FileInfo file = Temp("download");
+        AspNetResponse response = AspNetRequest.Run(path =>
+        {
+            var controller = new Data2ExcelController("Download", new FileInfo(path));
+            controller.AddWorksheet("Data").Cells["B2"].Value = "sent";
+            controller.Download(true);
+            return null;
+        }, file.FullName);
+
+        Assert.Equal("attachment; filename=\"" + file.Name + "\"", response.Header("Content-Disposition"));
+        Assert.StartsWith("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet", response.Header("Content-Type"));
+        using (var package = new ExcelPackage(new MemoryStream(response.Body)))
+            Assert.Equal("sent", package.Workbook.Worksheets["Data"].Cells["B2"].Text);
+        Assert.False(File.Exists(file.FullName));
+    }
 }
