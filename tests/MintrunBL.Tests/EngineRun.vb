@@ -33,7 +33,8 @@ Public Module EngineRun
 
     ''' <summary>
     ''' One problem of the plain minin.vda layout (ENGINE.md §2.2) on the shipped databases:
-    ''' flags are fields 12-24, outputList and components one entry a line (counts added here),
+    ''' flags are fields 12-24, outputList (first problem of a file only) and components one entry a
+    ''' line (counts added here),
     ''' typeLines the type blocks (the empty field that ends them and the closing "end" are added).
     ''' </summary>
     Public Function PlainMinin(flags As String, tempC As Double, outputList As String, components As String,
@@ -42,11 +43,14 @@ Public Module EngineRun
         Dim outs = outputList.Trim().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Dim comps = components.Trim().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Dim inv = Globalization.CultureInfo.InvariantCulture
+        ' Only the first problem of a file carries the output list; later ones pass outputList "".
+        Dim list = If(outs.Length = 0, "", """Output list""" & vbLf & outs.Length & vbLf & String.Join(vbLf, outs) & vbLf)
+        Dim types = If(typeLines.Trim() = "", "", typeLines.Trim() & vbLf)
         Return String.Join(vbLf, {"""plain input file""", "0", """-""", """" & thermo & """", """type6.vdb""",
             """comp.vdb""", """no""", tempC.ToString(inv), """Celsius""", fions.ToString(inv), """-""", flags,
-            """MULTI / SWEEP""", """Only multi""", "1", """Output list""", outs.Length.ToString()}) & vbLf &
-            String.Join(vbLf, outs) & vbLf & "0,0,0" & vbLf & """Components""" & vbLf & comps.Length & vbLf &
-            String.Join(vbLf, comps) & vbLf & """end of components""" & vbLf & typeLines.Trim() & vbLf & """""" & vbLf & """end""" & vbLf
+            """MULTI / SWEEP""", """Only multi""", "1"}) & vbLf & list & "0,0,0" & vbLf & """Components""" & vbLf &
+            comps.Length & vbLf & String.Join(vbLf, comps) & vbLf & """end of components""" & vbLf & types &
+            """""" & vbLf & """end""" & vbLf
     End Function
 
     Public Sub WriteCrLf(fileName As String, text As String)
