@@ -126,9 +126,11 @@ public class Data2ExcelControllerTests
         {
             ws = package.Workbook.Worksheets["Tables"];
             Func<int, string> row = r => string.Join("|", Enumerable.Range(2, 8).Select(c => ws.Cells[r, c].Text));
-            // context: primary details first, the secondary one in italics, two blank rows after
+            // context: primary details first, the secondary one in italics, blank rows down to the first table at row 7
             Assert.Equal(new[] { "Survey|S1||||||", "Base|all||||||", "|||||||" }, new[] { 2, 3, 4 }.Select(row));
             Assert.Equal(new object[] { Blue, 10f, false, true, true }, new object[] { Bg(ws.Cells["G2"]), ws.Cells["B2"].Style.Font.Size, ws.Cells["B2"].Style.Font.Italic, ws.Cells["B3"].Style.Font.Italic, ws.Cells["G3"].Style.Font.Italic });
+            // N rows join the head, "-" is 0, box rows in %, mean and SD with two decimals; in t2 the columns alternate 0% and 0.0%,
+            // the head row is #,##0, the second body row 0.000, rows after a box row 0.00%, and B spans E:F
             Assert.Equal(new[] {
                 "label|Total|G1||G2|||", "||A|B|C|||", "N (total, unweighted)|500|250|200|50|||", "N (question, unweighted)|400|200|160|40|||",
                 "N (question, weighted)|410|205|165|40|||", "Brand X|0|0|0|0|||", "Brand X|0|0|0|n/a|||", "Brand Y|0|0|0|0|||",
