@@ -316,8 +316,12 @@ Partial Module modMaindrive
             For j = 1 To Nnn
                 If (Idx(j) = 1703 Or Idx(j) = 1705 Or Idx(j) = 1799 Or Idx(j) = 1803 Or Idx(j) = 1805 Or Idx(j) = 1601 Or Idx(j) = 1602 Or Idx(j) = 1603 Or Idx(j) = 1621 Or Idx(j) = 1622 Or Idx(j) = 1623) Then
                     T(j) = 1.0E-16
-                Else
+                ElseIf (Iprob = 1) Then
                     T(j) = mTorig(j) * mUvalue(Iprob)
+                Else
+                    ' Here the columns are in the order solid's AqTransform left (fixed ones last), not
+                    ' mTorig's, so the totals are scaled in place like SC_Solcon and C below.
+                    T(j) = T(j) * (mUvalue(Iprob) / mUvalue(Iprob - 1))
                 End If
             Next j
             If (Idom = 5 Or Idom = 6) Then
