@@ -1847,6 +1847,7 @@ loop1:
             For j = 1 To dj
                 If j > icflm And aqflag(j) <= 0 Then GoTo Ljump1000
                 If (spcz(j) = 0) Then GoTo Ljump1000
+                z = spcz(j) ' the DOM branches below jump past the z assignment at LJump1
                 ' Charged organics count only when their charge is variable, and then they are
                 ' scaled down by GAU_Domr. Otherwise they reach the mIdypass test, which
                 ' idypassfill sets False for 144 to 149, so they add nothing.
