@@ -60,8 +60,12 @@ Public Module EngineRun
     ''' <summary>Runs MintStart.Main on a prepared folder and returns the parsed vmint.ou2.</summary>
     Public Function Run(minin As String, ParamArray extraFiles() As String) As EngineOutput
         Dim folder = PrepareFolder(minin, extraFiles)
-        Call New Mintrun_BL.MintStart().Main(folder)
-        Return EngineOutput.Read(Path.Combine(folder, "vmint.ou2"))
+        Try
+            Call New Mintrun_BL.MintStart().Main(folder)
+            Return EngineOutput.Read(Path.Combine(folder, "vmint.ou2"))
+        Finally
+            Directory.Delete(folder, True)
+        End Try
     End Function
 End Module
 
