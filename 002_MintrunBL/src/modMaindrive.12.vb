@@ -591,6 +591,7 @@ Partial Module modMaindrive
 
         modGlodek.Isooption = Nothing
         modGlodek.Isomodeltype = Nothing
+        modGlodek.Isodatabase = Nothing
         modGlodek.Lastime = Nothing
         modGlodek.BLM_FQoption = Nothing
         modGlodek.Iprob = 0

@@ -317,7 +317,7 @@ L1:
                     GoTo L3
                 End If
                 Call Iso_CorrectlogK(i, nc, r, gk)
-            ElseIf modGlodek.Idy(i) > 13010000 And modGlodek.Idy(i) < 13649999 And modGlodek.Isomodeltype = "Extended Freundlich" And modGlodek.Isooption = "Activity" Then
+            ElseIf modGlodek.Idy(i) > 13010000 And modGlodek.Idy(i) < 13649999 And modGlodek.Isooption = "Activity" Then
 
                 For iptaa = 1 To modGlodek.Iso_elcount
                     ' jmaxa keeps the last matching element index.
@@ -1895,12 +1895,14 @@ L5:
         unitconv_iso = 1
         ' For "Total dissolved", log K is shifted by the total-to-free ratio, raised to Iso_Expm
         ' for the Freundlich forms. The simple models end here.
-        If modGlodek.Isooption = "Total dissolved" Then
-            Iso_Total_Calcratio(modGlodek.Iso_id1(i), unitconv_iso)
+        If modGlodek.Isooption = "Total dissolved" Or modGlodek.Isooption = "Activity" And modGlodek.Idom <> 6 Then
+            If modGlodek.Isooption = "Total dissolved" Then Iso_Total_Calcratio(modGlodek.Iso_id1(i), unitconv_iso)
             If modGlodek.Isomodeltype = "Freundlich" Or modGlodek.Isomodeltype = "Extended Freundlich" Or modGlodek.Isomodeltype = "Ext Freundlich, Sauvé" Then
                 modGlodek.Gk(i) = gkorig(i) + Math.Log10(unitconv_iso ^ (modGlodek.Iso_Expm(i)))
-            ElseIf modGlodek.Isomodeltype = "Linear Kd" Then
+            ElseIf modGlodek.Isomodeltype = "Linear Kd" Or modGlodek.Isomodeltype = "Langmuir" Then
                 modGlodek.Gk(i) = gkorig(i) + Math.Log10(unitconv_iso)
+            Else
+                modGlodek.Gk(i) = gkorig(i)
             End If
 
             For loop_iso = 1 To modGlodek.Iso_elcount
@@ -1962,7 +1964,7 @@ L5:
                 End If
                 t = modGlodek.C(atotcond3) * 10 ^ modGlodek.Gamma(atotcond3)
             End If
-            U6 = (10.0# ^ modGlodek.Iso_logk(i)) * t
+            U6 = (10.0# ^ modGlodek.Iso_logk(i)) * t * unitconv_iso
             r1 = (i3 ^ modGlodek.Iso_Expm(i))
             r = r1 / (1.0# + r1)
             r = valt * (U6 / i3) * r
@@ -2165,6 +2167,7 @@ L5:
                     t = modGlodek.C(atotcond3) * 10 ^ modGlodek.Gamma(atotcond3)
                 End If
                 U6 = t
+                If modGlodek.Iso_ncomp(i) = 1 Then t = t / unitconv_iso
             ElseIf modGlodek.Iso_ncomp(i) = 1 Or modGlodek.Aqflag2(i) = 2 Then
                 If modGlodek.SHM_HFAstate(chgt) = "Solid" Then
                     cdiff = modGlodek.C(modGlodek.DL_Diffuseplace2(aiso2))
@@ -2234,13 +2237,14 @@ L5:
             iso = Iadx
             sact = (modGlodek.C(atotcond) * unitconv_iso * 10 ^ modGlodek.Gamma(atotcond)) ^ modGlodek.a(i, iso)
             U6 = sact
+            sact = U6 / unitconv_iso ^ modGlodek.a(i, iso)
             If modGlodek.Iso_ncomp(i) = 2 Then
                 iadyy(modGlodek.Iso_id2(i))
                 atotcond2 = Iady
                 iadxx(modGlodek.Iso_id2(i))
                 iso = Iadx
                 qrz = (modGlodek.C(atotcond2) * 10 ^ modGlodek.Gamma(atotcond2)) ^ modGlodek.a(i, iso)
-                U6 = sact * qrz
+                U6 = U6 * qrz
             End If
             r = (10.0# ^ modGlodek.Iso_logk(i)) * Math.Log(U6) + modGlodek.Iso_Expm(i)
             Iady = 0
