@@ -60,6 +60,7 @@ Partial Module modMaindrive
         ' Options carried over from the previous problem are reset here, so a problem that omits
         ' an optional block does not inherit it.
         mSweep = Nothing
+        mOnlymultioption = Nothing
 
         isot = "n"
         lden = "n"
@@ -125,6 +126,9 @@ Partial Module modMaindrive
 
         Vmt71 = False
         Vmt72 = False
+        Vmt60 = False
+        Vmt70 = False
+        Vmt73 = False
 
         ' The header strings are compared exactly, trailing spaces included. "3.0 input file" with
         ' zero, one or two trailing spaces are three different formats, so the header must not be

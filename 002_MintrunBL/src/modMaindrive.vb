@@ -120,6 +120,9 @@ Partial Module modMaindrive
         mMprob = 0
         Ierr = 0
         mStartval2 = 0.0
+        mDprob = 0
+        DI_Diagram = False
+        Cotype(1) = Nothing
         DL_PermanentSurf = False
         DL_PermanentInt = False
         DL_Diffuse = False
