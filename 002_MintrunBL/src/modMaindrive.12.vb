@@ -607,6 +607,7 @@ Partial Module modMaindrive
         ' Nothing, so these arrays must already be allocated when this runs.
         Array.Clear(modGlodek.Gk_Orig, 0, modGlodek.Gk_Orig.Length)
         Erase modGlodek.Gk_Orig2
+        modGlodek.SC_AdsorptionFiniteOption = False
         Array.Clear(modGlodek.Tttorig, 0, modGlodek.Tttorig.Length)
         Array.Clear(modGlodek.Tdissolved, 0, modGlodek.Tdissolved.Length)
         Array.Clear(modGlodek.Aqflag2, 0, modGlodek.Aqflag2.Length)

@@ -488,6 +488,7 @@ L10:
                 ' convergence can be accepted.
                 If modGlodek.Idom = 6 And modGlodek.Iter <= 6 Then modGlodek.Converged = "n"
                 If dissolvedfound And modGlodek.Iter <= 6 Then modGlodek.Converged = "n"
+                If modGlodek.SC_AdsorptionFiniteOption And modGlodek.Iter <= 11 Then modGlodek.Converged = "n" ' the finite rescale starts at Iter 11
                 If modGlodek.Chargeoption = False Or modGlodek.SkipChargeopt = True Then
                     ' Without charge optimisation, every row must be within 1e-4 relative and at
                     ' least 3 iterations must have run.
