@@ -1909,7 +1909,7 @@ L5:
             For loop_iso = 1 To modGlodek.Iso_elcount
                 If modGlodek.Iso_id1(i) = modGlodek.Iso_elid(loop_iso) Then Aisoptr = loop_iso
             Next
-            modGlodek.Gk(i) = modGlodek.Gk(i) + Math.Log10(modGlodek.Iso_unitconv(Aisoptr))
+            If Aisoptr > 0 Then modGlodek.Gk(i) = modGlodek.Gk(i) + Math.Log10(modGlodek.Iso_unitconv(Aisoptr)) ' none for NICA-Donnan (Idom 6) species without isotherm elements
             v = modGlodek.Gk(i)
             If modGlodek.Isomodeltype = "Linear Kd" Or modGlodek.Isomodeltype = "Freundlich" Or modGlodek.Isomodeltype = "Langmuir" Or modGlodek.Isomodeltype = "Extended Freundlich" Or modGlodek.Isomodeltype = "Ext Freundlich, Sauvé" Then Exit Sub
         End If

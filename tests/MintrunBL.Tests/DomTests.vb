@@ -40,4 +40,54 @@ Public Class DomTests
         AqueousSpeciationTests.Near(caDom, o.Value(0, "Ca+2", "Bound to DOM"), 0.0005)
         AqueousSpeciationTests.Near(freeSites, o.Value(0, "DOM1", "Concentration"), 0.0005)
     End Sub
+
+    ''' <summary>The header literal that sets Vmt60 (modMaindrive.2.vb), which the SHM and NICA blocks need.</summary>
+    Private Shared Function Vmt60Header() As String
+        Dim lines = File.ReadAllLines(Path.Combine(Path.GetDirectoryName(EngineRun.DataFolder()), "src", "modMaindrive.2.vb"))
+        Dim k = Array.FindIndex(lines, Function(l) l.Contains("Vmt60 = True"))
+        While Not lines(k).Contains("workdummy = """)
+            k -= 1
+        End While
+        Return lines(k).Split(""""c)(1)
+    End Function
+
+    ''' <summary>A Vmt60 problem: DOM block after the output list, component records with the te field.</summary>
+    Private Shared Function Vmt60Minin(idom As Integer, outputs As String, domBlock As String, components As String,
+                                       typeLines As String) As String
+        Dim comps = (Water & vbLf & components).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).
+            Select(Function(c) c.Replace(",""y"",", ",""y"",""y"","))
+        Dim outs = ("""pH""" & vbLf & outputs).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Return String.Join(vbLf, {"""" & Vmt60Header() & """", """-""", "0", """-""", """thermo.vdb""", """type6.vdb""",
+            """comp.vdb""", """no""", "25", """Celsius""", "0", """-""", $"0,{idom},1,1,0,0,0,0,1,0,0,0,0",
+            """MULTI / SWEEP""", """Only multi""", "1", """Output list""", outs.Length.ToString()}) & vbLf &
+            String.Join(vbLf, outs) & vbLf & domBlock & vbLf & "0,0,0" & vbLf & """Components""" & vbLf &
+            comps.Count() & vbLf & String.Join(vbLf, comps) & vbLf & """end of components""" & vbLf & FixedPh & vbLf &
+            typeLines & vbLf & """""" & vbLf & """end""" & vbLf
+    End Function
+
+    ' Jobs 3 and 4: NICA-Donnan (Idom 6), generic humic acid (nicaha_par.txt, nicaha_sp.txt) in slot 6,
+    ' 20 mg/L, site totals 3.15 and 2.55 mol/kg (components 1341/1342), with its Donnan counter-ion
+    ' DB (donnan.txt: "D" species of H+, Na+, Ca+2, Cu+2, Cl-); the Donnan component's own row is
+    ' excluded (type 6, 1008) so that the Donnan phase balances the humic charge. Bound to DOM = NICA
+    ' bound + Donnan phase. Tolerance: relative 5e-4.
+    <Fact>
+    Public Sub NicaDonnanHumicAcidWithCounterIons()
+        Dim o = EngineRun.Run(Vmt60Minin(6,
+            """Cu+2"",""Concentration""" & vbLf & """Cu+2"",""Bound to DOM""" & vbLf & """Ca+2"",""Bound to DOM""" & vbLf &
+            """HA2-Cu(6)(aq)"",""Concentration""" & vbLf & """(6)Ca+2D(aq)"",""Concentration""" & vbLf &
+            """(6)Na+1D(aq)"",""Concentration""",
+            """NICA-Donnan"",""HS"",""Aqueous"",""-"",1" & vbLf &
+            """HA"",""Humic acid"",""Dissolved"",""nicaha_par.txt"",""nicaha_sp.txt"",1,""donnan.txt"",0.02" & vbLf &
+            """-"",0,0,2,0,0",
+            "1341,6.3E-05,-5,""y"",""HS site 1""" & vbLf & "1342,5.1E-05,-5,""y"",""HS site 2""" & vbLf &
+            "998,0,-5,""y"",""DL charge""",
+            "6,1" & vbLf & "1008,0,0,""(6)DL charge"""))
+        Assert.Equal("no", o.Message(0))
+        AqueousSpeciationTests.Near(0.00000000025579488608165673, o.Value(0, "Cu+2", "Concentration"), 0.0005)
+        AqueousSpeciationTests.Near(0.0000009996730566770224, o.Value(0, "Cu+2", "Bound to DOM"), 0.0005)
+        AqueousSpeciationTests.Near(0.00003415438549792168, o.Value(0, "Ca+2", "Bound to DOM"), 0.0005)
+        AqueousSpeciationTests.Near(0.0000006636096300696277, o.Value(0, "HA2-Cu(6)(aq)", "Concentration"), 0.0005)
+        AqueousSpeciationTests.Near(0.00002862041844377176, o.Value(0, "(6)Ca+2D(aq)", "Concentration"), 0.0005)
+        AqueousSpeciationTests.Near(0.000002685784661439692, o.Value(0, "(6)Na+1D(aq)", "Concentration"), 0.0005)
+    End Sub
 End Class
