@@ -6,8 +6,8 @@ Imports System.Text.RegularExpressions
 ''' through MintStart.Main on the shipped databases: Ca 1 mM, Cu 10 µM, Cl 2 mM, CO3 1 mM, 25 °C.
 ''' Expected figures come from an independent offline speciation (same constants, Davies b 0.3, A from
 ''' the engine's formula, neutral log γ = 0.1·I, water activity 1 − 0.017·ΣT, Cu+/Cu+2 couple
-''' log a(Cu+) = 2.69 + log a(Cu+2) − pe). Every value of every result line is checked: pH, Eh and
-''' SI within 2e-4 absolute, the rest within 2e-4 relative (the engine converges to 1e-4).
+''' log a(Cu+) = 2.69 + log a(Cu+2) − pe). Every value of every result line is checked: pH and SI within
+''' 2e-4, Eh within 0.02 mV, the rest within 2e-4 relative (the engine converges to 1e-4).
 ''' </summary>
 Public Class SweepTests
     Private Const Flags As String = "0,0,1,1,0,0,0,0,1,0,1,0,0" ' Davies, mIcharg 1, mIsweep 1
