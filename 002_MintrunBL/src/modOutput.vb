@@ -1567,7 +1567,7 @@ skp:    Next
                             End If
                         Next
                     Else
-                        If iv <> 330 Then
+                        If iv <> 330 Or Fxdph <> "y" Then
                             sumcu = sumcu + 10 ^ (Gamma(Iady) + Gc(Iady)) * 10 ^ (Gk1(j))
                         Else
                             ' When the component is 330, Systemph is added to the exponent.
