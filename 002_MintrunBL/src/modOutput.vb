@@ -1382,7 +1382,7 @@ cio:        Next
                 End If
             Next
         End If
-        If SC_Iads(1) > 1 Or Idom = 5 Or Idom = 6 Then
+        If SC_Iads.Max() > 1 Or Idom = 5 Or Idom = 6 Then
             SC_adsprnt()
         End If
     End Sub

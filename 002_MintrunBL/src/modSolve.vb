@@ -400,7 +400,7 @@ L3:
 
         ' Surface charges are recomputed before the mass-balance sums because SC_adsorb1 writes
         ' the totals T of the potential rows.
-        If modGlodek.SC_Iads(1) > 1 Or modGlodek.SC_Iads(6) > 1 Then Call SC_adsorb1(counterionaccounting, nc, negcharge, poscharge)
+        If modGlodek.SC_Iads.Max() > 1 Then Call SC_adsorb1(counterionaccounting, nc, negcharge, poscharge)
 
         ' my is reallocated every iteration because simq overwrites it with the step, and
         ' chargeoptimize releases it.
