@@ -57,7 +57,7 @@ Partial Module modMaindrive
                     Next i
                 Next Pm
                 If (SHM_Hetsitei > 1) Then
-                    For i = 2 To 3
+                    For i = 2 To SHM_Hetsitei
                         ii = ii + 1
                         Idx(ii) = baseg + 9 + 20 * (i - 1)
                         T(ii) = mSitefraction(i) * T(finder) * f1

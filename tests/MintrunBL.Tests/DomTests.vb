@@ -53,12 +53,13 @@ Public Class DomTests
 
     ''' <summary>A Vmt60 problem: DOM block after the output list, component records with the te field.</summary>
     Private Shared Function Vmt60Minin(idom As Integer, outputs As String, domBlock As String, components As String,
-                                       typeLines As String) As String
+                                       typeLines As String, Optional fixedI As Double = 0) As String
         Dim comps = (Water & vbLf & components).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).
             Select(Function(c) c.Replace(",""y"",", ",""y"",""y"","))
         Dim outs = ("""pH""" & vbLf & outputs).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Return String.Join(vbLf, {"""" & Vmt60Header() & """", """-""", "0", """-""", """thermo.vdb""", """type6.vdb""",
-            """comp.vdb""", """no""", "25", """Celsius""", "0", """-""", $"0,{idom},1,1,0,0,0,0,1,0,0,0,0",
+            """comp.vdb""", """no""", "25", """Celsius""", fixedI.ToString(Globalization.CultureInfo.InvariantCulture), """-""",
+            $"0,{idom},1,1,0,0,{If(fixedI > 0, 1, 0)},0,1,0,0,0,0",
             """MULTI / SWEEP""", """Only multi""", "1", """Output list""", outs.Length.ToString()}) & vbLf &
             String.Join(vbLf, outs) & vbLf & domBlock & vbLf & "0,0,0" & vbLf & """Components""" & vbLf &
             comps.Count() & vbLf & String.Join(vbLf, comps) & vbLf & """end of components""" & vbLf & FixedPh & vbLf &
@@ -89,5 +90,29 @@ Public Class DomTests
         AqueousSpeciationTests.Near(0.0000006636096300696277, o.Value(0, "HA2-Cu(6)(aq)", "Concentration"), 0.0005)
         AqueousSpeciationTests.Near(0.00002862041844377176, o.Value(0, "(6)Ca+2D(aq)", "Concentration"), 0.0005)
         AqueousSpeciationTests.Near(0.000002685784661439692, o.Value(0, "(6)Na+1D(aq)", "Concentration"), 0.0005)
+    End Sub
+
+    ' Job 2: SHM (Idom 5), humic acid 20 mg/L in slot 6 (shm_ha_par.txt, shm_ha_sp.txt): four type-A
+    ' sites (6e-5 M, component 1702) in two heterogeneity bands (0.8/0.2, site-set file written
+    ' here), H+ release and Ca+2/Cu+2 exchange, plane-0 charge weighted by the gel fraction 0.5,
+    ' basic Stern sphere (components 1703/1705, their own rows excluded by type 6); ionic strength
+    ' fixed at 0.01. Tolerance: relative 1e-4, potentials 0.01 mV.
+    <Fact>
+    Public Sub ShmHumicAcidWithHeterogeneityBands()
+        Dim o = EngineRun.Run(Vmt60Minin(5,
+            """Cu+2"",""Concentration""" & vbLf & """Cu+2"",""Bound to DOM""" & vbLf & """Ca+2"",""Bound to DOM""" & vbLf &
+            """Psi-o(6)"","" """ & vbLf & """Psi-d(6)"","" """,
+            """SHM"",""HS"",""Aqueous"",""-"",1" & vbLf &
+            """HA"",""Humic acid"",""Dissolved"",""shm_ha_par.txt"",""shm_ha_sp.txt"",0,"""",0.02" & vbLf &
+            """-"",0,0,2,0,0",
+            "1702,6.0E-05,0,""y"",""HS sites""" & vbLf & "1703,0,0,""y"",""Psi0 HS""" & vbLf & "1705,0,0,""y"",""Psid HS""",
+            "6,2" & vbLf & "1703,0,0,""Psi0 HS""" & vbLf & "1705,0,0,""Psid HS""", 0.01),
+            "shm_sites.txt", "1" & vbLf & """default"",4,0,0" & vbLf & "1,2,3,4" & vbLf & "2" & vbLf & "0.8,0.2")
+        Assert.Equal("no", o.Message(0))
+        AqueousSpeciationTests.Near(0.000000618252673503068, o.Value(0, "Cu+2", "Concentration"))
+        AqueousSpeciationTests.Near(0.0000002322035360919498, o.Value(0, "Cu+2", "Bound to DOM"))
+        AqueousSpeciationTests.Near(0.000022945874417799193, o.Value(0, "Ca+2", "Bound to DOM"))
+        AqueousSpeciationTests.NearAbs(-65.65096575261528, o.Value(0, "Psi-o(6)"), 0.01)
+        AqueousSpeciationTests.NearAbs(-49.483062532621396, o.Value(0, "Psi-d(6)"), 0.01)
     End Sub
 End Class
