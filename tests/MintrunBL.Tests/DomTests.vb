@@ -115,4 +115,29 @@ Public Class DomTests
         AqueousSpeciationTests.NearAbs(-65.65096575261528, o.Value(0, "Psi-o(6)"), 0.01)
         AqueousSpeciationTests.NearAbs(-49.483062532621396, o.Value(0, "Psi-d(6)"), 0.01)
     End Sub
+
+    ' Job 2, gel: the same humic acid with one band and component 1799, which loads the gel species of
+    ' gelbase_2008.txt (Na+, Ca+2, Cu+2; log K = z log Kc - log z, log Kc 2 from shm_ha_par.txt).
+    ' Gel total = gel fraction x negative humic charge; gel species take log K - (z - 1) log(total -
+    ' free gel); humic charges in the activity terms scaled by free gel / total. Bound to DOM
+    ' includes the gel. Tolerance: relative 1e-4, potentials 0.01 mV.
+    <Fact>
+    Public Sub ShmHumicAcidWithGelSpecies()
+        Dim o = EngineRun.Run(Vmt60Minin(5,
+            """Cu+2"",""Concentration""" & vbLf & """Cu+2"",""Bound to DOM""" & vbLf & """Ca+2"",""Bound to DOM""" & vbLf &
+            """Psi-o(6)"","" """ & vbLf & """Cu+2 gel(6)(aq)"",""Concentration""" & vbLf & """HS gel"",""Concentration""",
+            """SHM"",""HS"",""Aqueous"",""-"",1" & vbLf &
+            """HA"",""Humic acid"",""Dissolved"",""shm_ha_par.txt"",""shm_ha_sp.txt"",0,"""",0.02" & vbLf &
+            """-"",0,0,2,0,0",
+            "1702,6.0E-05,0,""y"",""HS sites""" & vbLf & "1703,0,0,""y"",""Psi0 HS""" & vbLf & "1705,0,0,""y"",""Psid HS""" &
+            vbLf & "1799,0,-5,""y"",""HS gel""",
+            "6,2" & vbLf & "1703,0,0,""Psi0 HS""" & vbLf & "1705,0,0,""Psid HS""", 0.01))
+        Assert.Equal("no", o.Message(0))
+        AqueousSpeciationTests.Near(0.0000006738271109773192, o.Value(0, "Cu+2", "Concentration"))
+        AqueousSpeciationTests.Near(0.00000016306056241503032, o.Value(0, "Cu+2", "Bound to DOM"))
+        AqueousSpeciationTests.Near(0.000024710708371224633, o.Value(0, "Ca+2", "Bound to DOM"))
+        AqueousSpeciationTests.NearAbs(-70.1390499090808, o.Value(0, "Psi-o(6)"), 0.01)
+        AqueousSpeciationTests.Near(0.0000000031207222905854805, o.Value(0, "Cu+2 gel(6)(aq)", "Concentration"))
+        AqueousSpeciationTests.Near(0.000002549012732207433, o.Value(0, "HS gel", "Concentration"))
+    End Sub
 End Class
