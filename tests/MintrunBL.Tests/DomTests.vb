@@ -53,9 +53,9 @@ Public Class DomTests
 
     ''' <summary>A Vmt60 problem: DOM block after the output list, component records with the te field.</summary>
     Private Shared Function Vmt60Minin(idom As Integer, outputs As String, domBlock As String, components As String,
-                                       typeLines As String, Optional fixedI As Double = 0) As String
+                                       typeLines As String, Optional fixedI As Double = 0, Optional te As String = "y") As String
         Dim comps = (Water & vbLf & components).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).
-            Select(Function(c) c.Replace(",""y"",", ",""y"",""y"","))
+            Select(Function(c) c.Replace(",""y"",", ",""y"",""" & te & ""","))
         Dim outs = ("""pH""" & vbLf & outputs).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Return String.Join(vbLf, {"""" & Vmt60Header() & """", """-""", "0", """-""", """thermo.vdb""", """type6.vdb""",
             """comp.vdb""", """no""", "25", """Celsius""", fixedI.ToString(Globalization.CultureInfo.InvariantCulture), """-""",
@@ -139,5 +139,29 @@ Public Class DomTests
         AqueousSpeciationTests.NearAbs(-70.1390499090808, o.Value(0, "Psi-o(6)"), 0.01)
         AqueousSpeciationTests.Near(0.0000000031207222905854805, o.Value(0, "Cu+2 gel(6)(aq)", "Concentration"))
         AqueousSpeciationTests.Near(0.000002549012732207433, o.Value(0, "HS gel", "Concentration"))
+    End Sub
+
+    ' Job 4: a counter-ion (diffuse-layer) database for the SHM humic slot (dl_humic.txt: H+, Na+,
+    ' Ca+2, Cu+2 "D" species on 998, slot copy 1008, own row excluded). Gaines-Thomas form: z C_D =
+    ' S a (X/S)^z with S the diffuse-layer charge of the sphere. Totals over all species (te "n").
+    ' Tolerance: relative 1e-4, potentials 0.01 mV.
+    <Fact>
+    Public Sub ShmHumicAcidWithCounterIonDatabase()
+        Dim o = EngineRun.Run(Vmt60Minin(5,
+            """Cu+2"",""Concentration""" & vbLf & """Cu+2"",""Bound to DOM""" & vbLf & """Ca+2"",""Bound to DOM""" & vbLf &
+            """Psi-o(6)"","" """ & vbLf & """(6)Ca+2D(aq)"",""Concentration""" & vbLf & """(6)Na+1D(aq)"",""Concentration""",
+            """SHM"",""HS"",""Aqueous"",""-"",1" & vbLf &
+            """HA"",""Humic acid"",""Dissolved"",""shm_ha_par.txt"",""shm_ha_sp.txt"",1,""dl_humic.txt"",0.02" & vbLf &
+            """-"",0,0,2,0,0",
+            "1702,6.0E-05,0,""y"",""HS sites""" & vbLf & "1703,0,0,""y"",""Psi0 HS""" & vbLf & "1705,0,0,""y"",""Psid HS""" &
+            vbLf & "998,0,-5,""y"",""DL charge""",
+            "6,3" & vbLf & "1703,0,0,""Psi0 HS""" & vbLf & "1705,0,0,""Psid HS""" & vbLf & "1008,0,0,""(6)DL charge""", 0.01, "n"))
+        Assert.Equal("no", o.Message(0))
+        AqueousSpeciationTests.Near(0.0000006723518333166947, o.Value(0, "Cu+2", "Concentration"))
+        AqueousSpeciationTests.Near(0.00000016489629889581656, o.Value(0, "Cu+2", "Bound to DOM"))
+        AqueousSpeciationTests.Near(0.000025929971617964123, o.Value(0, "Ca+2", "Bound to DOM"))
+        AqueousSpeciationTests.NearAbs(-70.17625547301988, o.Value(0, "Psi-o(6)"), 0.01)
+        AqueousSpeciationTests.Near(0.000003412567653646858, o.Value(0, "(6)Ca+2D(aq)", "Concentration"))
+        AqueousSpeciationTests.Near(0.00000035669630768892875, o.Value(0, "(6)Na+1D(aq)", "Concentration"))
     End Sub
 End Class
