@@ -11,7 +11,7 @@
 Public Class BlmTests
 
     ' The newest header layout (modMaindrive.2.vb): the only one that reads the BLM mode and endpoint.
-    Private Const Header As String = """Visual MINTEQ 3.1 input file"""
+    Private Shared ReadOnly Header As String = """" & HeaderLiteral("3.1") & """"
     Private Const FixedPh As String = "3,1" & vbLf & "330,7.5,0,""H+1"""
 
     Private Shared Function Minin(mode As String, value As Double, cuFlag As String, hydrogen As String,

@@ -41,14 +41,9 @@ Public Class DomTests
         AqueousSpeciationTests.Near(freeSites, o.Value(0, "DOM1", "Concentration"), 0.0005)
     End Sub
 
-    ''' <summary>The header literal that sets Vmt60 (modMaindrive.2.vb), which the SHM and NICA blocks need.</summary>
+    ''' <summary>The header literal that sets Vmt60 (the 2.6 layout), which the SHM and NICA blocks need.</summary>
     Private Shared Function Vmt60Header() As String
-        Dim lines = File.ReadAllLines(Path.Combine(Path.GetDirectoryName(EngineRun.DataFolder()), "src", "modMaindrive.2.vb"))
-        Dim k = Array.FindIndex(lines, Function(l) l.Contains("Vmt60 = True"))
-        While Not lines(k).Contains("workdummy = """)
-            k -= 1
-        End While
-        Return lines(k).Split(""""c)(1)
+        Return HeaderLiteral("2.6")
     End Function
 
     ''' <summary>A Vmt60 problem: DOM block after the output list, component records with the te field.</summary>

@@ -53,6 +53,15 @@ Public Module EngineRun
             """""" & vbLf & """end""" & vbLf
     End Function
 
+    ''' <summary>
+    ''' The minin.vda header literal of a layout version (e.g. "2.3", "3.1") as the engine compares it
+    ''' (modMaindrive.2.vb), taken from the engine's source so that no test file carries it.
+    ''' </summary>
+    Public Function HeaderLiteral(version As String) As String
+        Dim src = File.ReadAllText(Path.Combine(DataFolder(), "..", "src", "modMaindrive.2.vb"))
+        Return Text.RegularExpressions.Regex.Match(src, """([^""]*" & version.Replace(".", "\.") & " input file)""").Groups(1).Value
+    End Function
+
     Public Sub WriteCrLf(fileName As String, text As String)
         File.WriteAllText(fileName, text.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf))
     End Sub

@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Text.RegularExpressions
 
 ''' <summary>
 ''' Sweeps, titration, evaporation, irregular sweep and diagram mode (ENGINE.md §2.3, §2.9), each run
@@ -81,8 +80,7 @@ Public Class SweepTests
     <Fact>
     Public Sub NoIncrementSweepAndEvaporationUseTheGivenValues()
         ' pH 9, 9.5, 10 listed in minin.vda (mode and id are read only with the 3.1 header, taken from the engine's source).
-        Dim header = Regex.Match(File.ReadAllText(Path.Combine(DataFolder(), "..", "src", "modMaindrive.2.vb")),
-                                 """[^""]*3\.1 input file""").Value
+        Dim header = """" & HeaderLiteral("3.1") & """"
         Dim o = Run(Minin("Sweep - no increment", 3, """Sweepvalues:""" & vbLf & """ACTIVITY"",330" & vbLf & "9,9.5,10" & vbLf &
             """Output list""", """pH""", Outs, Comps.Replace(",""y"",", ",""y"",""y"","), "3,1" & vbLf & "330,7,0,""H+1""",
             header:=header))
