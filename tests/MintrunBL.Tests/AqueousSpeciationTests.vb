@@ -5,15 +5,6 @@
 ' Tolerance: relative 1e-4 on concentrations and activities, 1e-4 absolute on logs and SI.
 Public Class AqueousSpeciationTests
 
-    Friend Shared Sub Near(expected As Double, actual As Double, Optional relative As Double = 0.0001)
-        Assert.True(Math.Abs(actual - expected) <= relative * Math.Abs(expected),
-                    $"expected {expected:R}, got {actual:R}")
-    End Sub
-
-    Friend Shared Sub NearAbs(expected As Double, actual As Double, Optional tolerance As Double = 0.0001)
-        Assert.True(Math.Abs(actual - expected) <= tolerance, $"expected {expected:R}, got {actual:R}")
-    End Sub
-
     ' Job 1: the shipped example (fresh water at pH 7.5, Davies, 25 C, "Only multi").
     <Fact>
     Public Sub ShippedExampleAtFixedPhWithDavies()

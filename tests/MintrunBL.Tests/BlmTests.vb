@@ -39,14 +39,6 @@ Public Class BlmTests
 
     Private Const HFixed As String = "330,0,-7.5,""y"",""n"",""H+1"""
 
-    Private Shared Sub Near(expected As Double, actual As Double)
-        Assert.True(Math.Abs(actual - expected) <= 0.0001 * Math.Abs(expected), $"expected {expected:R}, got {actual:R}")
-    End Sub
-
-    Private Shared Sub NearAbs(expected As Double, actual As Double)
-        Assert.True(Math.Abs(actual - expected) <= 0.0001, $"expected {expected:R}, got {actual:R}")
-    End Sub
-
     Private Shared Sub Check(o As EngineOutput, problem As Integer, f As Double, q As Double, cuTotal As Double)
         Assert.Equal("no", o.Message(problem))
         Near(f, o.Value(problem, "f (BLM)"))

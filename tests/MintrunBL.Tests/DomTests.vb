@@ -35,10 +35,10 @@ Public Class DomTests
             """DOM1"",""Concentration""",
             "144,0,-5,""y"",""DOM1""" & vbLf & "145,0,-5,""y"",""DOM2"""))
         Assert.Equal("no", o.Message(0))
-        AqueousSpeciationTests.Near(cu, o.Value(0, "Cu+2", "Concentration"), 0.0005)
-        AqueousSpeciationTests.Near(cuDom, o.Value(0, "Cu+2", "Bound to DOM"), 0.0005)
-        AqueousSpeciationTests.Near(caDom, o.Value(0, "Ca+2", "Bound to DOM"), 0.0005)
-        AqueousSpeciationTests.Near(freeSites, o.Value(0, "DOM1", "Concentration"), 0.0005)
+        Near(cu, o.Value(0, "Cu+2", "Concentration"), 0.0005)
+        Near(cuDom, o.Value(0, "Cu+2", "Bound to DOM"), 0.0005)
+        Near(caDom, o.Value(0, "Ca+2", "Bound to DOM"), 0.0005)
+        Near(freeSites, o.Value(0, "DOM1", "Concentration"), 0.0005)
     End Sub
 
     ''' <summary>The header literal that sets Vmt60 (the 2.6 layout), which the SHM and NICA blocks need.</summary>
@@ -79,12 +79,12 @@ Public Class DomTests
             "998,0,-5,""y"",""DL charge""",
             "6,1" & vbLf & "1008,0,0,""(6)DL charge"""))
         Assert.Equal("no", o.Message(0))
-        AqueousSpeciationTests.Near(0.00000000025579488608165673, o.Value(0, "Cu+2", "Concentration"), 0.0005)
-        AqueousSpeciationTests.Near(0.0000009996730566770224, o.Value(0, "Cu+2", "Bound to DOM"), 0.0005)
-        AqueousSpeciationTests.Near(0.00003415438549792168, o.Value(0, "Ca+2", "Bound to DOM"), 0.0005)
-        AqueousSpeciationTests.Near(0.0000006636096300696277, o.Value(0, "HA2-Cu(6)(aq)", "Concentration"), 0.0005)
-        AqueousSpeciationTests.Near(0.00002862041844377176, o.Value(0, "(6)Ca+2D(aq)", "Concentration"), 0.0005)
-        AqueousSpeciationTests.Near(0.000002685784661439692, o.Value(0, "(6)Na+1D(aq)", "Concentration"), 0.0005)
+        Near(0.00000000025579488608165673, o.Value(0, "Cu+2", "Concentration"), 0.0005)
+        Near(0.0000009996730566770224, o.Value(0, "Cu+2", "Bound to DOM"), 0.0005)
+        Near(0.00003415438549792168, o.Value(0, "Ca+2", "Bound to DOM"), 0.0005)
+        Near(0.0000006636096300696277, o.Value(0, "HA2-Cu(6)(aq)", "Concentration"), 0.0005)
+        Near(0.00002862041844377176, o.Value(0, "(6)Ca+2D(aq)", "Concentration"), 0.0005)
+        Near(0.000002685784661439692, o.Value(0, "(6)Na+1D(aq)", "Concentration"), 0.0005)
     End Sub
 
     ' Job 2: SHM (Idom 5), humic acid 20 mg/L in slot 6 (shm_ha_par.txt, shm_ha_sp.txt): four type-A
@@ -104,11 +104,11 @@ Public Class DomTests
             "6,2" & vbLf & "1703,0,0,""Psi0 HS""" & vbLf & "1705,0,0,""Psid HS""", 0.01),
             "shm_sites.txt", "1" & vbLf & """default"",4,0,0" & vbLf & "1,2,3,4" & vbLf & "2" & vbLf & "0.8,0.2")
         Assert.Equal("no", o.Message(0))
-        AqueousSpeciationTests.Near(0.000000618252673503068, o.Value(0, "Cu+2", "Concentration"))
-        AqueousSpeciationTests.Near(0.0000002322035360919498, o.Value(0, "Cu+2", "Bound to DOM"))
-        AqueousSpeciationTests.Near(0.000022945874417799193, o.Value(0, "Ca+2", "Bound to DOM"))
-        AqueousSpeciationTests.NearAbs(-65.65096575261528, o.Value(0, "Psi-o(6)"), 0.01)
-        AqueousSpeciationTests.NearAbs(-49.483062532621396, o.Value(0, "Psi-d(6)"), 0.01)
+        Near(0.000000618252673503068, o.Value(0, "Cu+2", "Concentration"))
+        Near(0.0000002322035360919498, o.Value(0, "Cu+2", "Bound to DOM"))
+        Near(0.000022945874417799193, o.Value(0, "Ca+2", "Bound to DOM"))
+        NearAbs(-65.65096575261528, o.Value(0, "Psi-o(6)"), 0.01)
+        NearAbs(-49.483062532621396, o.Value(0, "Psi-d(6)"), 0.01)
     End Sub
 
     ' Job 2, gel: the same humic acid with one band and component 1799, which loads the gel species of
@@ -128,12 +128,12 @@ Public Class DomTests
             vbLf & "1799,0,-5,""y"",""HS gel""",
             "6,2" & vbLf & "1703,0,0,""Psi0 HS""" & vbLf & "1705,0,0,""Psid HS""", 0.01))
         Assert.Equal("no", o.Message(0))
-        AqueousSpeciationTests.Near(0.0000006738271109773192, o.Value(0, "Cu+2", "Concentration"))
-        AqueousSpeciationTests.Near(0.00000016306056241503032, o.Value(0, "Cu+2", "Bound to DOM"))
-        AqueousSpeciationTests.Near(0.000024710708371224633, o.Value(0, "Ca+2", "Bound to DOM"))
-        AqueousSpeciationTests.NearAbs(-70.1390499090808, o.Value(0, "Psi-o(6)"), 0.01)
-        AqueousSpeciationTests.Near(0.0000000031207222905854805, o.Value(0, "Cu+2 gel(6)(aq)", "Concentration"))
-        AqueousSpeciationTests.Near(0.000002549012732207433, o.Value(0, "HS gel", "Concentration"))
+        Near(0.0000006738271109773192, o.Value(0, "Cu+2", "Concentration"))
+        Near(0.00000016306056241503032, o.Value(0, "Cu+2", "Bound to DOM"))
+        Near(0.000024710708371224633, o.Value(0, "Ca+2", "Bound to DOM"))
+        NearAbs(-70.1390499090808, o.Value(0, "Psi-o(6)"), 0.01)
+        Near(0.0000000031207222905854805, o.Value(0, "Cu+2 gel(6)(aq)", "Concentration"))
+        Near(0.000002549012732207433, o.Value(0, "HS gel", "Concentration"))
     End Sub
 
     ' Job 4: a counter-ion (diffuse-layer) database for the SHM humic slot (dl_humic.txt: H+, Na+,
@@ -152,11 +152,11 @@ Public Class DomTests
             vbLf & "998,0,-5,""y"",""DL charge""",
             "6,3" & vbLf & "1703,0,0,""Psi0 HS""" & vbLf & "1705,0,0,""Psid HS""" & vbLf & "1008,0,0,""(6)DL charge""", 0.01, "n"))
         Assert.Equal("no", o.Message(0))
-        AqueousSpeciationTests.Near(0.0000006723518333166947, o.Value(0, "Cu+2", "Concentration"))
-        AqueousSpeciationTests.Near(0.00000016489629889581656, o.Value(0, "Cu+2", "Bound to DOM"))
-        AqueousSpeciationTests.Near(0.000025929971617964123, o.Value(0, "Ca+2", "Bound to DOM"))
-        AqueousSpeciationTests.NearAbs(-70.17625547301988, o.Value(0, "Psi-o(6)"), 0.01)
-        AqueousSpeciationTests.Near(0.000003412567653646858, o.Value(0, "(6)Ca+2D(aq)", "Concentration"))
-        AqueousSpeciationTests.Near(0.00000035669630768892875, o.Value(0, "(6)Na+1D(aq)", "Concentration"))
+        Near(0.0000006723518333166947, o.Value(0, "Cu+2", "Concentration"))
+        Near(0.00000016489629889581656, o.Value(0, "Cu+2", "Bound to DOM"))
+        Near(0.000025929971617964123, o.Value(0, "Ca+2", "Bound to DOM"))
+        NearAbs(-70.17625547301988, o.Value(0, "Psi-o(6)"), 0.01)
+        Near(0.000003412567653646858, o.Value(0, "(6)Ca+2D(aq)", "Concentration"))
+        Near(0.00000035669630768892875, o.Value(0, "(6)Na+1D(aq)", "Concentration"))
     End Sub
 End Class

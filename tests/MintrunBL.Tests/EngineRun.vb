@@ -62,6 +62,21 @@ Public Module EngineRun
         Return Text.RegularExpressions.Regex.Match(src, """([^""]*" & version.Replace(".", "\.") & " input file)""").Groups(1).Value
     End Function
 
+    ''' <summary>actual within a relative tolerance of expected (1e-4 unless given).</summary>
+    Public Sub Near(expected As Double, actual As Double, Optional relative As Double = 0.0001)
+        Assert.True(Math.Abs(actual - expected) <= relative * Math.Abs(expected),
+                    $"expected {expected:R}, got {actual:R}")
+    End Sub
+
+    ''' <summary>actual within an absolute tolerance of expected (1e-4 unless given).</summary>
+    Public Sub NearAbs(expected As Double, actual As Double, Optional tolerance As Double = 0.0001)
+        Assert.True(Math.Abs(actual - expected) <= tolerance, $"expected {expected:R}, got {actual:R}")
+    End Sub
+
+    Public Function Lines(ParamArray items() As String) As String
+        Return String.Join(vbLf, items)
+    End Function
+
     Public Sub WriteCrLf(fileName As String, text As String)
         File.WriteAllText(fileName, text.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf))
     End Sub

@@ -7,18 +7,6 @@
 Public Class SolidsTests
     Private Const Davies As String = "0,0,1,1,0,0,0,0,1,0,0,0,0"
 
-    Private Shared Sub Near(expected As Double, actual As Double)
-        AqueousSpeciationTests.Near(expected, actual)
-    End Sub
-
-    Private Shared Sub NearAbs(expected As Double, actual As Double)
-        AqueousSpeciationTests.NearAbs(expected, actual)
-    End Sub
-
-    Private Shared Function Lines(ParamArray items() As String) As String
-        Return String.Join(vbLf, items)
-    End Function
-
     ' Ca 1 mM, CO3 2 mM, Cu 10 uM, Cl 2 mM at pH 8 (the solution of jobs 1, 2b and 4a).
     Private Shared ReadOnly CarbonateWater As String = Lines("330,0,-8,""y"",""H+1""", "150,1.0E-03,-3,""y"",""Ca+2""",
         "231,1.0E-05,-5,""y"",""Cu+2""", "140,2.0E-03,-3,""y"",""CO3-2""", "180,2.0E-03,-2.7,""y"",""Cl-1""")
