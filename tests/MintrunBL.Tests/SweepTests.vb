@@ -129,5 +129,6 @@ Public Class SweepTests
             """This file contains 3 problems""", """Sweep - increment"",""Output list"",""Output list"",""pH""",
             """Eh"",""mV""", """Cu+2"",""Concentration""", """Cu+1"",""Concentration""", """CuCl2-1"",""Concentration""",
             """Cu+2"",""Total dissolved"""}, File.ReadAllLines(Path.Combine(folder, "vmint2.out")))
+        Directory.Delete(folder, True)
     End Sub
 End Class
