@@ -968,7 +968,7 @@ namespace Sylanix.Spreadsheets {
             if (isValidWorksheetName) {
                 outputtedResults.TableName = worksheetName;
                 var worksheet = ExcelPackage.Workbook.Worksheets[worksheetName];
-                var dataTableExcelRange = worksheet.Cells[dataTableAddress];
+                var dataTableExcelRange = worksheet.Cells[dataTableAddress ?? UsedRangeAddress(worksheet)];
                 var maxNumOfRows = (dataTableExcelRange.End.Row - dataTableExcelRange.Start.Row);
                 int colOrdinal = 0;
                 int rowOrdinal = dataTableExcelRange.Start.Row;
@@ -1025,7 +1025,7 @@ namespace Sylanix.Spreadsheets {
             if (isValidWorksheetIndex) {
                 var worksheet = ExcelPackage.Workbook.Worksheets.ElementAt((int)worksheetIndex);
                 outputtedResults.TableName = worksheet.Name;
-                var dataTableExcelRange = worksheet.Cells[dataTableAddress];
+                var dataTableExcelRange = worksheet.Cells[dataTableAddress ?? UsedRangeAddress(worksheet)];
                 var maxNumOfRows = (dataTableExcelRange.End.Row - dataTableExcelRange.Start.Row);
                 int colOrdinal = 0;
                 int rowOrdinal = dataTableExcelRange.Start.Row;
@@ -1071,6 +1071,15 @@ namespace Sylanix.Spreadsheets {
                 }
             }
             return outputtedResults;
+        }
+
+        //The range of the cells that hold values (Dimension also counts formatted columns); A1 on an empty worksheet.
+        private static string UsedRangeAddress(ExcelWorksheet worksheet) {
+            var cells = worksheet.Cells.Where(cell => cell.Value != null).ToList();
+            if (cells.Count == 0) {
+                return "A1";
+            }
+            return ExcelCellBase.GetAddress(cells.Min(cell => cell.Start.Row), cells.Min(cell => cell.Start.Column), cells.Max(cell => cell.End.Row), cells.Max(cell => cell.End.Column));
         }
 
         public FileInfo SaveToFile() {

@@ -250,6 +250,8 @@ public class Data2ExcelControllerTests
             + string.Join(";", t.Rows.Cast<DataRow>().Select(r => string.Join(",", r.ItemArray)));
         Assert.Equal("Data:name,score:ann,1;bob,2", text(reader.GetDataTableFromWorksheet("Data", "B2:C20", true)));
         Assert.Equal("Data:name,score:ann,1;bob,2;,;,;name,score;cat,3", text(reader.GetDataTableFromWorksheet(0u, "B2:C8")));
+        Assert.Equal("Data:name,score:ann,1;bob,2", text(reader.GetDataTableFromWorksheet("Data", stopOnEmptyRow: true)));
+        Assert.Equal("Data:name,score:ann,1;bob,2;,;,;name,score;cat,3", text(reader.GetDataTableFromWorksheet(0u)));
         Assert.Equal("::", text(reader.GetDataTableFromWorksheet("Other", "B2:C8")));
         Assert.Equal("::", text(reader.GetDataTableFromWorksheet(1u, "B2:C8")));
         reader.SaveToFile();
