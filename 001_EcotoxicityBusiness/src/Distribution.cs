@@ -29,10 +29,10 @@ namespace Ecotoxicity.Business
 
         public abstract double InverseCumulativeDistribution(double p);
 
-        //Anderson-Darling statistic of the fitted sample against the fitted CDF
+        //Anderson-Darling statistic of the fitted sample against the fitted CDF; infinite when the fit did not succeed
         public void GetADValue()
         {
-            ADValue = Formulas.AndersonDarlingStatistics(Data.Sample.Select(x => CDF(x)).ToArray());
+            ADValue = Success ? Formulas.AndersonDarlingStatistics(Data.Sample.Select(x => CDF(x)).ToArray()) : double.PositiveInfinity;
         }
 
         //HC5 from the fitted distribution; its limits from a parametric bootstrap:

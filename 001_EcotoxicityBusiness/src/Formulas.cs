@@ -81,7 +81,7 @@ namespace Ecotoxicity.Business
                 double increase = (data[Convert.ToInt32(data.Length/increment)] - data[Convert.ToInt32(data.Length/increment - 1)])/( increment );
                 return data[Convert.ToInt32(data.Length/increment-1)] + increase;
             }
-            return data[Convert.ToInt32(data.Length/increment) - 1];
+            return data[(int)Math.Ceiling(data.Length/increment) - 1];
         }
     }
 }

@@ -58,7 +58,8 @@ namespace Ecotoxicity.Business
         public override double CDF(double x)
         {
             double retVal = 0;
-            retVal = 1 - Math.Exp(-Math.Pow((x - this.Eta), 2) / (2 * Math.Pow(this.Alpha, 2)));
+            if (x >= this.Eta)
+                retVal = 1 - Math.Exp(-Math.Pow((x - this.Eta), 2) / (2 * Math.Pow(this.Alpha, 2)));
             return retVal;
         }
 

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using Ecotoxicity.Business;
 using Ecotoxicity.Business.Distributions;
 using Xunit;
@@ -16,10 +17,11 @@ namespace Ecotoxicity.Business.Tests
 
         static readonly string KTableDirectory = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
 
-        static SampleData Data()
+        static SampleData Data(params double[] sample)
         {
-            var data = new SampleData(Sample.Length);
-            Array.Copy(Sample, data.Sample, Sample.Length);
+            if (sample.Length == 0) sample = Sample;
+            var data = new SampleData(sample.Length);
+            Array.Copy(sample, data.Sample, sample.Length);
             data.GetMean();
             data.GetVariance();
             return data;
@@ -72,6 +74,41 @@ namespace Ecotoxicity.Business.Tests
                 foreach (var p in new[] { 0.05, 0.5, 0.9 })
                     Assert.Equal(p, distribution.CDF(distribution.InverseCumulativeDistribution(p)), 9);
             }
+
+            // a low outlier below Rayleigh's eta (-0.0243): CDF 0 there, so the Anderson-Darling statistic is infinite
+            var rayleigh = new Rayleigh();
+            rayleigh.FitData(Data(-0.4, 0.9, 1.0, 1.1, 1.2, 1.3, 1.4, 1.5));
+            rayleigh.GetADValue();
+            Assert.Equal(0, rayleigh.CDF(-0.4));
+            Assert.Equal(double.PositiveInfinity, rayleigh.ADValue);
+        }
+
+        [Fact]
+        public void FitsOutsideTheirSupportRankLast()
+        {
+            // log10 of 0.45, 3.2, 8, 15, 27, 46, 90, 160, 300 ug/L: Exponential, Weibull and Gamma (fitted on x > 0) give CDF 0
+            // to the negative value; the best fit is Logistic (mu l1, s l2), HC5 = mu + s ln(0.05 / 0.95)
+            var data = Data(Math.Log10(0.45), Math.Log10(3.2), Math.Log10(8), Math.Log10(15), Math.Log10(27), Math.Log10(46),
+                Math.Log10(90), Math.Log10(160), Math.Log10(300));
+            var distributions = new DistributionCollection(data);
+            foreach (var distribution in distributions)
+            {
+                distribution.FitData(data);
+                distribution.GetADValue();
+            }
+            Distribution best = distributions.GetBestFit();
+            Assert.Equal(new[] { "Exponential", "Weibull", "Gamma" }, distributions.Where(d => double.IsPositiveInfinity(d.ADValue)).Select(d => d.DistributionName));
+            Assert.Equal("Logistic", best.DistributionName);
+            best.GetHC5(KTableDirectory);
+            Assert.Equal(-0.2228144727993271, best.HC5, 9);
+            Assert.True(best.LLHC5 < best.HC5 && best.HC5 < best.ULHC5);
+
+            // no value in its support: the fit fails and keeps an infinite statistic
+            var gamma = new Gamma();
+            gamma.FitData(Data(-0.5, -0.2));
+            gamma.GetADValue();
+            Assert.False(gamma.Success);
+            Assert.Equal(double.PositiveInfinity, gamma.ADValue);
         }
 
         [Fact]

@@ -62,10 +62,13 @@ namespace Ecotoxicity.Business.Tests
             Assert.Equal(207.2, Formulas.ConvertMolToMicroGram(1e-6), 9);
             // -n - sum (2i-1)(ln F(i) + ln(1 - F(n+1-i))) / n
             Assert.Equal(0.3660280874077375, Formulas.AndersonDarlingStatistics(new List<double> { 0.7, 0.1, 0.4 }), 12);
-            // percentiles on the (n+1) basis
+            // interpolated where n p / 100 is whole, else nearest rank (rank = ceiling of n p / 100)
             Assert.Equal(1.05, Formulas.GetPercentile(5, Enumerable.Range(1, 20).Select(i => (double)i).ToArray()), 12);
             Assert.Equal(2.5, Formulas.GetPercentile(50, new double[] { 4, 1, 3, 2 }), 12);
             Assert.Equal(10, Formulas.GetPercentile(95, Enumerable.Range(1, 10).Select(i => (double)i).ToArray()), 12);
+            Assert.Equal(30, Formulas.GetPercentile(50, new double[] { 50, 10, 40, 20, 30 }), 12);
+            Assert.Equal(5, Formulas.GetPercentile(50, Enumerable.Range(1, 9).Select(i => (double)i).ToArray()), 12);
+            Assert.Equal(1, Formulas.GetPercentile(5, Enumerable.Range(1, 8).Select(i => (double)i).ToArray()), 12);
         }
     }
 }

@@ -36,15 +36,17 @@ namespace Ecotoxicity.Business.Distributions
             return new Gamma();
         }
 
-        //Maximum likelihood: the shape solves ln(shape) - digamma(shape) = ln(mean) - mean(ln x); rate = shape / mean
+        //Maximum likelihood on the values in the support (x > 0), as Weibull skips the others:
+        //the shape solves ln(shape) - digamma(shape) = ln(mean) - mean(ln x); rate = shape / mean
         public override void FitData(SampleData data)
         {
             this.Data = data;
-            double mean = data.Sample.Average();
-            double s = Math.Log(mean) - data.Sample.Average(x => Math.Log(x));
+            double[] sample = data.Sample.Where(x => x > 0).DefaultIfEmpty(double.NaN).ToArray();
+            double mean = sample.Average();
+            double s = Math.Log(mean) - sample.Average(x => Math.Log(x));
 
-            double shape;
-            this.Success = Brent.TryFindRoot(k => Math.Log(k) - SpecialFunctions.DiGamma(k) - s, 1e-8, 1e8, 1e-12, 1000, out shape);
+            double shape = double.NaN;
+            this.Success = !double.IsNaN(s) && Brent.TryFindRoot(k => Math.Log(k) - SpecialFunctions.DiGamma(k) - s, 1e-8, 1e8, 1e-12, 1000, out shape);
 
             this.Shape = shape;
             this.Rate = shape / mean;
@@ -58,7 +60,7 @@ namespace Ecotoxicity.Business.Distributions
 
         public override double CDF(double x)
         {
-            return MathNet.Numerics.Distributions.Gamma.CDF(this.Shape, this.Rate, x);
+            return x > 0 ? MathNet.Numerics.Distributions.Gamma.CDF(this.Shape, this.Rate, x) : 0;
         }
 
         public override double InverseCumulativeDistribution(double p)
