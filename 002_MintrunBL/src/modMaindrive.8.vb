@@ -44,8 +44,8 @@ Partial Module modMaindrive
 
 
                 ' Types 1 and 10 are applied even when the component is absent (j = 0); the other
-                ' types here need j.
-                If (j <> 0 Or mTyptitr(isaver) = 1 Or mTyptitr(isaver) = 10) Then
+                ' types here need j. Type 2 (temperature) goes below even when its id is a component.
+                If ((j <> 0 And mTyptitr(isaver) <> 2) Or mTyptitr(isaver) = 1 Or mTyptitr(isaver) = 10) Then
 
                     ' For type 8, z = 1000 and TempK = 298.15 give Gx = -1000 * 5040.24 / 298150 ≈
                     ' -16.905.
@@ -159,8 +159,19 @@ Partial Module modMaindrive
 
 
                 ElseIf (mTyptitr(isaver) = 2) Then
-                    ' z is read in Celsius.
+                    ' z is read in Celsius. The log K go back to those prep saved (Gk_Orig of Idom 6 by
+                    ' its shift), then prep corrects them and sets the activity constants at the new
+                    ' temperature; mGk2, which each pass starts from, takes the aqueous ones.
                     TempK = CSng(z + 273.16#)
+                    For ii = Nn(1) + 1 To UBound(mGkold)
+                        Gk(ii) = mGkold(ii)
+                        If Idom = 6 Then Gk_Orig(ii) = Gk_Orig(ii) + Dh(ii) * Vh
+                    Next ii
+                    Vh = ((298.16 - TempK) / (298.16 * TempK * 2.302585F * 8.314F * 0.001))
+                    Call prep()
+                    For ii = Nn(1) + 1 To Nn(1) + Nn(2)
+                        mGk2(ii) = Gk(ii)
+                    Next ii
 
                 End If
             Next isaver
@@ -183,8 +194,9 @@ Partial Module modMaindrive
                 Gx(j) = -1.0# * mUvalue(Iprob)
                 X(j) = 10 ^ Gx(j)
             End If
-            ' Both sweeps apply the value itself (for pH, 9 gives pH 9).
-            Gk(i) = mUvalue(Iprob)
+            ' Both sweeps apply the value itself (for pH, 9 gives pH 9); a no-increment gas value is
+            ' its log pressure, so the gas takes log K - log P as from its type-3 line.
+            If (opp = 1 And mMulgen = "Sweep - no increment") Then Gk(i) = mStartval + mStartval2 - mUvalue(Iprob) Else Gk(i) = mUvalue(Iprob)
             If (Aqflag(i) > 0.0 And Iprob > 1) Then Aqflag(i) = Aqflag(i) + mValinc
             If (DI_Diagram = True And pdinitial = 1) Then
                 Call iadxx(mDI_Compid)
@@ -309,10 +321,10 @@ Partial Module modMaindrive
 
         ElseIf (mMulgen = "Evaporation") Then
 
-            ' Totals are rebuilt from mTorig times the factor, so the factors are absolute.
-            ' SC_Solcon and C keep no originals, so they are scaled by the ratio of successive
-            ' factors instead. For example, factors 2 then 3 give a second-problem step of 1.5 and
-            ' an overall factor of 3. The previous factor must not be zero.
+            ' The first sub-problem takes mTorig times the factor; later ones scale the totals in
+            ' place by the ratio of successive factors, as SC_Solcon and C (no originals) are, so
+            ' the factors stay absolute. For example, factors 2 then 3 give a second-problem step of
+            ' 1.5 and an overall factor of 3. The previous factor must not be zero.
             For j = 1 To Nnn
                 If (Idx(j) = 1703 Or Idx(j) = 1705 Or Idx(j) = 1799 Or Idx(j) = 1803 Or Idx(j) = 1805 Or Idx(j) = 1601 Or Idx(j) = 1602 Or Idx(j) = 1603 Or Idx(j) = 1621 Or Idx(j) = 1622 Or Idx(j) = 1623) Then
                     T(j) = 1.0E-16
