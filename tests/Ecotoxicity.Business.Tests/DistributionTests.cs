@@ -27,9 +27,9 @@ namespace Ecotoxicity.Business.Tests
             return data;
         }
 
-        static Distribution Fitted(Distribution distribution)
+        static Distribution Fitted(Distribution distribution, SampleData data = null)
         {
-            distribution.FitData(Data());
+            distribution.FitData(data ?? Data());
             distribution.GetADValue();
             return distribution;
         }
@@ -76,9 +76,7 @@ namespace Ecotoxicity.Business.Tests
             }
 
             // a low outlier below Rayleigh's eta (-0.0243): CDF 0 there, so the Anderson-Darling statistic is infinite
-            var rayleigh = new Rayleigh();
-            rayleigh.FitData(Data(-0.4, 0.9, 1.0, 1.1, 1.2, 1.3, 1.4, 1.5));
-            rayleigh.GetADValue();
+            var rayleigh = Fitted(new Rayleigh(), Data(-0.4, 0.9, 1.0, 1.1, 1.2, 1.3, 1.4, 1.5));
             Assert.Equal(0, rayleigh.CDF(-0.4));
             Assert.Equal(double.PositiveInfinity, rayleigh.ADValue);
         }
@@ -92,10 +90,7 @@ namespace Ecotoxicity.Business.Tests
                 Math.Log10(90), Math.Log10(160), Math.Log10(300));
             var distributions = new DistributionCollection(data);
             foreach (var distribution in distributions)
-            {
-                distribution.FitData(data);
-                distribution.GetADValue();
-            }
+                Fitted(distribution, data);
             Distribution best = distributions.GetBestFit();
             Assert.Equal(new[] { "Exponential", "Weibull", "Gamma" }, distributions.Where(d => double.IsPositiveInfinity(d.ADValue)).Select(d => d.DistributionName));
             Assert.Equal("Logistic", best.DistributionName);
@@ -104,9 +99,7 @@ namespace Ecotoxicity.Business.Tests
             Assert.True(best.LLHC5 < best.HC5 && best.HC5 < best.ULHC5);
 
             // no value in its support: the fit fails and keeps an infinite statistic
-            var gamma = new Gamma();
-            gamma.FitData(Data(-0.5, -0.2));
-            gamma.GetADValue();
+            var gamma = Fitted(new Gamma(), Data(-0.5, -0.2));
             Assert.False(gamma.Success);
             Assert.Equal(double.PositiveInfinity, gamma.ADValue);
         }
