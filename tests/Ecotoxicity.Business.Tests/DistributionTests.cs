@@ -102,6 +102,10 @@ namespace Ecotoxicity.Business.Tests
             var gamma = Fitted(new Gamma(), Data(-0.5, -0.2));
             Assert.False(gamma.Success);
             Assert.Equal(double.PositiveInfinity, gamma.ADValue);
+            // no positive mean: no exponential fit, no exception
+            var exponential = Fitted(new Exponential(), Data(-1.9, -0.5, 0.2));
+            Assert.False(exponential.Success);
+            Assert.Equal(double.PositiveInfinity, exponential.ADValue);
         }
 
         [Fact]

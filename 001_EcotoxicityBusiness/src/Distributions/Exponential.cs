@@ -38,6 +38,10 @@ namespace Ecotoxicity.Business.Distributions
         public override void FitData(SampleData data)
         {
             this.Data = data;
+            //no positive mean gives no exponential fit (as Gamma and Weibull fit only their support)
+            this.Success = data.Mean > 0;
+            if (!this.Success)
+                return;
             MathNet.Numerics.Distributions.Exponential newExponential = new MathNet.Numerics.Distributions.Exponential(1.0 / data.Mean);
 
             this.Mean = data.Mean;
@@ -47,8 +51,6 @@ namespace Ecotoxicity.Business.Distributions
 
             this.Parameters.Clear();
             this.Parameters.Add("lambda", 1/this.Mean);
-
-            this.Success = true;
         }
 
 
