@@ -17,6 +17,7 @@ Partial Module modMaindrive
 
         If (Iprob = 1 And (mMulgen = "Irregular sweep" Or mMulgen = "Evaporation")) Then
             ReDim mTorig(Nnn)
+            mTorigIdx = Idx.Clone()
             For ii = 1 To Nnn
                 mTorig(ii) = T(ii)
             Next ii
@@ -63,19 +64,15 @@ Partial Module modMaindrive
                                 If (Gasp_id(jj) = "CO2 (g)") Then Gaspress(jj) = Log10(z)
                             Next jj
                         Else
-                            ' For type 6, z = 7 gives Gx = -7, X = 1E-7 and Gk(i) = 7; other types
-                            ' give the opposite signs.
+                            ' For type 6, z = 7 gives Gx = -7, X = 1E-7 and Gk(i) = 7; type 11 gives the
+                            ' opposite signs; type 8 keeps its Gx (-pe) from above and gets Gk(i) = pe.
                             If (mTyptitr(isaver) = 6) Then
                                 Gx(j) = -1.0 * z
-                            Else
+                            ElseIf (mTyptitr(isaver) = 11) Then
                                 Gx(j) = z
                             End If
                             X(j) = 10 ^ Gx(j)
-                            If (mTyptitr(isaver) = 6) Then
-                                Gk(i) = z
-                            Else
-                                Gk(i) = -z
-                            End If
+                            Gk(i) = -Gx(j)
                         End If
 
 

@@ -72,6 +72,7 @@ Partial Module modMaindrive
     Private mSweepva(500) As Double
     Private mTitrsecond As Integer
     Private mTorig() As Double
+    Private mTorigIdx() As Integer
     Private mTrinos(10) As Integer
     Private mTrisite1(10, 16) As Integer
     Private mTrisite2(10, 16) As Integer

@@ -129,6 +129,36 @@ Public Class SweepTests
     End Sub
 
     <Fact>
+    Public Sub IrregularSweepTakesEhInMillivolts()
+        ' Eh item (type 8) 50, 150, 250 mV at pH 7.5, Cu+/Cu+2 couple (figures: the same water solved alone at pe 0.845224,
+        ' 2.535672, 4.22612).
+        Dim o = Run(Minin("Irregular sweep", 3, """Output list""", """pH""", Lines("""Eh"",""mV""", """Cu+2"",""Concentration""",
+            """Cu+1"",""Concentration"""), Lines("330,0.0,-7.0,""y"",""H+1""", "231,2e-05,-5.0,""y"",""Cu+2""", "500,0.005,-2.3,""y"",""Na+1""",
+            "180,0.005,-2.3,""y"",""Cl-1""", "140,0.0005,-3.5,""y"",""CO3-2""", "1,0.0,-1.0,""y"",""e-1""", "230,0.0,-8.0,""y"",""Cu+1"""),
+            Lines("3,2", "330,7.5,0,""H+1""", "1,0.845224,0,""e-1"""), Lines("1", "8,1", "50.0", "150.0", "250.0")))
+        Check(o, " ", {{7.5, 50, 0.000000030020, 0.0000016644}, {7.5, 150, 0.0000010997, 0.0000012436},
+            {7.5, 250, 0.0000039935, 0.000000092088}})
+    End Sub
+
+    <Fact>
+    Public Sub IrregularSweepRebuildsTheSurfaceSitesOfEachComponent()
+        ' Surface 1 solid concentration (type 17) 0.3, 0.3, 0.6 g/L of hydrous ferric oxide (DLM, I fixed at 0.02 M), the
+        ' potential component listed before the sites (figures: the same water alone at 6e-4 and 1.2e-3 M =FeOH).
+        Dim o = Run(Lines("""" & HeaderLiteral("3.1") & """", """-""", "0", """-""", """thermo.vdb""", """type6.vdb""", """comp.vdb""",
+            """no""", "25", """Celsius""", "0.02", """-""", "0,0,1,1,0,0,1,0,1,0,1,0,0", """MULTI / SWEEP""", """Irregular sweep""", "3",
+            """Output list""", "4", """pH""", """Cu+2"",""Total sorbed""", """Cu+2"",""Total dissolved""", """Psi-o(1)"","" """, "4,1,7",
+            "0.3,600,0,0,1,""Plane"",0,""hfo_dlm.vdb"",0,0,"""",""""", """Components""", "6", "330,0,-6,""y"",""n"",""H+1""",
+            "231,2.0E-05,-5,""y"",""n"",""Cu+2""", "500,0.02,-2,""y"",""n"",""Na+1""", "180,0.02,-2,""y"",""n"",""Cl-1""",
+            "1601,0,-1.9,""y"",""n"",""Psi0""", "1611,6E-4,-4,""y"",""n"",""=FeOH""", """end of components""", "3,1", "330,6,0,""H+1""",
+            "6,1", "1601,0,0,""Psi1601""", """""", """end""", "1", "17,0", "0.3", "0.3", "0.6"))
+        Assert.Equal(3, o.ProblemCount)
+        For p = 0 To 2
+            Assert.Equal("no", o.Message(p))
+            Near({0.0000187391, 0.0000187391, 0.0000193768}(p), o.Value(p, "Cu+2", "Total sorbed"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub DiagramRunsEveryPointOfTheSecondAxis()
         ' pH 6, 7, 8 at Eh 100 mV and at 300 mV (y axis: 2 points, start 100, step 200; the first
         ' point is the type-3 pe, 100 mV = pe 1.690448 at 298.16 K), Cu+/Cu+2 couple present.
