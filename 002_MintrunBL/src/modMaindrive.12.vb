@@ -468,7 +468,7 @@ Partial Module modMaindrive
                 ' Totals are rebuilt from mTorig each time, so repeated sweep steps do not
                 ' compound the factor; each component finds its saved total by its id, as rows
                 ' move after the first problem. Components absent from the run are skipped.
-                modGlodek.T(modGlodek.Iadx) = mTorig(Array.IndexOf(mTorigIdx, modGlodek.Idx(modGlodek.Iadx))) * mF1811
+                modGlodek.T(modGlodek.Iadx) = mTorig(Array.IndexOf(mTorigIdx, j)) * mF1811
             End If
         Next
         ' Only fulvic acid gets log K changes. For Idom 6 the sub ends after resetting totals.
@@ -477,7 +477,7 @@ Partial Module modMaindrive
             If modGlodek.Iadx <= 0 Then
                 'continue
             Else
-                modGlodek.T(modGlodek.Iadx) = mTorig(Array.IndexOf(mTorigIdx, modGlodek.Idx(modGlodek.Iadx))) * mF1811
+                modGlodek.T(modGlodek.Iadx) = mTorig(Array.IndexOf(mTorigIdx, Idomsum)) * mF1811
             End If
             ' Species are picked by Idy\10000 lying in the component range. For 1811 to 1879
             ' that is Idy from 18110000 up to just below 18799999.
@@ -557,7 +557,7 @@ Partial Module modMaindrive
             If modGlodek.Iadx <= 0 Then
                 'continue
             Else
-                modGlodek.T(modGlodek.Iadx) = mTorig(Array.IndexOf(mTorigIdx, modGlodek.Idx(modGlodek.Iadx))) * mF1811
+                modGlodek.T(modGlodek.Iadx) = mTorig(Array.IndexOf(mTorigIdx, j)) * mF1811
             End If
         Next
         IDOMBEG = IDOMBEG * 10000
