@@ -35,17 +35,39 @@ Partial Module modMaindrive
         Next n
 
         ' One value is read from unit 1 per titrated item per problem, in mIdxtitr order, so the
-        ' read position stays in step only if mNctitr matches the file.
+        ' read position stays in step only if mNctitr matches the file. A temperature item (type 2)
+        ' takes effect as its value is read, before the other items: prep resets the log K they set.
         If (mMulgen = "Irregular sweep") Then
+            Dim zvalues(mNctitr) As Double
+            For isaver = 1 To mNctitr
+                Input(1, z)
+                zvalues(isaver) = z
+                If (mTyptitr(isaver) = 2) Then
+                    ' z is read in Celsius. The log K go back to those prep saved (Gk_Orig of Idom 6 by
+                    ' its shift), then prep corrects them and sets the activity constants at the new
+                    ' temperature; mGk2, which each pass starts from, takes the aqueous ones.
+                    TempK = CSng(z + 273.16#)
+                    For ii = Nn(1) + 1 To UBound(mGkold)
+                        Gk(ii) = mGkold(ii)
+                        If Idom = 6 Then Gk_Orig(ii) = Gk_Orig(ii) + Dh(ii) * Vh
+                    Next ii
+                    Vh = ((298.16 - TempK) / (298.16 * TempK * 2.302585F * 8.314F * 0.001))
+                    Call prep()
+                    For ii = Nn(1) + 1 To Nn(1) + Nn(2)
+                        mGk2(ii) = Gk(ii)
+                    Next ii
+                End If
+            Next isaver
             For isaver = 1 To mNctitr
                 Call iadxx(mIdxtitr(isaver))
                 j = Iadx
                 Call Titrate_Findcomp(i, isaver, 0)
-                Input(1, z)
+                z = zvalues(isaver)
 
 
                 ' Types 1 and 10 are applied even when the component is absent (j = 0); the other
-                ' types here need j. Type 2 (temperature) goes below even when its id is a component.
+                ' types here need j. Type 2 (temperature), applied above, stays out even when its id
+                ' is a component.
                 If ((j <> 0 And mTyptitr(isaver) <> 2) Or mTyptitr(isaver) = 1 Or mTyptitr(isaver) = 10) Then
 
                     ' For type 8, z = 1000 and TempK = 298.15 give Gx = -1000 * 5040.24 / 298150 ≈
@@ -154,21 +176,6 @@ Partial Module modMaindrive
                 ElseIf (mTyptitr(isaver) = 3) Then
                     Fions = CSng(z)
 
-
-                ElseIf (mTyptitr(isaver) = 2) Then
-                    ' z is read in Celsius. The log K go back to those prep saved (Gk_Orig of Idom 6 by
-                    ' its shift), then prep corrects them and sets the activity constants at the new
-                    ' temperature; mGk2, which each pass starts from, takes the aqueous ones.
-                    TempK = CSng(z + 273.16#)
-                    For ii = Nn(1) + 1 To UBound(mGkold)
-                        Gk(ii) = mGkold(ii)
-                        If Idom = 6 Then Gk_Orig(ii) = Gk_Orig(ii) + Dh(ii) * Vh
-                    Next ii
-                    Vh = ((298.16 - TempK) / (298.16 * TempK * 2.302585F * 8.314F * 0.001))
-                    Call prep()
-                    For ii = Nn(1) + 1 To Nn(1) + Nn(2)
-                        mGk2(ii) = Gk(ii)
-                    Next ii
 
                 End If
             Next isaver

@@ -117,16 +117,31 @@ Public Class SweepTests
     <Fact>
     Public Sub IrregularSweepSolvesEachSubProblemAtItsTemperature()
         ' Temperature item (type 2) 25, 10, 40, 10 °C at pH 8 (figures: the same water as single problems at 25, 10, 40 °C).
-        Dim o = Run(Minin("Irregular sweep", 4, """Output list""", """pH""", Lines("""Ca+2"",""Concentration""",
-            """HCO3-1"",""Concentration""", """CO3-2"",""Concentration""", """MgCO3 (aq)"",""Concentration""", """Calcite"",""Saturation index"""),
-            Lines("330,0,-7,""y"",""H+1""", "150,2.0E-03,-3,""y"",""Ca+2""", "460,1.0E-03,-3,""y"",""Mg+2""", "500,1.0E-03,-3,""y"",""Na+1""",
-            "180,3.0E-03,-2.5,""y"",""Cl-1""", "732,5.0E-04,-3.3,""y"",""SO4-2""", "140,3.0E-03,-3,""y"",""CO3-2"""),
-            "3,1" & vbLf & "330,8,0,""H+1""", Lines("1", "2,2", "25", "10", "40", "10")))
+        Dim o = Run(HardWater(4, Lines("1", "2,2", "25", "10", "40", "10")))
         Check(o, " ", {{8, 0.001839956, 0.002812507, 0.00001794337, 0.000006191624, 0.6418822},
             {8, 0.001878868, 0.002837269, 0.00001247791, 0.000003410786, 0.4258522},
             {8, 0.001794274, 0.002771957, 0.00002278156, 0.000009673115, 0.7941555},
             {8, 0.001878868, 0.002837269, 0.00001247791, 0.000003410786, 0.4258522}})
     End Sub
+
+    <Fact>
+    Public Sub IrregularSweepAppliesTheTemperatureBeforeTheItemsListedAheadOfIt()
+        ' pH item listed before the temperature item: pH 6.8 / 10 °C, 7.9 / 40 °C, 8.6 / 15 °C (figures: the same water
+        ' solved alone at that pH and temperature).
+        Check(Run(HardWater(3, Lines("2", "6,330", "2,2", "6.8,10.0", "7.9,40.0", "8.6,15.0"))), " ",
+            {{6.8, 0.001900682, 0.002086212, 0.0000005761668, 0.0000001606697, -0.8992575},
+            {7.9, 0.001801789, 0.002773513, 0.00001810873, 0.000007703219, 0.6961133},
+            {8.6, 0.00182451, 0.002784451, 0.00005597384, 0.00001640732, 1.089043}})
+    End Sub
+
+    ''' <summary>Irregular sweep of nprob sub-problems of a hard carbonate water at pH 8; tail holds the items and values.</summary>
+    Private Shared Function HardWater(nprob As Integer, tail As String) As String
+        Return Minin("Irregular sweep", nprob, """Output list""", """pH""", Lines("""Ca+2"",""Concentration""",
+            """HCO3-1"",""Concentration""", """CO3-2"",""Concentration""", """MgCO3 (aq)"",""Concentration""", """Calcite"",""Saturation index"""),
+            Lines("330,0,-7,""y"",""H+1""", "150,2.0E-03,-3,""y"",""Ca+2""", "460,1.0E-03,-3,""y"",""Mg+2""", "500,1.0E-03,-3,""y"",""Na+1""",
+            "180,3.0E-03,-2.5,""y"",""Cl-1""", "732,5.0E-04,-3.3,""y"",""SO4-2""", "140,3.0E-03,-3,""y"",""CO3-2"""),
+            "3,1" & vbLf & "330,8,0,""H+1""", tail)
+    End Function
 
     <Fact>
     Public Sub IrregularSweepTakesEhInMillivolts()
