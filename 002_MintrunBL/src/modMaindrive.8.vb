@@ -66,9 +66,8 @@ Partial Module modMaindrive
 
 
                 ' Types 1 and 10 are applied even when the component is absent (j = 0); the other
-                ' types here need j. Type 2 (temperature), applied above, stays out even when its id
-                ' is a component.
-                If ((j <> 0 And mTyptitr(isaver) <> 2) Or mTyptitr(isaver) = 1 Or mTyptitr(isaver) = 10) Then
+                ' types here need j.
+                If (j <> 0 Or mTyptitr(isaver) = 1 Or mTyptitr(isaver) = 10) Then
 
                     ' For type 8, z = 1000 and TempK = 298.15 give Gx = -1000 * 5040.24 / 298150 ≈
                     ' -16.905.
