@@ -20,26 +20,28 @@ namespace Ecotoxicity.Business
             DataTable dtData = new DataTable();
             if (strExtension == "txt" || strExtension == "csv")
             {
-                TextFieldParser tmpStrFile = new TextFieldParser(strFileName);
-                tmpStrFile.SetDelimiters(new String[] { Convert.ToString('\t') });
-                string[] readLines = null;
-                readLines = tmpStrFile.ReadFields();
-                foreach (string strItem in readLines)
+                using (TextFieldParser tmpStrFile = new TextFieldParser(strFileName))
                 {
-                    dtData.Columns.Add(strItem);
-                }
-
-                while (!tmpStrFile.EndOfData)
-                {
-                    DataRow rowData = dtData.NewRow();
+                    tmpStrFile.SetDelimiters(new String[] { strExtension == "csv" ? "," : Convert.ToString('\t') });
+                    string[] readLines = null;
                     readLines = tmpStrFile.ReadFields();
-                    int i = 0;
                     foreach (string strItem in readLines)
                     {
-                        rowData[i] = strItem;
-                        i++;
+                        dtData.Columns.Add(strItem);
                     }
-                    dtData.Rows.Add(rowData);
+
+                    while (!tmpStrFile.EndOfData)
+                    {
+                        DataRow rowData = dtData.NewRow();
+                        readLines = tmpStrFile.ReadFields();
+                        int i = 0;
+                        foreach (string strItem in readLines)
+                        {
+                            rowData[i] = strItem;
+                            i++;
+                        }
+                        dtData.Rows.Add(rowData);
+                    }
                 }
             }
             else if (strExtension == "xlsx")
@@ -55,15 +57,21 @@ namespace Ecotoxicity.Business
         {
             StringBuilder sb = new StringBuilder();
             IEnumerable<string> columnNames = exportTable.Columns.Cast<DataColumn>().
-                                              Select(column => column.ColumnName);
+                                              Select(column => Quote(column.ColumnName));
             sb.AppendLine(string.Join(",", columnNames));
 
             foreach (DataRow row in exportTable.Rows)
             {
-                IEnumerable<string> fields = row.ItemArray.Select(field => field.ToString());
+                IEnumerable<string> fields = row.ItemArray.Select(field => Quote(field.ToString()));
                 sb.AppendLine(string.Join(",", fields));
             }
             File.WriteAllText(strFileName, sb.ToString());
+        }
+
+        //Quotes a field holding a comma, a quote or a line break
+        private static string Quote(string field)
+        {
+            return field.IndexOfAny(new[] { ',', '"', '\r', '\n' }) < 0 ? field : "\"" + field.Replace("\"", "\"\"") + "\"";
         }
     }
 }

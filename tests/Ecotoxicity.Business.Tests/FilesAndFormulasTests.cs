@@ -29,6 +29,9 @@ namespace Ecotoxicity.Business.Tests
             string csv = TempFile(".csv");
             Files.SaveDataTable(csv, table);
             Assert.Equal(new[] { "Species,EC50", "Daphnia magna,26", "Danio rerio,120.5" }, File.ReadAllLines(csv));
+            // a .csv is read back comma-separated
+            table = Files.GetAsDataTable(csv);
+            Assert.Equal("120.5", table.Rows[1]["EC50"]);
 
             string workbook = TempFile(".xlsx");
             using (var package = new ExcelPackage())
