@@ -22,7 +22,9 @@ namespace Ecotoxicity.Business
             {
                 using (TextFieldParser tmpStrFile = new TextFieldParser(strFileName))
                 {
-                    tmpStrFile.SetDelimiters(new String[] { strExtension == "csv" ? "," : Convert.ToString('\t') });
+                    // a .csv without a tab in its first line is comma-separated
+                    bool commas = strExtension == "csv" && !File.ReadLines(strFileName).First().Contains("\t");
+                    tmpStrFile.SetDelimiters(new String[] { commas ? "," : Convert.ToString('\t') });
                     string[] readLines = null;
                     readLines = tmpStrFile.ReadFields();
                     foreach (string strItem in readLines)

@@ -1,4 +1,4 @@
-// Fits every species-sensitivity distribution to the toxicity data of a tab-delimited .txt, a comma-separated .csv or an .xlsx file's "Sheet1" (first row the
+// Fits every species-sensitivity distribution to the toxicity data of a tab-delimited .txt/.csv, a comma-separated .csv or an .xlsx file's "Sheet1" (first row the
 // column names, last column the concentrations), ranks them by Anderson-Darling and prints the best fit's HC5.
 // The distributions are fitted to log10 of the concentrations.
 using System;

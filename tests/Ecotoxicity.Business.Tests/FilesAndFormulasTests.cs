@@ -19,17 +19,22 @@ namespace Ecotoxicity.Business.Tests
         [Fact]
         public void ReadsTabDelimitedTextAndXlsxAndSavesCsv()
         {
-            string text = TempFile(".txt");
+            string text = TempFile(".txt"), tabCsv = TempFile(".csv");
             File.WriteAllText(text, "Species\tEC50\nDaphnia magna\t26\nDanio rerio\t120.5\n");
+            File.Copy(text, tabCsv);
+            foreach (var file in new[] { text, tabCsv })
+            {
+                DataTable read = Files.GetAsDataTable(file);
+                Assert.Equal(new[] { "Species", "EC50" }, read.Columns.Cast<DataColumn>().Select(c => c.ColumnName));
+                Assert.Equal(2, read.Rows.Count);
+                Assert.Equal("120.5", read.Rows[1]["EC50"]);
+            }
             DataTable table = Files.GetAsDataTable(text);
-            Assert.Equal(new[] { "Species", "EC50" }, table.Columns.Cast<DataColumn>().Select(c => c.ColumnName));
-            Assert.Equal(2, table.Rows.Count);
-            Assert.Equal("120.5", table.Rows[1]["EC50"]);
 
             string csv = TempFile(".csv");
             Files.SaveDataTable(csv, table);
             Assert.Equal(new[] { "Species,EC50", "Daphnia magna,26", "Danio rerio,120.5" }, File.ReadAllLines(csv));
-            // a .csv is read back comma-separated
+            // a .csv is read back comma-separated, a tab-delimited one as above
             table = Files.GetAsDataTable(csv);
             Assert.Equal("120.5", table.Rows[1]["EC50"]);
 
@@ -51,7 +56,7 @@ namespace Ecotoxicity.Business.Tests
             Assert.Equal(0, table.Columns.Count);
             Assert.Equal(0, table.Rows.Count);
 
-            foreach (var file in new[] { text, csv, workbook })
+            foreach (var file in new[] { text, tabCsv, csv, workbook })
                 File.Delete(file);
         }
 
