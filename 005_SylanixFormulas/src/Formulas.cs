@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Net;
 
 namespace Sylanix.Formulas
 {
@@ -8,12 +9,14 @@ namespace Sylanix.Formulas
         #region Statistiques
         public static int Range(List<int> items)
         {
+            items = new List<int>(items);
             items.Sort();
             return items[items.Count - 1] - items[0];
         }
 
         public static double Range(List<double> items)
         {
+            items = new List<double>(items);
             items.Sort();
             return items[items.Count - 1] - items[0];
         }
@@ -41,6 +44,7 @@ namespace Sylanix.Formulas
         public static double Median(List<int> items)
         {
             int n = items.Count - 1;
+            items = new List<int>(items);
             items.Sort();
             if (items.Count % 2 == 1)
                 return items[n / 2];
@@ -51,6 +55,7 @@ namespace Sylanix.Formulas
         public static double Median(List<double> items)
         {
             int n = items.Count - 1;
+            items = new List<double>(items);
             items.Sort();
             if (items.Count % 2 == 1)
                 return items[n / 2];
@@ -82,7 +87,7 @@ namespace Sylanix.Formulas
             if (n1 < minN || n2 < minN)
                 return 0;
 
-            double critERatio = (p1 - p2) / Math.Sqrt(((p1 * (1 - p2)) / n1) + ((p2 * (1 - p1)) / n2));
+            double critERatio = (p1 - p2) / Math.Sqrt(((p1 * (1 - p1)) / n1) + ((p2 * (1 - p2)) / n2));
 
             if ((confidenceLevel == ConfidenceLevel.Perc95 && Math.Abs(critERatio) > 1.96) ||
                 (confidenceLevel == ConfidenceLevel.Perc90 && Math.Abs(critERatio) > 1.645) ||
@@ -224,7 +229,7 @@ namespace Sylanix.Formulas
 
         public static string TruncateWithHover(this string value, int length)
         {
-            return (value != null && value.Length > length ? "<abbr title='" + value + "'>" + value.Substring(0, length) + "...</abbr>" : value);
+            return (value != null && value.Length > length ? "<abbr title='" + WebUtility.HtmlEncode(value) + "'>" + WebUtility.HtmlEncode(value.Substring(0, length)) + "...</abbr>" : value);
         }
 
         public static string TruncateAtWord(this string value, int length)

@@ -87,7 +87,7 @@ namespace Sylanix.Formulas
  	        RawDataTable = rawDataTable;
             QuestionsDataTable = questionsDataTable;
             NumberOfSelectedQuestions = QuestionsDataTable.Select("DontUse = 0").Length;
-            NumberOfCPU = numberOfCPU;
+            NumberOfCPU = Math.Min(numberOfCPU, 3);
         }
 
         public void GetMaxDiffIndicesPerRespondent(int numberOfItemsPerScreen)

@@ -247,7 +247,7 @@ namespace Sylanix.Formulas
                     workingMinSelectionDict = new Dictionary<int, int>(minSelections);
                     for (int j = 0; j < numberOfProducts; j++)
                     {
-                        if ((1L << j & (result | 1L << i)) != 0)
+                        if ((1L << j & (result | 1L << i)) != 0 && workingMinSelectionDict.ContainsKey(categoryIds[j]))
                         {
                             workingMinSelectionDict[categoryIds[j]] = workingMinSelectionDict[categoryIds[j]] - 1;
                         }

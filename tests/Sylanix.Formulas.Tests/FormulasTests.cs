@@ -32,9 +32,10 @@ namespace Sylanix.Formulas.Tests
             // Two-proportion z-test with pooled p (proportions 0-1): 60 % vs 50 %, n 200 each: z = 2.01; 42 % vs 50 %, n 250 each: z = -1.79
             Assert.Equal(new sbyte[] { 1, 1, 0 }, Levels(c => IndependentSigDiffBetw2Perc(0.60, 0.50, 200, 200, c)));
             Assert.Equal(new sbyte[] { -1, 0, 0 }, Levels(c => IndependentSigDiffBetw2Perc(0.42, 0.50, 250, 250, c)));
-            // the same figures as dependent samples: z = 2.00 and -1.79
+            // the same figures as dependent samples, unpooled p(1-p)/n: z = 2.02 and -1.80; 90 % vs 50 %, n 20 each: z = 3.07
             Assert.Equal(new sbyte[] { 1, 1, 0 }, Levels(c => DependentSigDiffBetw2Perc(0.60, 0.50, 200, 200, c)));
             Assert.Equal(new sbyte[] { -1, 0, 0 }, Levels(c => DependentSigDiffBetw2Perc(0.42, 0.50, 250, 250, c)));
+            Assert.Equal(new sbyte[] { 1, 1, 1 }, Levels(c => DependentSigDiffBetw2Perc(0.9, 0.5, 20, 20, c, 20)));
             // two means with pooled standard deviation: z = 2.24 and -1.80
             Assert.Equal(new sbyte[] { 1, 1, 0 }, Levels(c => IndependentSigDiffBetw2Means(5.0, 4.65, 100, 100, 1.2, 1.0, c)));
             Assert.Equal(new sbyte[] { -1, 0, 0 }, Levels(c => IndependentSigDiffBetw2Means(4.0, 4.4, 80, 80, 1.3, 1.5, c)));
@@ -63,6 +64,7 @@ namespace Sylanix.Formulas.Tests
             Assert.Null(((string)null).Truncate(5));
             Assert.Equal("<abbr title='abcdefgh'>abcde...</abbr>", "abcdefgh".TruncateWithHover(5));
             Assert.Equal("abc", "abc".TruncateWithHover(5));
+            Assert.Equal("<abbr title='Tom&#39;s &lt;b&gt;'>Tom&#39;s...</abbr>", "Tom's <b>".TruncateWithHover(5));
             Assert.Equal("the quick...", "the quick brown fox".TruncateAtWord(6));
             Assert.Equal("the quick", "the quick".TruncateAtWord(6));
             Assert.Equal("the quick{br}brown{br}fox jumps", "the quick brown fox jumps".LineBreakAtMaxLenght(5));

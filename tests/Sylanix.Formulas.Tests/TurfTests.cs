@@ -62,6 +62,10 @@ namespace Sylanix.Formulas.Tests
             AssertRows(GetTurfResultTable(Data(), 2, 4, 1, 0, minSel, new List<int> { 0, 1, 0, 1 }),
                 new object[] { "col0 + col1", 4.75 }, new object[] { "col2 + col3", 4.0 },
                 new object[] { "col1 + col2", 3.25 }, new object[] { "col0 + col3", 3.25 });
+            // a minimum for category 0 alone: every pair but 1 + 3 (category 1 has no entry)
+            AssertRows(GetTurfResultTable(Data(), 2, 4, 2, 0, new Dictionary<int, int> { { 0, 1 } }, new List<int> { 0, 1, 0, 1 }),
+                new object[] { "col0 + col2", 5.75 }, new object[] { "col0 + col1", 4.75 }, new object[] { "col2 + col3", 4.0 },
+                new object[] { "col1 + col2", 3.25 }, new object[] { "col0 + col3", 3.25 });
             // three products past maxForTurf 1: best single 0, then 0+2, then the two ways to add a third
             AssertRows(GetTurfResultTable(Data(), 3, 4, 1),
                 new object[] { "col0 + col1 + col2", 6.25, 83.333333, 1.0 },

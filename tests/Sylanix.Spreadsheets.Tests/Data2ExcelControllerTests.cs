@@ -201,7 +201,7 @@ public class Data2ExcelControllerTests
             int head = RowOf(subGroups, "N (question, unweighted)") + 1;
             Assert.Equal(new[] { "A|B|C", "B|A|", "||", "B|A|", "B|A,C|B" }, new[] { head }.Concat(new[] { "yes", "no", "rare", "mean" }.Select(l => RowOf(subGroups, l) + 1)).Select(letters));
             Assert.Equal(new object[] { "FFFFFFFF", Blue, Blue, Grey }, new object[] { subGroups.Cells[head, 4].Style.Font.Color.Rgb, Bg(subGroups.Cells[head, 4]), subGroups.Cells[head + 2, 5].Style.Font.Color.Rgb, Bg(subGroups.Cells[head + 2, 5]) });
-            // ReferenceData: yes Total z=1.57, A 2.82 higher, B -2.54 lower, C 2.33 higher; no equals its reference; rare within 1.96
+            // ReferenceData: yes Total z=1.55, A 2.90 higher, B -2.51 lower, C 2.88 higher; no equals its reference; rare within 1.96
             ExcelWorksheet referenceData = package.Workbook.Worksheets["ReferenceData"];
             Assert.Equal(new[] { Grey + "|" + Higher + "|" + Lower + "|" + Higher, Grey + "|" + Grey + "|" + Grey + "|" + Grey, Grey + "|" + Grey + "|" + Grey + "|" + Grey, "|||" },
                 new[] { "yes", "no", "rare", "mean" }.Select(l => fills(referenceData, l)));
