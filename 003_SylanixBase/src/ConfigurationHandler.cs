@@ -23,7 +23,7 @@ namespace Sylanix.Base
         {
             var config =
                 (SylanixConfigSection)ConfigurationManager.GetSection(sectionname);
-            return GetConnectionString(config.Database);
+            return ConfigurationManager.ConnectionStrings[config.Database]?.ConnectionString;
         }
         /// <summary>
         /// Gets the connection string for a database name defined in the consuming parent core settings file.

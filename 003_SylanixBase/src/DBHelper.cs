@@ -137,12 +137,13 @@ namespace Sylanix.Base
         /// </summary>
         /// <typeparam name="T"></typeparam>
         /// <param name="rdr"></param>
+        /// <param name="item">The object to fill; a new one when null</param>
         /// <returns></returns>
-        private static T GetItemFromReader<T>(IDataReader rdr)
+        private static T GetItemFromReader<T>(IDataReader rdr, T item = null)
             where T : class
         {
             Type itemType = typeof(T);
-            T item = (T)Activator.CreateInstance<T>();
+            item = item ?? (T)Activator.CreateInstance<T>();
 
 
             PropertyInfo[] props = itemType.GetProperties();
@@ -173,23 +174,22 @@ namespace Sylanix.Base
         public static T ReadObject<T>(System.Data.IDbCommand command)
             where T : class
         {
-            IDataReader rdr = command.ExecuteReader();
-            if (rdr.Read())
-                return GetItemFromReader<T>(rdr);
-            else
-                return default(T);
+            using (IDataReader rdr = command.ExecuteReader())
+                if (rdr.Read())
+                    return GetItemFromReader<T>(rdr);
+                else
+                    return default(T);
         }
         public static T ReadObject<T>(IDbCommand command, T obj)
             where T : class
         {
-            IDataReader rdr = command.ExecuteReader();
-            if (rdr.Read())
-            {
-                obj = GetItemFromReader<T>(rdr);
-                return GetItemFromReader<T>(rdr);
-            }
-            else
-                return default(T);
+            using (IDataReader rdr = command.ExecuteReader())
+                if (rdr.Read())
+                {
+                    return GetItemFromReader<T>(rdr, obj);
+                }
+                else
+                    return default(T);
         }
 
 
@@ -197,23 +197,23 @@ namespace Sylanix.Base
         public static T ReadObject<T>(System.Data.IDbCommand command, Mapper mappingInfo)
             where T : class
         {
-            IDataReader rdr = command.ExecuteReader();
-            if (rdr.Read())
-                return GetItemFromReader<T>(rdr, mappingInfo);
-            else
-                return default(T);
+            using (IDataReader rdr = command.ExecuteReader())
+                if (rdr.Read())
+                    return GetItemFromReader<T>(rdr, mappingInfo);
+                else
+                    return default(T);
         }
         public static List<T> ReadCollection<T>(IDbCommand command)
             where T : class
         {
             List<T> items = new List<T>();
 
-            IDataReader rdr = command.ExecuteReader();
-            while (rdr.Read())
-            {
-                T item = GetItemFromReader<T>(rdr);
-                items.Add(item);
-            }
+            using (IDataReader rdr = command.ExecuteReader())
+                while (rdr.Read())
+                {
+                    T item = GetItemFromReader<T>(rdr);
+                    items.Add(item);
+                }
             return items;
         }
         public static List<T> ReadCollection<T>(IDbCommand command, Mapper mappingInfo)
@@ -221,12 +221,12 @@ namespace Sylanix.Base
         {
             List<T> items = new List<T>();
 
-            IDataReader rdr = command.ExecuteReader();
-            while (rdr.Read())
-            {
-                T item = GetItemFromReader<T>(rdr, mappingInfo);
-                items.Add(item);
-            }
+            using (IDataReader rdr = command.ExecuteReader())
+                while (rdr.Read())
+                {
+                    T item = GetItemFromReader<T>(rdr, mappingInfo);
+                    items.Add(item);
+                }
             return items;
         }
     }

@@ -13,7 +13,7 @@ namespace Sylanix.Base
 
             foreach (DataColumn dataColumn in dataTable.Columns)
             {
-                newTable.Columns.Add(dataTable.Columns[dataColumn.Ordinal].ColumnName);
+                newTable.Columns.Add(dataTable.Columns[dataColumn.Ordinal].ColumnName, dataColumn.DataType);
             }
             int rowCounter = 0;
             foreach (DataRow dr in dataTable.Rows)
@@ -150,14 +150,14 @@ namespace Sylanix.Base
         public static List<DataTable> SplitDataTableByGroupValue(DataTable dtSource, string splitColumnName, bool removeSplitColumn)
         {
             List<DataTable> returnList = new List<DataTable>();
-            var enumerable = dtSource.AsEnumerable().Select(tbl => new {tbl, filter =  tbl.Field<string>(splitColumnName)}).Select(c => c.filter.ToString());
-            List<string> filterList = enumerable.Distinct().ToList();
+            var enumerable = dtSource.AsEnumerable().Select(tbl => new {tbl, filter =  tbl.Field<string>(splitColumnName) ?? ""}).Select(c => c.filter.ToString());
+            List<string> filterList = enumerable.Distinct(StringComparer.CurrentCultureIgnoreCase).ToList();
 
             foreach (var item in filterList)
             {
                 DataTable dt = dtSource.Clone();
                 dt.TableName = item;
-                var rows = dtSource.AsEnumerable().Select(tbl => new {tbl, filter = tbl.Field<string>(splitColumnName) })
+                var rows = dtSource.AsEnumerable().Select(tbl => new {tbl, filter = tbl.Field<string>(splitColumnName) ?? "" })
                     .Where(c=>c.filter.ToLower()== item.ToLower())
                     .Select(c=>c.tbl);
 

@@ -55,6 +55,29 @@ public class ConfigurationHandlerTests
         }
     }
 
+    [Fact]
+    public void ADefaultDatabaseWithoutAConnectionStringGivesNone()
+    {
+        // NoCredentials.config with a default database that names no connection string.
+        string file = Path.GetTempFileName();
+        File.WriteAllText(file, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "NoCredentials.config"))
+            .Replace("database=\"Surveys\"", "database=\"Missing\""));
+        var setup = new AppDomainSetup { ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, ConfigurationFile = file };
+        AppDomain application = AppDomain.CreateDomain("NoDefault", null, setup);
+        try
+        {
+            application.DoCallBack(() => AppDomain.CurrentDomain.SetData("settings", string.Join("|",
+                ConfigurationHandler.GetMonitoringConnectionString(), ConfigurationHandler.GetConnectionString("Unknown"),
+                ConfigurationHandler.GetConnectionString() == null)));
+            Assert.Equal("Data Source=surveys.db||True", application.GetData("settings"));
+        }
+        finally
+        {
+            AppDomain.Unload(application);
+            File.Delete(file);
+        }
+    }
+
     private static void ReadSettings()
     {
         AppDomain.CurrentDomain.SetData("settings", string.Join("|", ConfigurationHandler.Environment,

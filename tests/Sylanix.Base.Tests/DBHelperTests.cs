@@ -90,4 +90,28 @@ public class DBHelperTests
             Assert.Null(DBHelper.ReadObject<Panelist>(Select(connection, 3), mapper));
         }
     }
+
+    [Fact]
+    public void ReadsCloseTheirReadersAndFillTheGivenObject()
+    {
+        var mapper = new Mapper();
+        mapper.Add("Label=FullName");
+        using (var connection = OpenDatabase())
+        {
+            // One command run again by each read: a reader left open makes the next run throw.
+            IDbCommand command = Select(connection, 2);
+            var existing = new Respondent { Email = "kept" };
+            for (int run = 0; run < 2; run++)
+            {
+                Assert.Equal("Bo Chan", DBHelper.ReadObject<Respondent>(command).Name);
+                Assert.Equal("Bo Chan", DBHelper.ReadObject<Panelist>(command, mapper).Label);
+                Assert.Single(DBHelper.ReadCollection<Respondent>(command));
+                Assert.Single(DBHelper.ReadCollection<Panelist>(command, mapper));
+                Assert.Same(existing, DBHelper.ReadObject(command, existing));
+            }
+            Assert.Equal(new object[] { 2, "Bo Chan", 4.5m, "kept" },
+                new object[] { existing.Id, existing.Name, existing.Score, existing.Email });
+            Assert.Null(DBHelper.ReadObject(Select(connection, 3), new Respondent()));
+        }
+    }
 }

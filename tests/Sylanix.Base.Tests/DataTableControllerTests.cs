@@ -30,15 +30,15 @@ public class DataTableControllerTests
     [Fact]
     public void DuplicateCopiesColumnsRowsAndPrimaryKey()
     {
-        DataTable source = Table(new[] { "Name", "Code" }, new[] { typeof(string), typeof(string) },
-            new object[] { "North", "N" }, new object[] { "South", "S" });
+        DataTable source = Table(new[] { "Name", "Code", "Visits" }, new[] { typeof(string), typeof(string), typeof(int) },
+            new object[] { "North", "N", 3 }, new object[] { "South", "S", 5 });
         source.PrimaryKey = new[] { source.Columns["Code"] };
 
         DataTable copy = DataTableController.Duplicate(source);
         source.Rows[0]["Name"] = "changed";
 
-        Assert.Equal(new[] { "Name", "Code" }, Columns(copy));
-        Assert.Equal(new[] { new object[] { "North", "N" }, new object[] { "South", "S" } }, Rows(copy));
+        Assert.Equal(new[] { "Name", "Code", "Visits" }, Columns(copy));
+        Assert.Equal(new[] { new object[] { "North", "N", 3 }, new object[] { "South", "S", 5 } }, Rows(copy));
         Assert.Equal("Code", copy.PrimaryKey.Single().ColumnName);
         Assert.Equal("South", copy.Rows.Find("S")["Name"]);
     }
@@ -88,6 +88,11 @@ public class DataTableControllerTests
         Assert.Equal(new[] { new object[] { 1 }, new object[] { 3 } }, Rows(removed[0]));
         Assert.Equal(new[] { new object[] { 2 } }, Rows(removed[1]));
         Assert.Equal(new[] { "Region", "Sales" }, Columns(sales));
+
+        sales.Rows.Add(null, 4);
+        List<DataTable> withEmpty = DataTableController.SplitDataTableByGroupValue(sales, "Region", false);
+        Assert.Equal(new[] { "North", "South", "" }, withEmpty.Select(t => t.TableName));
+        Assert.Equal(new[] { new object[] { DBNull.Value, 4 } }, Rows(withEmpty[2]));
     }
 
     [Fact]
