@@ -228,7 +228,10 @@ namespace Sylanix.Spreadsheets {
                 WorksheetCursor = new Point(WorksheetCursor.X, rowCursorStartPoint);
                 if (isUnweightedNLabel) {
                     colSpan++;
-                    excelDataTable.HeadRange = worksheet.Cells[excelDataTable.HeadRange.Start.Row, excelDataTable.HeadRange.Start.Column, excelDataTable.HeadRange.End.Row + 1, excelDataTable.HeadRange.End.Column];
+                    //Without a rendered head the N row stays in the body
+                    if (excelDataTable.HeadRange != null) {
+                        excelDataTable.HeadRange = worksheet.Cells[excelDataTable.HeadRange.Start.Row, excelDataTable.HeadRange.Start.Column, excelDataTable.HeadRange.End.Row + 1, excelDataTable.HeadRange.End.Column];
+                    }
                 }
                 else if (isBoxLabel) {
                     rowSpan++;
@@ -284,7 +287,7 @@ namespace Sylanix.Spreadsheets {
                                     if (rowSpan > 0) {
                                         rowsFormatPattern = dataTableFormatPatterns.FootRowsFormatPattern;
                                     }
-                                    int currRowPatternIndex = currColumn == -1 ? (int)colSpan - 2 : rowSpan > 0 ? (int)rowSpan - 1 : currColumn;
+                                    int currRowPatternIndex = currColumn == -1 ? (int)colSpan - (renderHeaders ? 2 : 1) : rowSpan > 0 ? (int)rowSpan - 1 : currColumn;
                                     //Rows Format Pattern
                                     if (rowsFormatPattern.Count > 0) {
                                         var currRowFormatPart = "";
@@ -478,7 +481,7 @@ namespace Sylanix.Spreadsheets {
                             //Colour code each cell comparative to the total column
                             case FormatReference.Total:
                                 if (!nDataIncludedInWorksheet || (nDataIncludedInWorksheet && (rowDataCount % 2) == 0)) {
-                                    excelDataTable = ColourCodeComparedToTotal(excelDataTable, rowDataRange, uwNRowHeaderLabel, nDataIncludedInWorksheet, sampleLowerLimit, decimalsUsedForMarkup: decimalsUsedForMarkup, totalLowerBound: 0.05, useCellBgForMarkup: true);
+                                    excelDataTable = ColourCodeComparedToTotal(excelDataTable, rowDataRange, uwNRowHeaderLabel, nDataIncludedInWorksheet, sampleLowerLimit, decimalsUsedForMarkup: decimalsUsedForMarkup, totalLowerBound: 0.05, useCellBgForMarkup: useCellBgForMarkup);
                                 }
                                 break;
                             //Colour code ignore any comparison to the total column. Only show cell data is sig. different to the total column.
@@ -586,10 +589,11 @@ namespace Sylanix.Spreadsheets {
                         currCell.Style.Fill.BackgroundColor.SetColor(System.Drawing.Color.FromArgb(235, 238, 239));
                     }
                     int colSampleSize = 0;
-                    var n = rowDataRange.Worksheet.Cells[totalColNCellRange.Start.Row, currCell.Start.Column];
-                    Int32.TryParse(n.Text, out colSampleSize);
+                    //Without an N row the sample size reads as 0, as an unreadable N does
+                    var n = totalColNCellRange == null ? null : rowDataRange.Worksheet.Cells[totalColNCellRange.Start.Row, currCell.Start.Column];
+                    Int32.TryParse(n?.Text, out colSampleSize);
                     if (colSampleSize >= sampleLowerLimit) {
-                        if (rowDataRange.Worksheet.Cells[currCell.Start.Row, rowDataRange.Start.Column].Text == "mean" || (totalColValue > totalLowerBound && totalColValue != 0)) {
+                        if ((rowDataRange.Worksheet.Cells[currCell.Start.Row, rowDataRange.Start.Column].Text == "mean" || totalColValue > totalLowerBound) && totalColValue != 0) {
                             double currentColValue = 0;
                             //Col Value Rounding by decimal pattern if applicable
                             var currentColValueResolved = double.TryParse(Convert.ToString(currCell.Value), out currentColValue);
@@ -598,7 +602,7 @@ namespace Sylanix.Spreadsheets {
                                     currentColValue = Math.Round(currentColValue, (totalColIsInPercent ? 2 : 0) + decimalsUsedForMarkup);
 
                                 }
-                                string ratio = (currentColValue / totalColValue).ToString();
+                                string ratio = (currentColValue / totalColValue).ToString(System.Globalization.CultureInfo.InvariantCulture);
                                 cellAddressesWithConditionalFormatAdded.Clear();
                                 cellAddressesWithConditionalFormatAdded.Add(ratio + " >= 1.3", System.Drawing.Color.FromArgb(0, 137, 196));
                                 cellAddressesWithConditionalFormatAdded.Add(ratio + " >= 1.1", System.Drawing.Color.FromArgb(67, 198, 255));
@@ -625,7 +629,7 @@ namespace Sylanix.Spreadsheets {
                             }
                         }
                     }
-                    else {
+                    else if (n != null) {
                         ExcelController.Format(n, ExcelController.Styles.Warning);
                     }
                 }
@@ -662,7 +666,7 @@ namespace Sylanix.Spreadsheets {
                 totalColValue = Math.Round(totalColValue, (totalColIsInPercent ? 2 : 0) + decimalsUsedForMarkup);
             }
             double totalColValueFromPivotDataTable = 0;
-            var totalColValueFromPivotDataTableResolved = double.TryParse(totalColNCellRange.Worksheet.Cells[totalColNCellRange.Start.Row, totalColOrdinal].Text, out totalColValueFromPivotDataTable);
+            var totalColValueFromPivotDataTableResolved = double.TryParse(totalColNCellRange?.Worksheet.Cells[totalColNCellRange.Start.Row, totalColOrdinal].Text, out totalColValueFromPivotDataTable);
             foreach (var currCell in rowDataRange) {
                 //Avoid highligting fixed cols
                 if (currCell.Start.Column != rowDataRange.Start.Column && currCell.Start.Column != totalColOrdinal) {
@@ -671,8 +675,9 @@ namespace Sylanix.Spreadsheets {
                         currCell.Style.Fill.BackgroundColor.SetColor(System.Drawing.Color.FromArgb(235, 238, 239));
                     }
                     int colSampleSize = 0;
-                    var n = rowDataRange.Worksheet.Cells[totalColNCellRange.Start.Row, currCell.Start.Column];
-                    Int32.TryParse(n.Text, out colSampleSize);
+                    //Without an N row the sample size reads as 0, as an unreadable N does
+                    var n = totalColNCellRange == null ? null : rowDataRange.Worksheet.Cells[totalColNCellRange.Start.Row, currCell.Start.Column];
+                    Int32.TryParse(n?.Text, out colSampleSize);
                     if (colSampleSize >= sampleLowerLimit) {
                         double currentColValue = 0;
                         //Col Value Rounding by decimal pattern if applicable
@@ -711,7 +716,7 @@ namespace Sylanix.Spreadsheets {
                             }
                         }
                     }
-                    else {
+                    else if (n != null) {
                         ExcelController.Format(n, ExcelController.Styles.Warning);
                     }
                 }
@@ -769,8 +774,9 @@ namespace Sylanix.Spreadsheets {
                 //Avoid highligting fixed cols
                 if (currCell.Start.Column != rowDataRange.Start.Column && currCell.Start.Column != totalColOrdinal) {
                     int colSampleSize = 0;
-                    var n = rowDataRange.Worksheet.Cells[totalColNCellRange.Start.Row, currCell.Start.Column];
-                    Int32.TryParse(n.Text, out colSampleSize);
+                    //Without an N row the sample size reads as 0, as an unreadable N does
+                    var n = totalColNCellRange == null ? null : rowDataRange.Worksheet.Cells[totalColNCellRange.Start.Row, currCell.Start.Column];
+                    Int32.TryParse(n?.Text, out colSampleSize);
                     if (colSampleSize >= sampleLowerLimit) {
                         double currValue = 0;
                         double refValue = 0;
@@ -849,8 +855,8 @@ namespace Sylanix.Spreadsheets {
                                     }
                                     //Verify statistics are available for this cell
                                     int col2SampleSize = 0;
-                                    var col2NCellRange = rowDataRange.Worksheet.Cells[totalColNCellRange.Start.Row, col2Cell.Start.Column];
-                                    Int32.TryParse(col2NCellRange.Text, out col2SampleSize);
+                                    var col2NCellRange = totalColNCellRange == null ? null : rowDataRange.Worksheet.Cells[totalColNCellRange.Start.Row, col2Cell.Start.Column];
+                                    Int32.TryParse(col2NCellRange?.Text, out col2SampleSize);
                                     if (col2SampleSize >= sampleLowerLimit) {
                                         double col2CellValue = 0;
                                         double statsRef = 0;
@@ -888,7 +894,7 @@ namespace Sylanix.Spreadsheets {
                             sigDiffIndicatorNotesCell.Value = Convert.ToString(sigDiffIndicatorNotesCell.Value).Trim(',');
                         }
                     }
-                    else {
+                    else if (n != null) {
                         ExcelController.Format(n, ExcelController.Styles.Warning);
                     }
                 }

@@ -45,6 +45,9 @@ namespace Sylanix.Spreadsheets {
         public static ExcelWorksheet Normalise(ExcelWorksheet worksheet,
             double colWidth = DefaultColWidth, double rowHeight = DefaultRowHeight) {
 
+            if (worksheet.Dimension == null) {
+                return worksheet;
+            }
             for (var col = 1; col <= worksheet.Dimension.End.Column; col++) {
                 if (worksheet.Column(col).Width == worksheet.DefaultColWidth) {
                     worksheet.Column(col).Width = colWidth;

@@ -2,8 +2,10 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Drawing;
+using System.Globalization;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using OfficeOpenXml;
 using OfficeOpenXml.ConditionalFormatting.Contracts;
 using OfficeOpenXml.Drawing.Chart;
@@ -120,6 +122,10 @@ public class Data2ExcelControllerTests
         controller.AddDataTable(ws, Table("t3", new[] { "k", "v" }, new[] { "z", "5" }), false);
         Assert.Equal(new[] { "t1 B7:F11 B12:F18", "t2 B21:F22 B23:F26", "t3 H21:I21 H22:I22" },
             controller.ExcelDataTables.Select(t => t.Key + " " + t.Value.HeadRange.Address + " " + t.Value.BodyRange.Address));
+        // without a rendered head an N row stays in the body and takes the first head row format
+        controller.RefreshWorksheetCursor(5, false, true);
+        controller.AddDataTable(ws, Table("t4", new[] { "k", "v" }, new[] { "{{UWQN}}", "7" }, new[] { "z", "5" }), false, patterns, false);
+        Assert.Equal("H27:I28", controller.ExcelDataTables["t4"].BodyRange.Address);
         controller.SaveToFile();
 
         using (var package = new ExcelPackage(file))
@@ -142,6 +148,7 @@ public class Data2ExcelControllerTests
             Assert.Equal(new[] { "B12:B13", "D7:E7" }.Concat(Enumerable.Range(21, 6).Select(r => "E" + r + ":F" + r)), ws.MergedCells.OrderBy(a => a, StringComparer.Ordinal));
             Assert.True(ws.Cells["F8"].Style.Font.Bold);
             Assert.Equal(30, ws.Column(2).Width);
+            Assert.Equal("#,##0", ws.Cells["I27"].Style.Numberformat.Format);
         }
         file.Delete();
     }
@@ -206,6 +213,55 @@ public class Data2ExcelControllerTests
             Assert.Equal(new[] { Grey + "|" + Higher + "|" + Lower + "|" + Higher, Grey + "|" + Grey + "|" + Grey + "|" + Grey, Grey + "|" + Grey + "|" + Grey + "|" + Grey, "|||" },
                 new[] { "yes", "no", "rare", "mean" }.Select(l => fills(referenceData, l)));
         }
+        file.Delete();
+    }
+
+    // Without the question N row no sample size is known: Total colours on the ratios alone, no difference is significant
+    [Fact]
+    public void HighlightingWithoutTheQuestionNRow()
+    {
+        FileInfo file = Temp("no-n");
+        var controller = new Data2ExcelController("No N", file);
+        foreach (Ref reference in new[] { Ref.Total, Ref.TotalSigDiff, Ref.SubGroups })
+        {
+            DataTable survey = Survey();
+            survey.Rows.RemoveAt(1);
+            controller.AddDataWorksheet(reference.ToString(), survey, true, null, null, reference);
+        }
+        controller.SaveToFile();
+
+        using (var package = new ExcelPackage(file))
+        {
+            ExcelWorksheet total = package.Workbook.Worksheets["Total"], sigDiff = package.Workbook.Worksheets["TotalSigDiff"], subGroups = package.Workbook.Worksheets["SubGroups"];
+            Assert.Equal(45, total.ConditionalFormatting.Count);
+            Assert.Equal(new[] { Grey, Grey, Grey }, Enumerable.Range(4, 3).Select(c => Bg(sigDiff.Cells[RowOf(sigDiff, "yes"), c])));
+            Assert.Equal("A|B|C|||", string.Join("|", new[] { RowOf(subGroups, "N (total, unweighted)") + 1, RowOf(subGroups, "yes") + 1 }.SelectMany(r => Enumerable.Range(4, 3).Select(c => subGroups.Cells[r, c].Text))));
+        }
+        file.Delete();
+    }
+
+    // Under a comma-decimal culture the rules keep invariant numbers; a mean row without a total gets none
+    [Fact]
+    public void TotalRulesUseInvariantNumbersAndSkipAZeroTotal()
+    {
+        FileInfo file = Temp("culture");
+        var controller = new Data2ExcelController("Culture", file);
+        CultureInfo culture = Thread.CurrentThread.CurrentCulture;
+        Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+        try
+        {
+            controller.AddDataWorksheet("Total", Table("survey", Columns, new[] { "{{UWQN}}", "600", "300", "250", "50" },
+                new[] { "yes", "0,5", "0,56", "0,4", "0,7" }, new[] { "{{M}}", "-", "3", "3", "0" }), true, null, null, Ref.Total);
+        }
+        finally
+        {
+            Thread.CurrentThread.CurrentCulture = culture;
+        }
+        controller.SaveToFile();
+
+        using (var package = new ExcelPackage(file))
+            Assert.Equal(new[] { "D5 1.12", "E5 0.8", "F5 1.4" }, package.Workbook.Worksheets["Total"].ConditionalFormatting
+                .Select(r => r.Address + " " + ((IExcelConditionalFormattingExpression)r).Formula).Where(f => f.EndsWith(" >= 1.3")).Select(f => f.Replace(" >= 1.3", "")));
         file.Delete();
     }
 
