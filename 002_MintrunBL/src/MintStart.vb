@@ -31,10 +31,14 @@ Public Class MintStart
         FileClose(1)
         FileClose(7)
         '''''''
+        ' A missing input file goes to FileError, which puts its message in Ermsg and ends the run.
+        On Error GoTo FileError
         strmintin = Rundirectory2 & "\minin.vda"
+        strFILE_NAME = strmintin
         FileOpen(1, strmintin, OpenMode.Input)
         strFILE_NAME = Rundirectory2 & "\analyt09.vdb"
         FileOpen(7, strFILE_NAME, OpenMode.Input)
+        On Error GoTo 0
         ''''''
         FileClose(25)
         ' Output mode replaces any earlier vmint.ou2, so each call starts the file again with only
@@ -42,7 +46,7 @@ Public Class MintStart
         FileOpen(25, Rundirectory2 & "\vmint.ou2", OpenMode.Output)
         WriteLine(25, "Sweep output")
         If response = "Y" Then
-            Exit Sub
+            GoTo GetExecuteTime
         End If
         Beenhere = False
 
@@ -71,17 +75,17 @@ GetExecuteTime:
 
         GoTo EndofProgram
 
+FileError:
         Select Case Err.Number
             Case 53
                 response = "The required file " & strFILE_NAME & " is not present in the correct folder. Consult the installation instructions"
-                MsgBox(response, MsgBoxStyle.Critical, "Mintrun_BL error")
             Case 58
                 response = "The file " & strFILE_NAME & " already exists in your folder. Rename it to some other name or move it and try again."
-                MsgBox(response, MsgBoxStyle.Critical, "Mintrun_BL error")
             Case Else
                 response = "There was an error when the file " & strFILE_NAME & " was accessed"
-                MsgBox(response, MsgBoxStyle.Critical, "Mintrun_BL error")
         End Select
+        ' The message goes to vmint.ou2 with the result line (a message box needs a desktop).
+        Ermsg = response
         response = "Y"
 
         Resume Next
