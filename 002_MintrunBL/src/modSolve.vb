@@ -185,7 +185,7 @@ L0:
                 modGlodek.Gx(i) = gx(i)
             Next
             ' From here on any runtime error jumps to L4, which restarts while notries < 8 and
-            ' Idom > 1. Otherwise solve returns.
+            ' Idom > 1. Otherwise solve stops with Ierr 9.
             On Error GoTo L4
             ChargeBalance()
             mYfacex = mYfacex * 0.9
@@ -344,6 +344,7 @@ L1:
                 Else
                     modGlodek.Ierr = 9
                     Erreur()
+                    Exit Sub
                 End If
             End If
             modGlodek.C(i) = 10 ^ modGlodek.Gc(i)
@@ -658,6 +659,8 @@ L4:
             chargecorr = True
             GoTo L0
         End If
+        modGlodek.Ierr = 9
+        Erreur()
     End Sub
 
     ''' <summary>
@@ -1143,8 +1146,8 @@ L5:
     ''' across calls.
     ''' </summary>
     Sub alkcor()
-        Static dg(10) As Double
-        Static g(10) As Integer
+        Static dg(100) As Double
+        Static g(100) As Integer
         Static nrt As Integer
         Static alkconc0 As Double
         Dim U1 As Double
@@ -1462,6 +1465,8 @@ L5:
         ElseIf modGlodek.SC_Shape(i) = "Sphere" Then
             term1 = 2 / (mik0 * cosh(arg / 2) ^ 2)
             term2 = 8 * Math.Log(cosh(arg / 2)) / (mik0 ^ 2 * sinh(arg) ^ 2)
+            ' Where cosh(arg / 2) rounds to 1 (potential near 0) the quotient gives 0/0 or 0; its limit is 1 / mik0 ^ 2.
+            If cosh(arg / 2) = 1 Then term2 = 1 / mik0 ^ 2
             mShapecorr(i) = Math.Sqrt(1 + term1 + term2)
         End If
 
@@ -2354,7 +2359,7 @@ L5:
                 ' Starting counter-charge: the diffuse-layer charge plus any fixed remainder, in
                 ' molar units via mCnvft. The sign decides which side receives it.
                 If mSigrest(iz) + mSigddl(iz) < 0 Then
-                    sumposcharge(iz) = Math.Abs(mSigddl(iz) * mCnvft(iz))
+                    sumposcharge(iz) = Math.Abs((mSigddl(iz) + mSigrest(iz)) * mCnvft(iz))
                 Else
                     sumnegcharge(iz) = (mSigddl(iz) + mSigrest(iz)) * mCnvft(iz)
                 End If
