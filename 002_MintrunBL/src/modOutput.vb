@@ -264,6 +264,7 @@ Module modOutput
         ' mNohumic is reset, but mNamnhumic keeps its old strings. Only entries 1 to mNohumic are
         ' valid.
         mNohumic = 0
+        mKeepnumbers = False
         Array.Clear(CType(inoduplhumic, Array), 0, inoduplhumic.Length)
         If Idom = 5 And SHM_Mode = "Aqueous" Then
             If SHM_Humoxcomplex > 0.5 Then
@@ -297,8 +298,7 @@ Module modOutput
                 End If
             Next ks1
             If mkfa > 1 Or mkfas > 1 Or mkha > 1 Or mkhas > 1 Then
-                ' mKeepnumbers is private to this module, and no code here sets it back to False.
-                ' Once True, it stays True for later calls.
+                ' mKeepnumbers is private to this module and is set back to False on each call.
                 mKeepnumbers = True
             End If
             ' ZcatnSHM must be filled before the species loop, because the Z- totals at the end of
@@ -1222,7 +1222,7 @@ cih:    Next i
                 End If
                 If (Left(mNamnout(j), 3) = "(6)" Or Left(mNamnout(j), 3) = "(7)" Or _
                     Left(mNamnout(j), 3) = "(8)" Or Left(mNamnout(j), 3) = "(9)" Or _
-                    Left(mNamnout(j), 3) = "(10)" Or Left(mNamnout(j), 3) = "(11)") And _
+                    Left(mNamnout(j), 4) = "(10)" Or Left(mNamnout(j), 4) = "(11)") And _
                     (SHM_Mode = "Aqueous" Or (SHM_Mode = "Suspension" And Idom = 6)) _
                     And (Right(mNamnout(j), 1) = "D" Or _
                          Right(mNamnout(j), 5) = "D(aq)") Then
@@ -1242,7 +1242,7 @@ cih:    Next i
                     sitebCA(i) = sitebCA(i) + B(j, i) * C(j)
                 ElseIf (Left(mNamnout(j), 3) = "(6)" Or Left(mNamnout(j), 3) = "(7)" Or _
                     Left(mNamnout(j), 3) = "(8)" Or Left(mNamnout(j), 3) = "(9)" Or _
-                    Left(mNamnout(j), 3) = "(10)" Or Left(mNamnout(j), 3) = "(11)") And _
+                    Left(mNamnout(j), 4) = "(10)" Or Left(mNamnout(j), 4) = "(11)") And _
                     Right(mNamnout(j), 4) = "D(s)" Then
                     Sitexnb(i) = Sitexnb(i) + B(j, i) * C(j)
                 ElseIf (Idy(j) >= 17000000 And Idy(j) <= 22999999 Or _

@@ -830,11 +830,11 @@ Skip:
         If (jc = 0) Then
 
             For I = 1 To jmin
-                Ydiv = Yyyy(I) / 10
+                Ydiv = Yyyy(I) \ 10
 
                 For J = 1 To Nxf
 
-                    Ddiv = Idepend(J, 2) / 10
+                    Ddiv = Idepend(J, 2) \ 10
 
                     If (Ddiv = Ydiv) And (Idepend(J, 3) = 4) Then
 
@@ -907,6 +907,7 @@ Skip:
             For J = 1 To jc
 
                 If (cw(J) < Xmin) Then
+                    Xmin = cw(J)
                     iadyy(Zzzzz(J))
                     Imin = Iady
                 End If
