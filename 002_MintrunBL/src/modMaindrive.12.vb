@@ -677,7 +677,7 @@ Partial Module modMaindrive
                 End If
             Next
             If Ifound = 0 Then
-                N = M + 1
+                N = N + 1
                 GoTo 425
             Else
                 kk = kk + 1
