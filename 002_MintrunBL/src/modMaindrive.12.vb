@@ -110,7 +110,7 @@ Partial Module modMaindrive
                                 ' below, the same record gives 5+400000=400005, and r=7 with
                                 ' k=12 gives 2000012.
                                 modGlodek.Idy(i) = k + 1000 * r
-                            ElseIf a(1) > 1608 Then
+                            ElseIf a(1) >= 1607 Then
                                 If r < 7 Then
                                     modGlodek.Idy(i) = k + (r - 1) * 200000
                                 Else
