@@ -373,18 +373,18 @@ Partial Module modMaindrive
             mfHAinSolidHS = SHM_Sitconc(mSha) / (SHM_Sitconc(mSfa) + SHM_Sitconc(mSha))
             Humicfa = SHM_Sitconc(mSfa)
             Humicha = SHM_Sitconc(mSha)
-            SHM_Sitconc(6) = SHM_Sitconc(mSha) + SHM_Sitconc(mSfa)
             'based on earlier calculation of water content:
             'concentration of total adsorbed humic in solid phase:
             SHM_Sitconca(6) = SHM_Sitconc(mSha) / (1.0# + (mConcb(mSha) * 0.01)) + SHM_Sitconc(mSfa) / (1.0# + (mConcb(mSfa) * 0.01))
+            SHM_Sitconc(6) = SHM_Sitconc(mSha) + SHM_Sitconc(mSfa)
             SC_Solcon(6) = SC_Solcon(mSha) + SC_Solcon(mSfa)
-            SHM_Sitconc(7) = SHM_Sitconc(mDha) + SHM_Sitconc(mDfa)
             'based on earlier calculation of water content:
             'concentration of total adsorbed humic in liquid phase:
             SHM_Sitconca(7) = SHM_Sitconc(mDha) / (1.0# + (mConcb(mDha) * 0.01)) + SHM_Sitconc(mDfa) / (1.0# + (mConcb(mDfa) * 0.01))
             SC_Solcon(7) = SC_Solcon(mDha) + SC_Solcon(mDfa)
-            mfFAinDissolvedHS = SHM_Sitconc(mDfa) / SHM_Sitconc(7)
-            mfHAinDissolvedHS = SHM_Sitconc(mDha) / SHM_Sitconc(7)
+            mfFAinDissolvedHS = SHM_Sitconc(mDfa) / (SHM_Sitconc(mDfa) + SHM_Sitconc(mDha))
+            mfHAinDissolvedHS = SHM_Sitconc(mDha) / (SHM_Sitconc(mDfa) + SHM_Sitconc(mDha))
+            SHM_Sitconc(7) = SHM_Sitconc(mDha) + SHM_Sitconc(mDfa)
             ' Each merged property is weighted by site-concentration share. With shares 0.25 and
             ' 0.75 and radii 1 and 3, the merged radius is 2.5.
             SC_Radius(6) = mfFAinSolidHS * SC_Radius(mSfa) + mfHAinSolidHS * SC_Radius(mSha)
