@@ -60,8 +60,7 @@ Partial Module modMaindrive
                         Input(22, Aik)  'was single
                         Input(22, p)    'was single
                         Input(22, Nosets)
-                        ' A record with k=0 marks the end of the file and is the only place
-                        ' the file is closed.
+                        ' A record with k=0 marks the end of the file, where the file is closed.
                         If k = 0 Then
                             FileClose(22)
                             Exit Do
@@ -101,6 +100,7 @@ Partial Module modMaindrive
                             ' and reading stops.
                             If i > 4000 Then
                                 modGlodek.Ierr = 2
+                                FileClose(22)
                                 Erreur()
                                 Exit Sub
                             End If
@@ -496,7 +496,7 @@ Partial Module modMaindrive
                         sumupAl = 1
                     End If
                     For j = 1 To modGlodek.Nnn
-                        If (i = Ipos) Or (modGlodek.B(i, j) < Idomone) Or (modGlodek.B(i, j) > Idomtwo) Then
+                        If (j = Ipos) Or (modGlodek.B(i, j) < Idomone) Or (modGlodek.B(i, j) > Idomtwo) Then
                             'continue
                         Else
                             sumupAl = sumupAl + 1
