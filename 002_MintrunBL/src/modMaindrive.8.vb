@@ -442,9 +442,9 @@ Partial Module modMaindrive
                 Input(3, dhorsingle)
                 Input(3, dhplusorminus)
                 Input(3, tstate)
-                If EOF(3) Then Exit Do
                 mComno(noset) = compnoo
                 If Trim(compnamo) = sitename(noset) Then Exit Do
+                If EOF(3) Then Exit Do
                 found = found + 1
                 If found > 400 Then Exit Do
             Loop

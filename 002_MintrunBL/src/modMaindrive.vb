@@ -157,7 +157,6 @@ Partial Module modMaindrive
                 Iprob = 1
                 mMprob = mMprob + 1
                 If (mMprob = 2 And mDet = 1) Then Detout = 1
-                Detout = 1
                 Array.Clear(Aqflag2, 0, Aqflag2.Length)
                 ' K1 counts solve passes and is reset with each freshly read problem.
                 K1 = 0
