@@ -1801,7 +1801,7 @@ loop1:
             End If
         Else
             For j = 1 To icflm
-                If mIdypass(j) = False Then Exit For
+                If mIdypass(j) = False Then Continue For
                 If idy(j) < id1 Or idy(j) > id2 Then
                     ' Log concentration from mass action: gk(j) plus the sum of a(j,k) * gx(k)
                     ' over the non-zero columns listed in jpta. The sum is kept in Single
@@ -2331,7 +2331,7 @@ rehs2:
                     GoTo NextOneL
                 End If
                 If (mIdypass(nnk) = False) Then
-                    GoTo NextOneK
+                    GoTo NextOneL
                 End If
                 'default coefficient from the charges of both species
                 If (spcz(nni) * spcz(nnk) >= 0) Then

@@ -34,6 +34,22 @@ Public Class AqueousSpeciationTests
         "330,0,-7,""y"",""H+1""" & vbLf & "500,5.0E-02,-1.3,""y"",""Na+1""" & vbLf & "150,1.0E-03,-3,""y"",""Ca+2""" & vbLf &
         "231,1.0E-05,-5,""y"",""Cu+2""" & vbLf & "180,5.2E-02,-1.3,""y"",""Cl-1""" & vbLf & "140,1.0E-03,-4,""y"",""CO3-2"""
 
+    ' Job 2: a component that takes no activity correction (BL-1, total 1e-16) listed ahead of the
+    ' ions changes nothing under Davies or SIT: the ionic strength still counts the ions after it,
+    ' and SIT still gives their pairs the charge default.
+    <Theory>
+    <InlineData(1)>
+    <InlineData(3)>
+    Public Sub UncorrectedComponentListedFirst(kkdav As Integer)
+        Dim flags = $"0,0,1,1,0,0,0,0,{kkdav},0,0,0,0"
+        Dim types = "3,1" & vbLf & "330,7,0,""H+1"""
+        Dim plain = EngineRun.Run(EngineRun.PlainMinin(flags, 25, SaltWaterOutput, SaltWater, types))
+        Dim o = EngineRun.Run(EngineRun.PlainMinin(flags, 25, SaltWaterOutput, "127,0,-16,""y"",""BL-1""" & vbLf & SaltWater, types))
+        Assert.Equal("no", o.Message(0))
+        Near(plain.Value(0, "Cu+2", "Concentration"), o.Value(0, "Cu+2", "Concentration"), 0.00001)
+        Near(plain.Value(0, "Ca+2", "Activity"), o.Value(0, "Ca+2", "Activity"), 0.00001)
+    End Sub
+
     ' Job 2: 0.05 M NaCl water at pH 7 under extended Debye-Hueckel (Kkdav 2), SIT (Kkdav 3, the
     ' shipped sit_eta.txt; unlisted cation-anion pairs take the charge default, like charges 0;
     ' water activity from the SIT osmotic coefficient) and Davies at a fixed ionic strength of 0.1.
