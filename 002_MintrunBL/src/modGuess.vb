@@ -366,6 +366,10 @@ Module modGuess
                     jjf = iadx
                     If j0 > jjf Then
                         excol(j0, jjf)
+                        iadxx(212)
+                        j0 = iadx
+                        iadxx(211)
+                        jjf = iadx
                     End If
                     ctot0 = t(j0) + t(jjf)
                     If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
@@ -413,7 +417,7 @@ Module modGuess
                     ' The total of j0 counts twice because x(j0) below goes with the square of
                     ' x(jjf).
                     c9 = -1 * (2 * t(j0) + t(jjf))
-                    If c9 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If -c9 > 1.0E-310 And Not Reguess(jjf) = "n" Then
                         ' Takes the positive root of c7*y^2 + c8*y + c9 = 0, where c9 is
                         ' negative and y is the free concentration of jjf. c7 carries the j0
                         ' term, which is second order in y. If cancellation drives the root to
@@ -460,7 +464,7 @@ Module modGuess
                     c8 = 1 + c1 * actepeAlternative + c2 / actwHalternative + c3 * (actwHalternative ^ 2) + _
                     c4 / (actwHalternative ^ 3) + c5 / (actwHalternative ^ 4)
                     c9 = -1 * (t(j0) + t(jjf))
-                    If c9 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If -c9 > 1.0E-310 And Not Reguess(jjf) = "n" Then
                         ' Same quadratic form as the block above, with c6/aH^2 as the
                         ' second-order coefficient and c9 = -(t(j0) + t(jjf)). Here x(j0) is
                         ' only first order in x(jjf).
@@ -579,7 +583,7 @@ Module modGuess
                     ctot0 = t(j0) + t(jjf)
                     If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
                         x(jjf) = ctot0 / (1 + c1 * (actwHalternative ^ 3) * (actepeAlternative ^ 2) + c2 * c1 * _
-                                          (actwHalternative ^ 4) * (actwHalternative ^ 2) + _
+                                          (actwHalternative ^ 4) * (actepeAlternative ^ 2) + _
                                           c3 * c1 * (actwHalternative ^ 2) * (actepeAlternative ^ 2) + _
                                           c4 * c1 * (actwHalternative ^ 2) * (actepeAlternative ^ 2) + _
                                           c5 * c1 * (actwHalternative ^ 4) * (actepeAlternative ^ 2) + _
@@ -732,7 +736,7 @@ Module modGuess
                     x(jjf) = (ctot0 / (1 + c1 * (actwHalternative ^ 6) * (actepeAlternative ^ 6) + 1 / _
                                        (c6 * (actwHalternative ^ 3) * (actepeAlternative ^ 2)) + c2 * (actwHalternative ^ 7) * (actepeAlternative ^ 6) + _
                                        c3 * (actwHalternative ^ 5) * (actepeAlternative ^ 6) + c4 * actwHalternative + c5 / _
-                                       actwHalternative * (c7 / (c6 * (actwHalternative ^ 2) * (actepeAlternative ^ 2)))))
+                                       actwHalternative + (c7 / (c6 * (actwHalternative ^ 2) * (actepeAlternative ^ 2)))))
                     gx(jjf) = Log10(x(jjf))
                     Reguess(jjf) = "r"
                 End If
@@ -816,7 +820,7 @@ PubEnd:
                 k1 = t(j)
                 If k1 > 1.0E-310 Then
                     x(j) = k1 / (1 + beta1 * actH + beta2 * actH ^ 2 + beta3 * actH ^ 3)
-                    If SC_Solcon(1) > 0 And actH > -6 Then x(j) = x(j) * 0.001
+                    If SC_Solcon(1) > 0 And actH > 0.000001 Then x(j) = x(j) * 0.001
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
                 End If
@@ -835,7 +839,7 @@ PubEnd:
                 If k1 > 1.0E-310 Then
                     x(j) = k1 / (1 + (beta1 * actH) + (beta2 * actH ^ 2) + (beta3 * actH ^ 3) + (beta4 * actH ^ 4) + _
                                  (beta5 * actH ^ 5))
-                    If SC_Solcon(1) > 0 And actH > -6 Then x(j) = x(j) * 0.001
+                    If SC_Solcon(1) > 0 And actH > 0.000001 Then x(j) = x(j) * 0.001
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
                 End If
@@ -858,7 +862,7 @@ PubEnd:
                 If k1 > 1.0E-310 Then
                     x(j) = k1 / (1 + (beta1 * actH) + (beta2 * actH ^ 2) + (beta3 * actH ^ 3) + (beta4 * actH ^ 4) + _
                                  (beta5 * actH ^ 5) + (beta6 * actH ^ 6) + (beta7 * actH ^ 7))
-                    If SC_Solcon(1) > 0 And actH > -6 Then x(j) = x(j) * 0.001
+                    If SC_Solcon(1) > 0 And actH > 0.000001 Then x(j) = x(j) * 0.001
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
                 End If
@@ -908,7 +912,7 @@ PubEnd:
                         Else
                             x(j) = x(j) * 0.001
                         End If
-                        If actH < -6 Then x(j) = x(j) * 0.1
+                        If actH < 0.000001 Then x(j) = x(j) * 0.1
                     End If
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -964,7 +968,7 @@ PubEnd:
                         Else
                             x(j) = x(j) * 0.001
                         End If
-                        If actH < -6 Then x(j) = x(j) * 0.1
+                        If actH < 0.000001 Then x(j) = x(j) * 0.1
                     End If
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -1040,7 +1044,7 @@ PubEnd:
                         Else
                             x(j) = x(j) * 0.001
                         End If
-                        If actH < -7 Then x(j) = x(j) * 0.01
+                        If actH < 0.0000001 Then x(j) = x(j) * 0.01
                     End If
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -1098,7 +1102,7 @@ PubEnd:
                 If iady <> 0 Then beta5 = 10 ^ gk(iady) Else beta5 = 0#
                 iadyy(2311400)
                 If iady <> 0 Then beta7 = 10 ^ gk(iady) Else beta7 = 0#
-                If c1 > 0 Then
+                If beta7 > 0 Then
                     iadxx(140)
                     cx = x(iadx)
                 End If
@@ -1112,10 +1116,10 @@ PubEnd:
                         Else
                             x(j) = x(j) * 0.001
                         End If
-                        If actH < -7 Then x(j) = x(j) * 0.01
-                        gx(j) = Log10(x(j))
-                        Reguess(j) = "r"
+                        If actH < 0.0000001 Then x(j) = x(j) * 0.01
                     End If
+                    gx(j) = Log10(x(j))
+                    Reguess(j) = "r"
                 End If
             ElseIf idx(j) = 950 Then
                 iadyy(9503300)
@@ -1231,7 +1235,7 @@ PubEnd:
                 k1 = t(j)
                 If k1 > 1.0E-310 Then
                     x(j) = k1 / (1 + (beta3 / actH) + (beta4 / actH ^ 4))
-                    If (idom = 5 Or idom = 6) And shm_mode = "Suspension" Then x(j) = x(j) / 0.0001
+                    If (idom = 5 Or idom = 6) And shm_mode = "Suspension" Then x(j) = x(j) * 0.0001
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
                 End If
