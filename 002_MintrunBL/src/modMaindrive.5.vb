@@ -405,13 +405,15 @@ Partial Module modMaindrive
                 If Iso_Nunit = "mmol / kg" Or Iso_Nunit = "mg / kg" Then rconv = rconv / Iso_LSrat
             ElseIf Iso_Nunit = "mol / kg" Or Iso_Nunit = "g / kg" Then
                 rconv = 1 / Iso_LSrat
+            ElseIf Iso_Nunit = "mol / l" Or Iso_Nunit = "g / l" Then
+                rconv = 1
             ElseIf Iso_Nunit = "micromol / l" Or Iso_Nunit = "micromol / kg" Or Iso_Nunit = "ug / kg" Or Iso_Nunit = "ug / l" Then
                 rconv = 0.000001
                 If Iso_Nunit = "micromol / kg" Or Iso_Nunit = "ug / kg" Then rconv = rconv / Iso_LSrat
             End If
 
             For i = 1 To Iso_elcount
-                If Iso_Nunit = "mg / l" Or Iso_Nunit = "ug / l" Or Iso_Nunit = "mg / kg" Or Iso_Nunit = "mg / l" Or Iso_Nunit = "ug / kg" Or Iso_Nunit = "g / kg" Then
+                If Iso_Nunit = "mg / l" Or Iso_Nunit = "ug / l" Or Iso_Nunit = "mg / kg" Or Iso_Nunit = "g / l" Or Iso_Nunit = "ug / kg" Or Iso_Nunit = "g / kg" Then
                     ' Mass units are also divided by the formula weight to give moles. Example:
                     ' mg/kg with Iso_LSrat 10 and a weight of 63.5 gives 0.001/10/63.5, about
                     ' 1.57E-6.
