@@ -60,9 +60,9 @@ Partial Module modMaindrive
 		Dim concIn(100) As Single
 		Dim totConc As Double
 		Dim dhList(100) As Single
-		Dim nameList(100) As String
-		Dim logKList(100) As Double
-		Dim lk2List(100) As Single
+		Dim nameList(200) As String
+		Dim logKList(200) As Double
+		Dim lk2List(200) As Single
 		Dim titrIsGas As Boolean
 		Dim logKInList(100) As Single
 		Dim dentate As Integer
@@ -118,9 +118,9 @@ Partial Module modMaindrive
 		titrIsGas = False
 		nRows = Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5) + Nn(6)
 		If Idom < 1 Or Idom > 4 Then
-			' B gets 1000 spare rows outside Idom 1..4 so that rows appended by the database pass
-			' stay in range.
-			ReDim B(nRows + 1000, Nnn + 2)
+			' B gets 4000 spare rows outside Idom 1..4 (as inputt gives it for Idom 1..4) so that
+			' rows appended by the database pass, up to the 4000-row limit, stay in range.
+			ReDim B(nRows + 4000, Nnn + 2)
 		End If
 
 		Do
@@ -738,15 +738,15 @@ SetFile:
 							End If
 						End If
 						' In suspension mode, database 6 stores log K by record position. Database
-						' 7 then blends each same-named species by the FA and HA fractions. Only
-						' the first 50 stored entries are compared.
+						' 7 then blends each same-named species by the FA and HA fractions. The lists
+						' hold the 200 records a database pass reads.
 						If Idom = 5 And SHM_Mode = "Suspension" And (compIds(1) = 1702 Or compIds(1) = 1802 Or compIds(1) = 1701 Or compIds(1) = 1801) Then
 							If dbNo = 6 Then
 								logKList(recordCount) = logKIn
 								nameList(recordCount) = speciesName
 								lk2List(recordCount) = mLk2
 							ElseIf dbNo = 7 Then
-								For kk = 1 To 50
+								For kk = 1 To 200
 									If speciesName = nameList(kk) Then
 										logKIn = mfFAinSolidHS * logKList(kk) + mfHAinSolidHS * logKIn
 										mLk2 = mfFAinSolidHS * lk2List(kk) + mfHAinSolidHS * mLk2
@@ -941,6 +941,8 @@ SetFile:
 									' With n1 = n2 = 1 and T1 = T2 = 1e-3: corr = -3 - 3 -
 									' log10(2e-3) ≈ -3.301, so Gk rises by about 3.301.
 									corr = stoich(1) * logT1 + stoich(2) * logT2 - logTSum
+									Gk_Orig(row) = Gk(row)
+									gkShifted = True
 									Gk(row) = Gk(row) - corr
 									If SC_AdsorptionFiniteOption Then
 										Gk_Orig2(row) = Gk_Orig(row) - Gk(row)

@@ -26,6 +26,17 @@ Public Class AqueousSpeciationTests
         NearAbs(0.3580133578964029, o.Value(0, "Malachite", "Saturation index"))
     End Sub
 
+    ' Job 1 with 1100 more species (type-2 block of the second section, Na+ and Cl- at log K -40): the
+    ' rows fit the species tables (up to 4000) and leave the example's figures as they were.
+    <Fact>
+    Public Sub ManyAddedSpeciesLeaveTheExampleAsItWas()
+        Dim extra = String.Join(vbLf, Enumerable.Range(1, 1100).Select(Function(k) $"{8000000 + k},""X{k}"",0,-40,1,0,0,0,0,0,0,2,1,500,1,180"))
+        Dim o = EngineRun.Run(File.ReadAllText(Path.Combine(EngineRun.DataFolder(), "minin.vda")).Replace("""end""", "2,1100" & vbLf & extra & vbLf & """end"""))
+        Assert.Equal("no", o.Message(0))
+        Near(0.0004740322681765638, o.Value(0, "Ca+2", "Concentration"))
+        Near(0.00000011154772531799153, o.Value(0, "Cu+2", "Concentration"))
+    End Sub
+
     Private Const SaltWaterOutput As String =
         """pH""" & vbLf & """Cu+2"",""Concentration""" & vbLf & """CuCl+1"",""Concentration""" & vbLf &
         """HCO3-1"",""Concentration""" & vbLf & """Ca+2"",""Activity""" & vbLf & """CO3-2"",""Concentration""" & vbLf &

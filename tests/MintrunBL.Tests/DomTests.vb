@@ -91,18 +91,23 @@ Public Class DomTests
     ' sites (6e-5 M, component 1702) in two heterogeneity bands (0.8/0.2, site-set file written
     ' here), H+ release and Ca+2/Cu+2 exchange, plane-0 charge weighted by the gel fraction 0.5,
     ' basic Stern sphere (components 1703/1705, their own rows excluded by type 6); ionic strength
-    ' fixed at 0.01. Tolerance: relative 1e-4, potentials 0.01 mV.
-    <Fact>
-    Public Sub ShmHumicAcidWithHeterogeneityBands()
+    ' fixed at 0.01. Tolerance: relative 1e-4, potentials 0.01 mV. Suspension mode (one dissolved slot:
+    ' the same figures) with the species file behind 101 records of an absent component.
+    <Theory>
+    <InlineData("Aqueous", 0)>
+    <InlineData("Suspension", 101)>
+    Public Sub ShmHumicAcidWithHeterogeneityBands(mode As String, padding As Integer)
+        Dim sp = String.Concat(Enumerable.Range(1, padding).Select(Function(k) $"{17020000 + k},""X{k}"",0,0,0,0,0,0,0,0,0,2,1,1702,1,7777" & vbLf)) &
+            File.ReadAllText(Path.Combine(DataFolder(), "shm_ha_sp.txt"))
         Dim o = EngineRun.Run(Vmt60Minin(5,
             """Cu+2"",""Concentration""" & vbLf & """Cu+2"",""Bound to DOM""" & vbLf & """Ca+2"",""Bound to DOM""" & vbLf &
             """Psi-o(6)"","" """ & vbLf & """Psi-d(6)"","" """,
-            """SHM"",""HS"",""Aqueous"",""-"",1" & vbLf &
-            """HA"",""Humic acid"",""Dissolved"",""shm_ha_par.txt"",""shm_ha_sp.txt"",0,"""",0.02" & vbLf &
+            """SHM"",""HS"",""" & mode & """,""-"",1" & vbLf &
+            """HA"",""Humic acid"",""Dissolved"",""shm_ha_par.txt"",""sp.txt"",0,"""",0.02" & vbLf &
             """-"",0,0,2,0,0",
             "1702,6.0E-05,0,""y"",""HS sites""" & vbLf & "1703,0,0,""y"",""Psi0 HS""" & vbLf & "1705,0,0,""y"",""Psid HS""",
             "6,2" & vbLf & "1703,0,0,""Psi0 HS""" & vbLf & "1705,0,0,""Psid HS""", 0.01),
-            "shm_sites.txt", "1" & vbLf & """default"",4,0,0" & vbLf & "1,2,3,4" & vbLf & "2" & vbLf & "0.8,0.2")
+            "shm_sites.txt", "1" & vbLf & """default"",4,0,0" & vbLf & "1,2,3,4" & vbLf & "2" & vbLf & "0.8,0.2", "sp.txt", sp)
         Assert.Equal("no", o.Message(0))
         Near(0.000000618252673503068, o.Value(0, "Cu+2", "Concentration"))
         Near(0.0000002322035360919498, o.Value(0, "Cu+2", "Bound to DOM"))
