@@ -441,6 +441,12 @@ nexxx:
         End If
 
         ichargecount += 1
+        ' Idx, Namemm and the other component arrays hold 120 entries.
+        If ichargecount > 120 Then
+            Ierr = 1
+            Call Erreur()
+            Exit Sub
+        End If
 
         Idx(ichargecount) = idxr
         Namemm(ichargecount) = sss

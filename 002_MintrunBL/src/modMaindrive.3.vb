@@ -4,6 +4,8 @@ Partial Module modMaindrive
         Dim A As String
 
 
+        ' Frees number 13 in case an earlier call left it open.
+        FileClose(13)
         FileOpen(13, Rundirectory2 + "\error.dbs", OpenMode.Input)
         Dim I As Integer
         Dim KOU As Integer
@@ -16,6 +18,8 @@ Partial Module modMaindrive
         JL += 1
 
 Lerr1:
+        ' A number missing from the file ends the search with Ermsg empty.
+        If EOF(13) Then Ermsg = Nothing : GoTo Lerr3
         A = LineInput(13)
         Ermsg = Nothing
         If Left(A, 6) = "MV3.10" Then

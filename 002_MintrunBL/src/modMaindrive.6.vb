@@ -75,7 +75,7 @@ l20:
 				s2 = Nn(1) + Nn(2)
 				For s4 = 1 To Nnn
 					' exclude gases, etc.
-					If (Idx(s4) > 1400) And (Idy(s4) < 2299) Then GoTo l30
+					If (Idx(s4) > 1400) And (Idx(s4) < 2299) Then GoTo l30
 					If (Spcz(s4) > 0) Then
 						For s5 = 1 To Nnn
 							If (Spcz(s5) < 0) Then
