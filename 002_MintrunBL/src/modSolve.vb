@@ -519,7 +519,6 @@ L10:
             ' with a 0.9 smaller step, up to 8 tries.
             If modGlodek.Idom = 5 And modGlodek.Iter < 7 And notries < 8 Then
                 chargecorr = True
-                mYfacex = mYfacex * 0.9
                 GoTo L0
             End If
 
