@@ -109,7 +109,7 @@ namespace Sylanix.Base
         private static T GetItemFromReader<T>(IDataReader rdr, Mapper mappings) where T : class
         {
             Type itemType = typeof(T);
-            T item = (T)Activator.CreateInstance<T>();
+            T item = Activator.CreateInstance<T>();
 
             foreach (string mapping in mappings.MappingInformation)
             {
@@ -143,27 +143,27 @@ namespace Sylanix.Base
             where T : class
         {
             Type itemType = typeof(T);
-            item = item ?? (T)Activator.CreateInstance<T>();
+            item = item ?? Activator.CreateInstance<T>();
 
 
             PropertyInfo[] props = itemType.GetProperties();
 
 
-            foreach (PropertyInfo item1 in props)
+            foreach (PropertyInfo property in props)
             {
-                if (Attribute.IsDefined(item1, typeof(DBFieldAttribute)))
+                if (Attribute.IsDefined(property, typeof(DBFieldAttribute)))
                 {
-                    DBFieldAttribute dbfield = (DBFieldAttribute)Attribute.GetCustomAttribute(item1, typeof(DBFieldAttribute));
+                    DBFieldAttribute dbfield = (DBFieldAttribute)Attribute.GetCustomAttribute(property, typeof(DBFieldAttribute));
 
                     if (!Convert.IsDBNull(rdr[dbfield.FieldName]))
                     {
-                        if (item1.PropertyType == rdr[dbfield.FieldName].GetType())
+                        if (property.PropertyType == rdr[dbfield.FieldName].GetType())
                         {
-                            item1.SetValue(item, rdr[dbfield.FieldName], null);
+                            property.SetValue(item, rdr[dbfield.FieldName], null);
                         }
                         else
                         {
-                            item1.SetValue(item, Convert.ChangeType((rdr[dbfield.FieldName]), item1.PropertyType), null);
+                            property.SetValue(item, Convert.ChangeType((rdr[dbfield.FieldName]), property.PropertyType), null);
                         }
                     }
                 }

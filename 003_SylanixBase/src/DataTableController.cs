@@ -83,8 +83,7 @@ namespace Sylanix.Base
                 newRow[0] = inputTable.Columns[count].ColumnName.ToString();
                 for (int col = 0; col <= inputTable.Rows.Count - 1; col++)
                 {
-                    object tempObj = inputTable.Rows[col][count];
-                    newRow[col + 1] = tempObj;
+                    newRow[col + 1] = inputTable.Rows[col][count];
                 }
                 outputTable.Rows.Add(newRow);
             }
