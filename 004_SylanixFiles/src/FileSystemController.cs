@@ -91,8 +91,7 @@ namespace Sylanix.Files
         /// </summary>
         public static void Download(string file, bool deleteFile)
         {
-            string DotSplit = file;
-            string[] SplitResult = DotSplit.Split('.');
+            string[] SplitResult = file.Split('.');
 
             string DownLoadFileName = Regex.Split(SplitResult[SplitResult.Length - 2], @"[\\/]").Last().Replace(" ", "_").Replace(",", "_").Replace("'", "_").Replace("\"", "_");
             string FileExtension = SplitResult.Last();
@@ -118,8 +117,7 @@ namespace Sylanix.Files
             HttpContext.Current.Response.Clear();
             HttpContext.Current.Response.BufferOutput = true;
 
-            string DotSplit = file;
-            string[] SplitResult = DotSplit.Split('.');
+            string[] SplitResult = file.Split('.');
 
             string DownLoadFileName = Regex.Split(SplitResult[SplitResult.Length - 2], @"[\\/]").Last().Replace(" ", "_");
             string FileExtension = SplitResult.Last();
