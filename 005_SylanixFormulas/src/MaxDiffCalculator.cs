@@ -135,8 +135,8 @@ namespace Sylanix.Formulas
         private void GetPartialMaxDiffTable(object k)
         {
             RawDataTableCPU1 = RawDataTable.Copy(); 
-            int beginIndex = Convert.ToInt32(Convert.ToInt32(k) * RawDataTableCPU1.Rows.Count / NumberOfCPU);
-            int endIndex = Convert.ToInt32((Convert.ToInt32(k) + 1) * RawDataTableCPU1.Rows.Count / NumberOfCPU);
+            int beginIndex = Convert.ToInt32(k) * RawDataTableCPU1.Rows.Count / NumberOfCPU;
+            int endIndex = (Convert.ToInt32(k) + 1) * RawDataTableCPU1.Rows.Count / NumberOfCPU;
             for (int i = beginIndex; i < endIndex; i++)
             {
                 double rowMeanValue = 0;
@@ -175,8 +175,8 @@ namespace Sylanix.Formulas
         private void GetPartialMaxDiffTablePART2(object k)
         {
             RawDataTableCPU2 = RawDataTable.Copy(); 
-            int beginIndex = Convert.ToInt32(Convert.ToInt32(k) * RawDataTableCPU2.Rows.Count / NumberOfCPU);
-            int endIndex = Convert.ToInt32((Convert.ToInt32(k) + 1) * RawDataTableCPU2.Rows.Count / NumberOfCPU);
+            int beginIndex = Convert.ToInt32(k) * RawDataTableCPU2.Rows.Count / NumberOfCPU;
+            int endIndex = (Convert.ToInt32(k) + 1) * RawDataTableCPU2.Rows.Count / NumberOfCPU;
             for (int i = beginIndex; i < endIndex; i++)
             {
                 double rowMeanValue = 0;
@@ -216,8 +216,8 @@ namespace Sylanix.Formulas
         private void GetPartialMaxDiffTablePART3(object k)
         {
             RawDataTableCPU3 = RawDataTable.Copy(); 
-            int beginIndex = Convert.ToInt32(Convert.ToInt32(k) * RawDataTableCPU3.Rows.Count / NumberOfCPU);
-            int endIndex = Convert.ToInt32((Convert.ToInt32(k) + 1) * RawDataTableCPU3.Rows.Count / NumberOfCPU);
+            int beginIndex = Convert.ToInt32(k) * RawDataTableCPU3.Rows.Count / NumberOfCPU;
+            int endIndex = (Convert.ToInt32(k) + 1) * RawDataTableCPU3.Rows.Count / NumberOfCPU;
             for (int i = beginIndex; i < endIndex; i++)
             {
                 double rowMeanValue = 0;
@@ -271,8 +271,8 @@ namespace Sylanix.Formulas
                     double weightedMeanValue = 0;
                     for (int k = 0; k < NumberOfCPU; k++)
                     {
-                        int beginIndex = Convert.ToInt32(Convert.ToInt32(k) * RawDataTable.Rows.Count / NumberOfCPU);
-                        int endIndex = Convert.ToInt32((Convert.ToInt32(k) + 1) * RawDataTable.Rows.Count / NumberOfCPU);
+                        int beginIndex = k * RawDataTable.Rows.Count / NumberOfCPU;
+                        int endIndex = (k + 1) * RawDataTable.Rows.Count / NumberOfCPU;
                         for (int i = beginIndex; i < endIndex; i++)
                         {       
                             if (k == 0) weightedMeanValue += Convert.ToDouble(RawDataTableCPU1.Rows[i]["i" + columnName]) * Convert.ToDouble(RawDataTableCPU1.Rows[i]["weight"]);
@@ -297,8 +297,8 @@ namespace Sylanix.Formulas
             DataRow[] QuestionsToBeUsed = QuestionsDataTable.Select("DontUse=0", "Fixed, ColumnName");
             for (int k = 0; k < NumberOfCPU; k++)
             {
-                int beginIndex = Convert.ToInt32(Convert.ToInt32(k) * RawDataTable.Rows.Count / NumberOfCPU);
-                int endIndex = Convert.ToInt32((Convert.ToInt32(k) + 1) * RawDataTable.Rows.Count / NumberOfCPU);
+                int beginIndex = k * RawDataTable.Rows.Count / NumberOfCPU;
+                int endIndex = (k + 1) * RawDataTable.Rows.Count / NumberOfCPU;
                 for (int i = beginIndex; i < endIndex; i++)
                 {
                     long choices = 0;

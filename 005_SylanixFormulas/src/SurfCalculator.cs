@@ -162,7 +162,7 @@ namespace Sylanix.Formulas
                 row["questions"] = q.Substring(3);
 
                 row["reach"] = r.count;
-                double percentReach = (Convert.ToDouble(r.count) / baseTotal) * 100;
+                double percentReach = (r.count / baseTotal) * 100;
                 row["reach_percent"] = percentReach;
 
                 double avgPoints = 0;
@@ -175,7 +175,7 @@ namespace Sylanix.Formulas
                             avgPoints += d.weight;
                     }
                 }
-                row["avg"] = avgPoints / Convert.ToDouble(baseTotal);
+                row["avg"] = avgPoints / baseTotal;
 
                 dt.Rows.Add(row);
 

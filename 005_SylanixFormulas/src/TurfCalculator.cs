@@ -401,9 +401,9 @@ namespace Sylanix.Formulas
                 }
                 row["questions"] = productList.Substring(3);
                 row["reach"] = result.count;
-                double value = Convert.ToDouble(result.count) / surfs*100;
+                double value = result.count / surfs*100;
                 row["reach_percent"] = value;
-                result.average = result.average / Convert.ToDouble(surfs);
+                result.average = result.average / surfs;
                 row["avg"] = result.average;
                 dt.Rows.Add(row);
                 j++;
