@@ -293,7 +293,7 @@ namespace Sylanix.Formulas
 
         public List<TurfData> GetDataForTurf(int turfCutOff = 150, bool maxDiffSpecialWeight = true)
         {
-            List<TurfData> TurfDataTable = new List<TurfData>();
+            List<TurfData> TurfDataList = new List<TurfData>();
             DataRow[] QuestionsToBeUsed = QuestionsDataTable.Select("DontUse=0", "Fixed, ColumnName");
             for (int k = 0; k < NumberOfCPU; k++)
             {
@@ -339,10 +339,10 @@ namespace Sylanix.Formulas
                         if (RawDataTableCPU3.Columns.Contains("weightTurf") && maxDiffSpecialWeight == true)
                             specialWeight = Convert.ToDouble(RawDataTableCPU3.Rows[i]["weightTurf"]);
                     }
-                    TurfDataTable.Add(new TurfData(choices, weight, specialWeight));
+                    TurfDataList.Add(new TurfData(choices, weight, specialWeight));
                 }
             }
-            return TurfDataTable;
+            return TurfDataList;
         }
 
         public DataTable GetAverageIndex(int frequencydecimals)
@@ -387,7 +387,7 @@ namespace Sylanix.Formulas
 
         public List<FrequencyTurfData> GetDataForFrequencyTurf()
         {
-            List<FrequencyTurfData> TurfDataTable = new List<FrequencyTurfData>();
+            List<FrequencyTurfData> TurfDataList = new List<FrequencyTurfData>();
             DataRow[] QuestionsToBeUsed = QuestionsDataTable.Select("DontUse=0", "Fixed, ColumnName");
             for (int i = 0; i < RawDataTable.Rows.Count; i++)
             {
@@ -399,9 +399,9 @@ namespace Sylanix.Formulas
                     string columnName = (string)row["FrequencyColumnName"];
                     values[itemNr] = Convert.ToDouble(RawDataTable.Rows[i][columnName]);
                 }
-                TurfDataTable.Add(new FrequencyTurfData(values, Convert.ToDouble(RawDataTable.Rows[i]["weight"])));
+                TurfDataList.Add(new FrequencyTurfData(values, Convert.ToDouble(RawDataTable.Rows[i]["weight"])));
             }
-            return TurfDataTable;
+            return TurfDataList;
         }
     }
 }

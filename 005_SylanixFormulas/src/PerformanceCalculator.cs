@@ -21,40 +21,40 @@ namespace Sylanix.Formulas
       bool lowtohigh = true;
       if (boxAValue > boxBValue)
         lowtohigh = false;
-      DataTable ret = new DataTable();
+      DataTable topBoxPerRow = new DataTable();
       //yes and no columns
       for (int i = 0; i < RawDataTable.Rows.Count; i++)
       {
         if (i == 0)
           foreach (DataRow question in QuestionsDataTable.Rows)
           {
-            ret.Columns.Add(new DataColumn("itop1_" + Convert.ToString(question["ColumnName"]), typeof(string)));
-            ret.Columns.Add(new DataColumn("itop2_" + Convert.ToString(question["ColumnName"]), typeof(string)));
+            topBoxPerRow.Columns.Add(new DataColumn("itop1_" + Convert.ToString(question["ColumnName"]), typeof(string)));
+            topBoxPerRow.Columns.Add(new DataColumn("itop2_" + Convert.ToString(question["ColumnName"]), typeof(string)));
           }
-        DataRow retrow = ret.NewRow();
+        DataRow topBoxRow = topBoxPerRow.NewRow();
         foreach (DataRow question in QuestionsDataTable.Rows)
         {
           string questioncolumn = (string)question["ColumnName"];
           if ((lowtohigh && Convert.ToInt32(RawDataTable.Rows[i][questioncolumn]) <= boxAValue) || (!lowtohigh && Convert.ToInt32(RawDataTable.Rows[i][questioncolumn]) >= boxAValue))
           {
-            retrow["itop1_" + (string)question["ColumnName"]] = 1;
-            retrow["itop2_" + (string)question["ColumnName"]] = 1;
+            topBoxRow["itop1_" + (string)question["ColumnName"]] = 1;
+            topBoxRow["itop2_" + (string)question["ColumnName"]] = 1;
           }
           else
           {
             if (Convert.ToInt32(RawDataTable.Rows[i][questioncolumn]) == boxBValue)
             {
-              retrow["itop1_" + (string)question["ColumnName"]] = 0;
-              retrow["itop2_" + (string)question["ColumnName"]] = 1;
+              topBoxRow["itop1_" + (string)question["ColumnName"]] = 0;
+              topBoxRow["itop2_" + (string)question["ColumnName"]] = 1;
             }
             else
             {
-              retrow["itop1_" + (string)question["ColumnName"]] = 0;
-              retrow["itop2_" + (string)question["ColumnName"]] = 0;
+              topBoxRow["itop1_" + (string)question["ColumnName"]] = 0;
+              topBoxRow["itop2_" + (string)question["ColumnName"]] = 0;
             }
           }
         }
-        ret.Rows.Add(retrow);
+        topBoxPerRow.Rows.Add(topBoxRow);
       }
       foreach (DataRow question in QuestionsDataTable.Rows)
       {
@@ -62,10 +62,10 @@ namespace Sylanix.Formulas
         double t2i = 0;
         double tw = 0;
         string questionColumnName = (string)question["ColumnName"];
-        for (int i = 0; i < ret.Rows.Count; i++)
+        for (int i = 0; i < topBoxPerRow.Rows.Count; i++)
         {
-          t1i += Convert.ToDouble(ret.Rows[i]["itop1_" + questionColumnName]) * Convert.ToDouble(RawDataTable.Rows[i]["weight"]);
-          t2i += Convert.ToDouble(ret.Rows[i]["itop2_" + questionColumnName]) * Convert.ToDouble(RawDataTable.Rows[i]["weight"]);
+          t1i += Convert.ToDouble(topBoxPerRow.Rows[i]["itop1_" + questionColumnName]) * Convert.ToDouble(RawDataTable.Rows[i]["weight"]);
+          t2i += Convert.ToDouble(topBoxPerRow.Rows[i]["itop2_" + questionColumnName]) * Convert.ToDouble(RawDataTable.Rows[i]["weight"]);
           tw += Convert.ToDouble(RawDataTable.Rows[i]["weight"]);
         }
         //calculate topbox 1 and 2
@@ -79,31 +79,31 @@ namespace Sylanix.Formulas
 
     public DataTable GetAverageIndex()
     {
-      DataTable ret = new DataTable();
+      DataTable indexPerRow = new DataTable();
       for (int i = 0; i < RawDataTable.Rows.Count; i++)
       {
         if (i == 0)
         {
           foreach (DataRow question in QuestionsDataTable.Rows)
           {
-            ret.Columns.Add(new DataColumn("iaverage_" + Convert.ToString(question["FrequencyColumnName"]), typeof(string)));
+            indexPerRow.Columns.Add(new DataColumn("iaverage_" + Convert.ToString(question["FrequencyColumnName"]), typeof(string)));
           }
         }
-        DataRow retrow = ret.NewRow();
+        DataRow indexRow = indexPerRow.NewRow();
         foreach (DataRow question in QuestionsDataTable.Rows)
         {
-          retrow["iaverage_" + (string)question["FrequencyColumnName"]] = Convert.ToDouble(RawDataTable.Rows[i][(string)question["FrequencyColumnName"]]);
+          indexRow["iaverage_" + (string)question["FrequencyColumnName"]] = Convert.ToDouble(RawDataTable.Rows[i][(string)question["FrequencyColumnName"]]);
         }
-        ret.Rows.Add(retrow);
+        indexPerRow.Rows.Add(indexRow);
       }
       foreach (DataRow question in QuestionsDataTable.Rows)
       {
         double ti = 0;
         double tw = 0;
         string questionColumnName = (string)question["FrequencyColumnName"];
-        for (int i = 0; i < ret.Rows.Count; i++)
+        for (int i = 0; i < indexPerRow.Rows.Count; i++)
         {
-          ti += Convert.ToDouble(ret.Rows[i]["iaverage_" + questionColumnName]) * Convert.ToDouble(RawDataTable.Rows[i]["weight"]);
+          ti += Convert.ToDouble(indexPerRow.Rows[i]["iaverage_" + questionColumnName]) * Convert.ToDouble(RawDataTable.Rows[i]["weight"]);
           tw += Convert.ToDouble(RawDataTable.Rows[i]["weight"]);
         }
         double wti = (ti / tw);
@@ -120,12 +120,12 @@ namespace Sylanix.Formulas
       else
         topBoxValue = boxAValue;
       List<TurfCalculator.TurfData> ret = new List<TurfCalculator.TurfData>();
-      DataRow[] arr = QuestionsDataTable.Select("DontUse=0", "Fixed, ColumnName");
+      DataRow[] usedQuestions = QuestionsDataTable.Select("DontUse=0", "Fixed, ColumnName");
       for (int i = 0; i < RawDataTable.Rows.Count; i++)
       {
         long curbits = 0;
         int curid = -1;
-        foreach (DataRow question in arr)
+        foreach (DataRow question in usedQuestions)
         {
           curid += 1;
           string questionCol = (string)question["ColumnName"];
@@ -149,18 +149,18 @@ namespace Sylanix.Formulas
     public List<TurfCalculator.FrequencyTurfData> GetDataForFrequencyTurf()
     {
       List<TurfCalculator.FrequencyTurfData> ret = new List<TurfCalculator.FrequencyTurfData>();
-      DataRow[] arr = QuestionsDataTable.Select("DontUse=0", "Fixed, ColumnName");
+      DataRow[] usedQuestions = QuestionsDataTable.Select("DontUse=0", "Fixed, ColumnName");
       for (int i = 0; i < RawDataTable.Rows.Count; i++)
       {
-        double[] itmp = new double[arr.Length];
+        double[] values = new double[usedQuestions.Length];
         int curid = -1;
-        foreach (DataRow question in arr)
+        foreach (DataRow question in usedQuestions)
         {
           curid += 1;
           string questionCol = (string)question["FrequencyColumnName"];
-          itmp[curid] = Convert.ToDouble(RawDataTable.Rows[i][questionCol]);
+          values[curid] = Convert.ToDouble(RawDataTable.Rows[i][questionCol]);
         }
-        ret.Add(new TurfCalculator.FrequencyTurfData(itmp, Convert.ToDouble(RawDataTable.Rows[i]["weight"])));
+        ret.Add(new TurfCalculator.FrequencyTurfData(values, Convert.ToDouble(RawDataTable.Rows[i]["weight"])));
       }
       return ret;
     }

@@ -74,11 +74,11 @@ namespace Sylanix.Formulas
             PopulateCombinationsList(numberOfSelections, numberOfProducts, 0, 0, finalResults, fixedQuestions);
             foreach (TurfResult result in finalResults)
             {
-                foreach (TurfData data2 in data)
+                foreach (TurfData respondent in data)
                 {
-                    if ((data2.reponses & result.combination) != 0)
+                    if ((respondent.reponses & result.combination) != 0)
                     {
-                        result.count += data2.weight;
+                        result.count += respondent.weight;
                     }
                 }
             }
@@ -94,11 +94,11 @@ namespace Sylanix.Formulas
             PopulateSurfCombinationsList(startCombination, numberOfProducts, finalResults);
             foreach (TurfResult result in finalResults)
             {
-                foreach (TurfData data2 in data)
+                foreach (TurfData respondent in data)
                 {
-                    if ((data2.reponses & result.combination) != 0)
+                    if ((respondent.reponses & result.combination) != 0)
                     {
-                        result.count += data2.weight;
+                        result.count += respondent.weight;
                     }
                 }
             }

@@ -351,16 +351,16 @@ namespace Sylanix.Formulas
                     maxForTurf++;
                 }
             }
-            int i2 = 0;
+            int resultIndex = 0;
             double previousvalue = 0;
             List<TurfResult> final_results = new List<TurfResult>();
             foreach (TurfResult result in results)
             {
-                if (i2 > 10 && previousvalue != result.count)
+                if (resultIndex > 10 && previousvalue != result.count)
                     break;
                 previousvalue = result.count;
                 final_results.Add(result);
-                i2++;
+                resultIndex++;
             }
 
             foreach (var result in final_results)
