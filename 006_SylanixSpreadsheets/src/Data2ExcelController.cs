@@ -459,7 +459,7 @@ namespace Sylanix.Spreadsheets {
             pivotStructuredDataTables["main"].TableName = "pivot results";
             currDataWorksheet = this.AddDataTable(currDataWorksheet, pivotStructuredDataTables["main"], firstColContainsRowHeaders, dataTableFormatPatterns);
             StatHighlightData(Enumerable.Last(this.ExcelDataTables).Value, pivotStructuredDataTables, conditionalColouringReference, sampleLowerLimit, includeSigDiffAcrossGroups, decimalsUsedForMarkup, nDataIncludedInWorksheet, currDataWorksheet, useCellBgForMarkup: true);
-            return ExcelController.Normalise(currDataWorksheet, 9, 15.5);
+            return ExcelController.Normalise(currDataWorksheet, ExcelController.DefaultColWidth, ExcelController.DefaultRowHeight);
         }
 
         public int StatHighlightData(ExcelDataTable excelDataTable, Dictionary<string, DataTable> pivotStructuredDataTables, FormatReference? conditionalColouringReference, uint sampleLowerLimit, bool includeSigDiffAcrossGroups, int decimalsUsedForMarkup, bool nDataIncludedInWorksheet, ExcelWorksheet worksheet, Color? colourSigLower = null, Color? colourSigHigher = null, bool useCellBgForMarkup = true) {
@@ -533,7 +533,7 @@ namespace Sylanix.Spreadsheets {
             }
             this.AddChart(worksheet, dataTable, chartType);
 
-            return ExcelController.Normalise(worksheet, 9, 15.5);
+            return ExcelController.Normalise(worksheet, ExcelController.DefaultColWidth, ExcelController.DefaultRowHeight);
 
         }
 
