@@ -39,7 +39,7 @@ namespace Sylanix.Spreadsheets {
         /// <summary>
         /// A list of the DataTables added to the current worksheet.
         /// </summary>
-        public Dictionary<string, Spreadsheets.Data2ExcelController.ExcelDataTable> ExcelDataTables { get; set; }
+        public Dictionary<string, ExcelDataTable> ExcelDataTables { get; set; }
 
         #endregion
 
@@ -70,10 +70,10 @@ namespace Sylanix.Spreadsheets {
             return worksheet;
         }
 
-        public ExcelWorksheet AddDataTable(ExcelWorksheet worksheet, DataTable pivotStructuredDataTable, bool firstColContainsRowHeaders, Spreadsheets.Data2ExcelController.DataTableFormatPatterns dataTableFormatPatterns = null, bool renderHeaders = true, int bodyFontSize = 8, Color? bodyFontColour = null, int colHeaderFontSize = 9, Color? colHeaderFontColour = null, Color? colHeaderBackgroundColour = null) {
-            var excelDataTable = new Spreadsheets.Data2ExcelController.ExcelDataTable();
+        public ExcelWorksheet AddDataTable(ExcelWorksheet worksheet, DataTable pivotStructuredDataTable, bool firstColContainsRowHeaders, DataTableFormatPatterns dataTableFormatPatterns = null, bool renderHeaders = true, int bodyFontSize = 8, Color? bodyFontColour = null, int colHeaderFontSize = 9, Color? colHeaderFontColour = null, Color? colHeaderBackgroundColour = null) {
+            var excelDataTable = new ExcelDataTable();
             if (dataTableFormatPatterns == null) {
-                dataTableFormatPatterns = new Spreadsheets.Data2ExcelController.DataTableFormatPatterns();
+                dataTableFormatPatterns = new DataTableFormatPatterns();
             }
             int rowCursorStartPoint = WorksheetCursor.Y;
             int colCursorStartPoint = WorksheetCursor.X;
@@ -147,7 +147,7 @@ namespace Sylanix.Spreadsheets {
                                 ExcelController.Format(worksheet.Cells[WorksheetCursor.X, WorksheetCursor.Y], ExcelController.Styles.ThVertical);
                             }
                         }
-                        uint headerCellRowSpan = (uint)(dataTableFormatPatterns.ColSpanPattern.Count > dataColumn.Ordinal ? dataTableFormatPatterns.ColSpanPattern[dataColumn.Ordinal] : 1);
+                        uint headerCellRowSpan = dataTableFormatPatterns.ColSpanPattern.Count > dataColumn.Ordinal ? dataTableFormatPatterns.ColSpanPattern[dataColumn.Ordinal] : 1;
                         if (headerCellRowSpan > 1) {
                             if (headerLevelAccSpans != null) {
                                 for (int currHeaderLevel = 0; currHeaderLevel < colSpan; currHeaderLevel++) {
@@ -311,7 +311,7 @@ namespace Sylanix.Spreadsheets {
                             }
                         }
 
-                        uint currentCellRowSpan = (uint)(dataTableFormatPatterns.ColSpanPattern.Count > currentRowCellOrdinal ? dataTableFormatPatterns.ColSpanPattern[currentRowCellOrdinal] : 1);
+                        uint currentCellRowSpan = dataTableFormatPatterns.ColSpanPattern.Count > currentRowCellOrdinal ? dataTableFormatPatterns.ColSpanPattern[currentRowCellOrdinal] : 1;
                         if (currentCellRowSpan > 1) {
                             worksheet.Cells[WorksheetCursor.X, WorksheetCursor.Y, WorksheetCursor.X, WorksheetCursor.Y + ((int)currentCellRowSpan - 1)].Merge = true;
                         }
@@ -372,7 +372,7 @@ namespace Sylanix.Spreadsheets {
             var currDataTableID = pivotStructuredDataTable.TableName;
             if (!string.IsNullOrEmpty(currDataTableID)) {
                 if (ExcelDataTables == null) {
-                    ExcelDataTables = new Dictionary<string, Spreadsheets.Data2ExcelController.ExcelDataTable>();
+                    ExcelDataTables = new Dictionary<string, ExcelDataTable>();
                 }
                 ExcelDataTables.Add(currDataTableID, excelDataTable);
             }
@@ -447,11 +447,11 @@ namespace Sylanix.Spreadsheets {
             }
         }
 
-        public ExcelWorksheet AddDataWorksheet(string title, DataTable gridViewPreparedDataTable, bool firstColContainsRowHeaders, Spreadsheets.Data2ExcelController.DataTableFormatPatterns dataTableFormatPatterns = null, List<DataContextDetail> dataContextInfo = null, FormatReference? conditionalColouringReference = null, uint sampleLowerLimit = 0, bool includeSigDiffAcrossGroups = false, int decimalsUsedForMarkup = -1, bool nDataIncludedInWorksheet = false) {
+        public ExcelWorksheet AddDataWorksheet(string title, DataTable gridViewPreparedDataTable, bool firstColContainsRowHeaders, DataTableFormatPatterns dataTableFormatPatterns = null, List<DataContextDetail> dataContextInfo = null, FormatReference? conditionalColouringReference = null, uint sampleLowerLimit = 0, bool includeSigDiffAcrossGroups = false, int decimalsUsedForMarkup = -1, bool nDataIncludedInWorksheet = false) {
             return AddDataWorksheet(title, new Dictionary<string, DataTable> { {"main", gridViewPreparedDataTable } }, firstColContainsRowHeaders, dataTableFormatPatterns, dataContextInfo, conditionalColouringReference, sampleLowerLimit, includeSigDiffAcrossGroups, decimalsUsedForMarkup, nDataIncludedInWorksheet);
         }
 
-        public ExcelWorksheet AddDataWorksheet(string title, Dictionary<string, DataTable> pivotStructuredDataTables, bool firstColContainsRowHeaders, Spreadsheets.Data2ExcelController.DataTableFormatPatterns dataTableFormatPatterns = null, List<DataContextDetail> dataContextInfo = null, FormatReference? conditionalColouringReference = null, uint sampleLowerLimit = 0, bool includeSigDiffAcrossGroups = false, int decimalsUsedForMarkup = -1, bool nDataIncludedInWorksheet = false) {
+        public ExcelWorksheet AddDataWorksheet(string title, Dictionary<string, DataTable> pivotStructuredDataTables, bool firstColContainsRowHeaders, DataTableFormatPatterns dataTableFormatPatterns = null, List<DataContextDetail> dataContextInfo = null, FormatReference? conditionalColouringReference = null, uint sampleLowerLimit = 0, bool includeSigDiffAcrossGroups = false, int decimalsUsedForMarkup = -1, bool nDataIncludedInWorksheet = false) {
             var currDataWorksheet = this.AddWorksheet(title, 8);
             if (dataContextInfo != null && dataContextInfo.Count > 0) {
                 currDataWorksheet = this.AddDataContextInfo(currDataWorksheet, dataContextInfo);
@@ -524,7 +524,7 @@ namespace Sylanix.Spreadsheets {
             return extraRowsAdded;
         }
 
-        public ExcelWorksheet AddChartWorksheet(string title, DataTable dataTable, eChartType chartType, Spreadsheets.Data2ExcelController.DataTableFormatPatterns dataTableFormatPatterns = null, List<DataContextDetail> dataContextInfo = null) {
+        public ExcelWorksheet AddChartWorksheet(string title, DataTable dataTable, eChartType chartType, DataTableFormatPatterns dataTableFormatPatterns = null, List<DataContextDetail> dataContextInfo = null) {
             ExcelWorksheet worksheet = this.AddWorksheet(title, 8);
             this.WorksheetOrigin = new Point(this.WorksheetOrigin.X, this.WorksheetOrigin.Y + 10);
             this.WorksheetCursor = new Point(this.WorksheetCursor.X, this.WorksheetCursor.Y + 10);
