@@ -184,7 +184,7 @@ namespace Sylanix.Spreadsheets {
 
             //Render Rows
             string rowHeaderFirstCellLabel = null;
-            if (Enumerable.Count(pivotStructuredDataTable.PrimaryKey) == 1) {
+            if (pivotStructuredDataTable.PrimaryKey.Count() == 1) {
                 DataRow rowHeaderRow = pivotStructuredDataTable.Rows.Find("{{UWQN}}");
                 if (rowHeaderRow != null) {
                     rowHeaderFirstCellLabel = Convert.ToString(rowHeaderRow[0]);
@@ -383,7 +383,7 @@ namespace Sylanix.Spreadsheets {
         public Point RefreshWorksheetCursor(int marginCellsCount = 2, bool horizontally = false, bool fromLastExcelTable = false) {
             if (horizontally) {
                 if (fromLastExcelTable && ExcelDataTables != null) {
-                    WorksheetCursor = new Point(Enumerable.Last(ExcelDataTables).Value.HeadRange.Start.Row, Enumerable.Last(ExcelDataTables).Value.HeadRange.End.Column + 1 + marginCellsCount);
+                    WorksheetCursor = new Point(ExcelDataTables.Last().Value.HeadRange.Start.Row, ExcelDataTables.Last().Value.HeadRange.End.Column + 1 + marginCellsCount);
                 }
                 else {
                     WorksheetCursor = new Point(WorksheetCursor.X, WorksheetCursor.Y + 1 + marginCellsCount);
@@ -391,7 +391,7 @@ namespace Sylanix.Spreadsheets {
             }
             else {
                 if (fromLastExcelTable && ExcelDataTables != null) {
-                    WorksheetCursor = new Point(Enumerable.Last(ExcelDataTables).Value.BodyRange.End.Row + marginCellsCount, Enumerable.Last(ExcelDataTables).Value.BodyRange.Start.Column);
+                    WorksheetCursor = new Point(ExcelDataTables.Last().Value.BodyRange.End.Row + marginCellsCount, ExcelDataTables.Last().Value.BodyRange.Start.Column);
                 }
                 else {
                     WorksheetCursor = new Point(WorksheetCursor.X + marginCellsCount, WorksheetOrigin.Y);
@@ -404,7 +404,7 @@ namespace Sylanix.Spreadsheets {
             if (dataContextInfo != null) {
                 int row = WorksheetOrigin.X;
                 int col = WorksheetOrigin.Y;
-                List<DataContextDetail> ordereredDataContextInfo = dataContextInfo.OrderBy(detail => detail.Secondary).ToList<DataContextDetail>();
+                List<DataContextDetail> ordereredDataContextInfo = dataContextInfo.OrderBy(detail => detail.Secondary).ToList();
                 int numOfSecondaryDetails = 0;
                 foreach (DataContextDetail currentDetailRow in ordereredDataContextInfo) {
                     worksheet.InsertRow(row, 1);
@@ -458,7 +458,7 @@ namespace Sylanix.Spreadsheets {
             }
             pivotStructuredDataTables["main"].TableName = "pivot results";
             currDataWorksheet = this.AddDataTable(currDataWorksheet, pivotStructuredDataTables["main"], firstColContainsRowHeaders, dataTableFormatPatterns);
-            StatHighlightData(Enumerable.Last(this.ExcelDataTables).Value, pivotStructuredDataTables, conditionalColouringReference, sampleLowerLimit, includeSigDiffAcrossGroups, decimalsUsedForMarkup, nDataIncludedInWorksheet, currDataWorksheet, useCellBgForMarkup: true);
+            StatHighlightData(this.ExcelDataTables.Last().Value, pivotStructuredDataTables, conditionalColouringReference, sampleLowerLimit, includeSigDiffAcrossGroups, decimalsUsedForMarkup, nDataIncludedInWorksheet, currDataWorksheet, useCellBgForMarkup: true);
             return ExcelController.Normalise(currDataWorksheet, ExcelController.DefaultColWidth, ExcelController.DefaultRowHeight);
         }
 
