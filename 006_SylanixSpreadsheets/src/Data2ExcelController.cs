@@ -404,9 +404,9 @@ namespace Sylanix.Spreadsheets {
             if (dataContextInfo != null) {
                 int row = WorksheetOrigin.X;
                 int col = WorksheetOrigin.Y;
-                List<DataContextDetail> ordereredDataContextInfo = dataContextInfo.OrderBy(detail => detail.Secondary).ToList();
+                List<DataContextDetail> orderedDataContextInfo = dataContextInfo.OrderBy(detail => detail.Secondary).ToList();
                 int numOfSecondaryDetails = 0;
-                foreach (DataContextDetail currentDetailRow in ordereredDataContextInfo) {
+                foreach (DataContextDetail currentDetailRow in orderedDataContextInfo) {
                     worksheet.InsertRow(row, 1);
                     worksheet.Cells[row, col].Value = currentDetailRow.Label;
                     worksheet.Cells[row, col + 1].Value = currentDetailRow.Value;
@@ -556,7 +556,7 @@ namespace Sylanix.Spreadsheets {
             if (rowDataRange.Worksheet.Cells[rowDataRange.Start.Row, rowDataRange.Start.Column].Text == "standard deviation") {
                 return excelDataTable;
             }
-            var cellAddressesWithConditionalFormatAdded = new Dictionary<string, Color>();
+            var coloursByFormula = new Dictionary<string, Color>();
             int totalColOrdinal = rowDataRange.Start.Column + 1;
             var totalColNCellRange = default(ExcelRange);
             //Get total col sample size from total col
@@ -603,18 +603,18 @@ namespace Sylanix.Spreadsheets {
 
                                 }
                                 string ratio = (currentColValue / totalColValue).ToString(System.Globalization.CultureInfo.InvariantCulture);
-                                cellAddressesWithConditionalFormatAdded.Clear();
-                                cellAddressesWithConditionalFormatAdded.Add(ratio + " >= 1.3", System.Drawing.Color.FromArgb(0, 137, 196));
-                                cellAddressesWithConditionalFormatAdded.Add(ratio + " >= 1.1", System.Drawing.Color.FromArgb(67, 198, 255));
+                                coloursByFormula.Clear();
+                                coloursByFormula.Add(ratio + " >= 1.3", System.Drawing.Color.FromArgb(0, 137, 196));
+                                coloursByFormula.Add(ratio + " >= 1.1", System.Drawing.Color.FromArgb(67, 198, 255));
                                 if (useCellBgForMarkup) {
-                                    cellAddressesWithConditionalFormatAdded.Add(ratio + " >= .9", System.Drawing.Color.FromArgb(244, 249, 251));
+                                    coloursByFormula.Add(ratio + " >= .9", System.Drawing.Color.FromArgb(244, 249, 251));
                                 }
                                 else {
-                                    cellAddressesWithConditionalFormatAdded.Add(ratio + " >= .9", System.Drawing.Color.FromArgb(11, 11, 11));
+                                    coloursByFormula.Add(ratio + " >= .9", System.Drawing.Color.FromArgb(11, 11, 11));
                                 }
-                                cellAddressesWithConditionalFormatAdded.Add(ratio + " >= .7", System.Drawing.Color.FromArgb(249, 206, 200));
-                                cellAddressesWithConditionalFormatAdded.Add(ratio + " < .7", System.Drawing.Color.FromArgb(240, 138, 125));
-                                foreach (var currPairAddedConditionalFormat in cellAddressesWithConditionalFormatAdded) {
+                                coloursByFormula.Add(ratio + " >= .7", System.Drawing.Color.FromArgb(249, 206, 200));
+                                coloursByFormula.Add(ratio + " < .7", System.Drawing.Color.FromArgb(240, 138, 125));
+                                foreach (var currPairAddedConditionalFormat in coloursByFormula) {
                                     IExcelConditionalFormattingExpression rule = currCell.ConditionalFormatting.AddExpression();
                                     if (useCellBgForMarkup) {
                                         rule.Style.Fill.PatternType = ExcelFillStyle.Solid;
@@ -690,15 +690,15 @@ namespace Sylanix.Spreadsheets {
                             double col1N = colSampleSize;
                             double col1Value = totalColValue;
                             double col2Value = totalColValueFromPivotDataTable;
-                            sbyte colDecrementedNIfHigher = 0;
+                            sbyte sigDiffDirection = 0;
                             if (totalColIsInPercent) {
-                                colDecrementedNIfHigher = Formulas.Formulas.IndependentSigDiffBetw2Perc(currentColValue, col1Value, col1N, col2Value);
+                                sigDiffDirection = Formulas.Formulas.IndependentSigDiffBetw2Perc(currentColValue, col1Value, col1N, col2Value);
                             }
                             else {
 
-                                colDecrementedNIfHigher = Formulas.Formulas.SigDiffBetwMeanAndTotal(currentColValue, col1Value, col1N, col2Value);
+                                sigDiffDirection = Formulas.Formulas.SigDiffBetwMeanAndTotal(currentColValue, col1Value, col1N, col2Value);
                             }
-                            if (colDecrementedNIfHigher > 0) {
+                            if (sigDiffDirection > 0) {
                                 if (useCellBgForMarkup) {
                                     currCell.Style.Fill.BackgroundColor.SetColor(colourSigHigher == null ? System.Drawing.Color.FromArgb(200, 249, 206) : (System.Drawing.Color)colourSigHigher);
                                 }
@@ -706,7 +706,7 @@ namespace Sylanix.Spreadsheets {
                                     currCell.Style.Font.Color.SetColor(colourSigHigher == null ? System.Drawing.Color.FromArgb(200, 249, 206) : (System.Drawing.Color)colourSigHigher);
                                 }
                             }
-                            else if (colDecrementedNIfHigher < 0) {
+                            else if (sigDiffDirection < 0) {
                                 if (useCellBgForMarkup) {
                                     currCell.Style.Fill.BackgroundColor.SetColor(colourSigLower == null ? System.Drawing.Color.FromArgb(249, 206, 200) : (System.Drawing.Color)colourSigLower);
                                 }
@@ -871,19 +871,19 @@ namespace Sylanix.Spreadsheets {
                                             double col1Value = currValue;
                                             double col2Value = col2CellValue;
                                             double col2N = col2SampleSize;
-                                            sbyte colDecrementedNIfHigher = 0;
+                                            sbyte sigDiffDirection = 0;
                                             if (!col1IsPerc) {
-                                                colDecrementedNIfHigher = Formulas.Formulas.IndependentSigDiffBetw2Means(col1Value, col2Value, col1N, col2N, refValue, statsRef);
+                                                sigDiffDirection = Formulas.Formulas.IndependentSigDiffBetw2Means(col1Value, col2Value, col1N, col2N, refValue, statsRef);
                                             }
                                             else {
                                                 if (col2Start == col1Start && col2End == col1End) {
-                                                    colDecrementedNIfHigher = Formulas.Formulas.IndependentSigDiffBetw2Perc(col1Value, col2Value, col1N, col2N);
+                                                    sigDiffDirection = Formulas.Formulas.IndependentSigDiffBetw2Perc(col1Value, col2Value, col1N, col2N);
                                                 }
                                                 else if (includeSigDiffAcrossGroups) {
-                                                    colDecrementedNIfHigher = Formulas.Formulas.DependentSigDiffBetw2Perc(col1Value, col2Value, col1N, col2N);
+                                                    sigDiffDirection = Formulas.Formulas.DependentSigDiffBetw2Perc(col1Value, col2Value, col1N, col2N);
                                                 }
                                             }
-                                            if (colDecrementedNIfHigher != 0) {
+                                            if (sigDiffDirection != 0) {
                                                 col2IndexAlphabetic = StringController.IndexToAlphabetic(col2Cell.Start.Column - rowDataRange.Start.Column - 2);
                                                 sigDiffIndicatorNotesCell.Value = Convert.ToString(sigDiffIndicatorNotesCell.Value) + "," + col2IndexAlphabetic;
                                             }
