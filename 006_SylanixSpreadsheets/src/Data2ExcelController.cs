@@ -28,12 +28,12 @@ namespace Sylanix.Spreadsheets {
         protected FileInfo ExcelFile { get; set; }
         /// <summary>
         /// The point on the current worksheet from which data should originate from.  
-        /// The X value relates to the column (1-indexed) and the Y value relates to the row (1-indexed).
+        /// The X value relates to the row (1-indexed) and the Y value relates to the column (1-indexed).
         /// </summary>
         private Point WorksheetOrigin { get; set; }
         /// <summary>
         /// The point on the current worksheet from which data should next be rendered.  
-        /// The X value relates to the column (1-indexed) and the Y value relates to the row (1-indexed).
+        /// The X value relates to the row (1-indexed) and the Y value relates to the column (1-indexed).
         /// </summary>
         protected Point WorksheetCursor { get; set; }
         /// <summary>
