@@ -75,8 +75,8 @@ namespace Sylanix.Spreadsheets {
             if (dataTableFormatPatterns == null) {
                 dataTableFormatPatterns = new DataTableFormatPatterns();
             }
-            int rowCursorStartPoint = WorksheetCursor.Y;
-            int colCursorStartPoint = WorksheetCursor.X;
+            int colCursorStartPoint = WorksheetCursor.Y;
+            int rowCursorStartPoint = WorksheetCursor.X;
             List<int> usedRowCellsInSpan = new List<int>();
             List<int> resumeAfterSpan = new List<int>();
             uint colSpan = 0;
@@ -143,7 +143,7 @@ namespace Sylanix.Spreadsheets {
                                 }
                             }
                             worksheet.Cells[WorksheetCursor.X, WorksheetCursor.Y].Value = Convert.ToString(dataColumn.ColumnName);
-                            if (WorksheetCursor.Y == rowCursorStartPoint) {
+                            if (WorksheetCursor.Y == colCursorStartPoint) {
                                 ExcelController.Format(worksheet.Cells[WorksheetCursor.X, WorksheetCursor.Y], ExcelController.Styles.ThVertical);
                             }
                         }
@@ -175,11 +175,11 @@ namespace Sylanix.Spreadsheets {
 
                 //Making sure header rows are formatted correctly.
                 for (int currHeaderLevel = 0; currHeaderLevel < colSpan; currHeaderLevel++) {
-                    ExcelController.Format(worksheet.Cells[WorksheetCursor.X + currHeaderLevel, rowCursorStartPoint, WorksheetCursor.X + currHeaderLevel, WorksheetCursor.Y - 1], ExcelController.Styles.ThHorizontal, "@", fontSize: colHeaderFontSize, fontColour: colHeaderFontColour, backgroundColour: colHeaderBackgroundColour);
+                    ExcelController.Format(worksheet.Cells[WorksheetCursor.X + currHeaderLevel, colCursorStartPoint, WorksheetCursor.X + currHeaderLevel, WorksheetCursor.Y - 1], ExcelController.Styles.ThHorizontal, "@", fontSize: colHeaderFontSize, fontColour: colHeaderFontColour, backgroundColour: colHeaderBackgroundColour);
                 }
 
                 WorksheetCursor = new Point(WorksheetCursor.X + (int)colSpan, WorksheetCursor.Y);
-                excelDataTable.HeadRange = worksheet.Cells[colCursorStartPoint, rowCursorStartPoint, WorksheetCursor.X - 1, WorksheetCursor.Y - 1];
+                excelDataTable.HeadRange = worksheet.Cells[rowCursorStartPoint, colCursorStartPoint, WorksheetCursor.X - 1, WorksheetCursor.Y - 1];
             }
 
             //Render Rows
@@ -225,7 +225,7 @@ namespace Sylanix.Spreadsheets {
                         rowHeaderFirstCellLabel = currentRowHeaderLabel + (currentRowHeaderLabel.EndsWith(" (n)") ? "" : " (n)");
                     }
                 }
-                WorksheetCursor = new Point(WorksheetCursor.X, rowCursorStartPoint);
+                WorksheetCursor = new Point(WorksheetCursor.X, colCursorStartPoint);
                 if (isUnweightedNLabel) {
                     colSpan++;
                     //Without a rendered head the N row stays in the body
@@ -236,7 +236,7 @@ namespace Sylanix.Spreadsheets {
                 else if (isBoxLabel) {
                     rowSpan++;
                 }
-                int currColumn = WorksheetCursor.X - (int)(colSpan) - colCursorStartPoint;
+                int currColumn = WorksheetCursor.X - (int)(colSpan) - rowCursorStartPoint;
                 int currentRowCellOrdinal = 0;
                 foreach (var item in currRow.ItemArray) {
                     if (currentRowCellOrdinal != ordinal) {
@@ -249,10 +249,10 @@ namespace Sylanix.Spreadsheets {
                             itemAsString = itemAsString.Substring(0, itemAsString.Length - 4);
                         }
                         worksheet.Cells[WorksheetCursor.X, WorksheetCursor.Y].Value = itemAsString;
-                        if (WorksheetCursor.Y == rowCursorStartPoint) {
+                        if (WorksheetCursor.Y == colCursorStartPoint) {
                             ExcelController.Format(worksheet.Cells[WorksheetCursor.X, WorksheetCursor.Y], ExcelController.Styles.ThVertical);
                         }
-                        if (WorksheetCursor.Y > rowCursorStartPoint) {
+                        if (WorksheetCursor.Y > colCursorStartPoint) {
                             string theValue = (string)worksheet.Cells[WorksheetCursor.X, WorksheetCursor.Y].Value;
                             if (theValue == "-" || theValue == "-1") {
                                 theValue = "0";
@@ -269,8 +269,8 @@ namespace Sylanix.Spreadsheets {
                                 }
                                 else if (dataTableFormatPatterns.ColsFormatPattern.Count > 0) {
                                     //When currCol reaches available pattern format of ColsFormatPattern.Count, formatting continues where it starts.
-                                    int currCol = WorksheetCursor.Y - rowCursorStartPoint - 1;
-                                    if (WorksheetCursor.Y - rowCursorStartPoint - 1 < dataTableFormatPatterns.ColsFormatPattern.Count) {
+                                    int currCol = WorksheetCursor.Y - colCursorStartPoint - 1;
+                                    if (WorksheetCursor.Y - colCursorStartPoint - 1 < dataTableFormatPatterns.ColsFormatPattern.Count) {
                                         bodyCellExcelFormat = dataTableFormatPatterns.ColsFormatPattern[currCol];
                                     }
                                     else {
@@ -328,41 +328,41 @@ namespace Sylanix.Spreadsheets {
                 WorksheetCursor = new Point(WorksheetCursor.X + 1, WorksheetCursor.Y);
             }
             if (dataTableFormatPatterns.ColSpanPattern.Count == 0) {
-                worksheet.Column(rowCursorStartPoint).AutoFit();
+                worksheet.Column(colCursorStartPoint).AutoFit();
             }
 
             if (firstColContainsRowHeaders) {
                 string currentCellValue = "";
                 int? headerMergeStartPoint = null;
-                for (int currRow = colCursorStartPoint; currRow < WorksheetCursor.X; currRow++) {
-                    string nextCellValue = Convert.ToString(worksheet.Cells[currRow, rowCursorStartPoint].Value);
-                    if (nextCellValue == currentCellValue && currRow > colCursorStartPoint) {
+                for (int currRow = rowCursorStartPoint; currRow < WorksheetCursor.X; currRow++) {
+                    string nextCellValue = Convert.ToString(worksheet.Cells[currRow, colCursorStartPoint].Value);
+                    if (nextCellValue == currentCellValue && currRow > rowCursorStartPoint) {
                         if (headerMergeStartPoint == null) {
                             headerMergeStartPoint = currRow - 1;
                         }
                     }
                     else {
                         if (headerMergeStartPoint != null) {
-                            worksheet.Cells[(int)headerMergeStartPoint, rowCursorStartPoint, currRow - 1, rowCursorStartPoint].Merge = true;
-                            worksheet.Cells[(int)headerMergeStartPoint, rowCursorStartPoint].Style.VerticalAlignment = ExcelVerticalAlignment.Top;
+                            worksheet.Cells[(int)headerMergeStartPoint, colCursorStartPoint, currRow - 1, colCursorStartPoint].Merge = true;
+                            worksheet.Cells[(int)headerMergeStartPoint, colCursorStartPoint].Style.VerticalAlignment = ExcelVerticalAlignment.Top;
                             headerMergeStartPoint = null;
                         }
-                        currentCellValue = Convert.ToString(worksheet.Cells[currRow, rowCursorStartPoint].Value);
+                        currentCellValue = Convert.ToString(worksheet.Cells[currRow, colCursorStartPoint].Value);
                     }
                 }
                 if (headerMergeStartPoint != null) {
-                    worksheet.Cells[(int)headerMergeStartPoint, rowCursorStartPoint, WorksheetCursor.X - 1, rowCursorStartPoint].Merge = true;
-                    worksheet.Cells[(int)headerMergeStartPoint, rowCursorStartPoint].Style.VerticalAlignment = ExcelVerticalAlignment.Top;
+                    worksheet.Cells[(int)headerMergeStartPoint, colCursorStartPoint, WorksheetCursor.X - 1, colCursorStartPoint].Merge = true;
+                    worksheet.Cells[(int)headerMergeStartPoint, colCursorStartPoint].Style.VerticalAlignment = ExcelVerticalAlignment.Top;
                     headerMergeStartPoint = null;
                 }
 
                 if (dataTableFormatPatterns.ColSpanPattern.Count == 0) {
-                    worksheet.Column(rowCursorStartPoint).Width = 30;
+                    worksheet.Column(colCursorStartPoint).Width = 30;
                 }
 
             }
             if (excelDataTable.HeadRange == null) {
-                excelDataTable.BodyRange = worksheet.Cells[colCursorStartPoint, rowCursorStartPoint, WorksheetCursor.X - 1, WorksheetCursor.Y - 1];
+                excelDataTable.BodyRange = worksheet.Cells[rowCursorStartPoint, colCursorStartPoint, WorksheetCursor.X - 1, WorksheetCursor.Y - 1];
             }
             else if (excelDataTable.HeadRange.End.Row + 1 <= WorksheetCursor.X - 1) {
                 excelDataTable.BodyRange = worksheet.Cells[excelDataTable.HeadRange.End.Row + 1, excelDataTable.HeadRange.Start.Column, WorksheetCursor.X - 1, WorksheetCursor.Y - 1];
