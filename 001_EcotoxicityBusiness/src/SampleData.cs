@@ -22,8 +22,7 @@ namespace Ecotoxicity.Business
             double sum = 0;
             foreach (var dataPoint in Sample)
             {
-                double tmp = Convert.ToDouble(dataPoint);
-                sum += tmp;
+                sum += dataPoint;
             }
             sum /= Sample.Length;
             Mean = sum;
@@ -36,8 +35,7 @@ namespace Ecotoxicity.Business
                 Mean = 0;
                 foreach (var x in Sample)
                 {
-                    double tmp = Convert.ToDouble(x);
-                    Mean += tmp;
+                    Mean += x;
                 }
                 Mean /= Sample.Length;
             }
@@ -46,8 +44,7 @@ namespace Ecotoxicity.Business
 
             foreach (var x in Sample)
             {
-                var tmp = Convert.ToDouble(x);
-                sumVariance += Math.Pow(tmp - Mean, 2);
+                sumVariance += Math.Pow(x - Mean, 2);
             }
             sumVariance /= (Sample.Length - 1);
             Variance = sumVariance;

@@ -58,10 +58,9 @@ namespace Ecotoxicity.Business
             Function likelihood = 0;
             foreach (double x in data.Sample)
             {
-                double temp = Convert.ToDouble(x);
-                if(temp >= 0)
-                    likelihood -= Function.Log(k / lambda * Function.Pow(temp / lambda, k - 1) * Function.Exp(
-                        -Function.Pow(temp / lambda, k)
+                if(x >= 0)
+                    likelihood -= Function.Log(k / lambda * Function.Pow(x / lambda, k - 1) * Function.Exp(
+                        -Function.Pow(x / lambda, k)
                         ));
             }
 
@@ -76,8 +75,8 @@ namespace Ecotoxicity.Business
             optimizer.Prepare();
             var result = optimizer.Run(lambda | data.Mean, k | 1);
 
-            this.Lambda = Convert.ToDouble(result.OptimalPoint[lambda]);
-            this.K = Convert.ToDouble(result.OptimalPoint[k]);
+            this.Lambda = result.OptimalPoint[lambda];
+            this.K = result.OptimalPoint[k];
             this.Parameters.Clear();
             this.Parameters.Add("lambda", this.Lambda);
             this.Parameters.Add("k", this.K);
