@@ -8,15 +8,13 @@ namespace Ecotoxicity.Business
         public static double GetGeometricMean(List<double> data)
         {
             int i;
-            double result;
-            double dProud = 1;
+            double product = 1;
             for (i = 0; i <= data.Count - 1; i++)
             {
-                dProud = dProud*data[i];
+                product = product*data[i];
             }
-            result = Math.Pow(dProud, 1.0/data.Count);
 
-            return result;
+            return Math.Pow(product, 1.0/data.Count);
         }
 
         public static long Factorial(int factor)
