@@ -20,24 +20,23 @@ namespace Ecotoxicity.Business
             DataTable dtData = new DataTable();
             if (strExtension == "txt" || strExtension == "csv")
             {
-                using (TextFieldParser tmpStrFile = new TextFieldParser(strFileName))
+                using (TextFieldParser parser = new TextFieldParser(strFileName))
                 {
                     // a .csv without a tab in its first line is comma-separated
                     bool commas = strExtension == "csv" && !File.ReadLines(strFileName).First().Contains("\t");
-                    tmpStrFile.SetDelimiters(new String[] { commas ? "," : Convert.ToString('\t') });
-                    string[] readLines = null;
-                    readLines = tmpStrFile.ReadFields();
-                    foreach (string strItem in readLines)
+                    parser.SetDelimiters(new String[] { commas ? "," : Convert.ToString('\t') });
+                    string[] fields = parser.ReadFields();
+                    foreach (string strItem in fields)
                     {
                         dtData.Columns.Add(strItem);
                     }
 
-                    while (!tmpStrFile.EndOfData)
+                    while (!parser.EndOfData)
                     {
                         DataRow rowData = dtData.NewRow();
-                        readLines = tmpStrFile.ReadFields();
+                        fields = parser.ReadFields();
                         int i = 0;
-                        foreach (string strItem in readLines)
+                        foreach (string strItem in fields)
                         {
                             rowData[i] = strItem;
                             i++;
