@@ -265,7 +265,7 @@ Module modOutput
         ' valid.
         mNohumic = 0
         mKeepnumbers = False
-        Array.Clear(CType(inoduplhumic, Array), 0, inoduplhumic.Length)
+        Array.Clear(inoduplhumic, 0, inoduplhumic.Length)
         If Idom = 5 And SHM_Mode = "Aqueous" Then
             If SHM_Humoxcomplex > 0.5 Then
                 SHM_DissFArat = SHM_Fractdiss

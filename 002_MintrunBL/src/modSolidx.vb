@@ -276,13 +276,9 @@ goagin:
         'do not have visual basic log 10.  calculate it
         '-------------------------------------------------------------------
 
-        Dim Temp As Double
-
         ' Math.Log gives negative infinity for 0 and NaN for negative X, and these pass through.
         ' Example: Log10(1000) is 3 within rounding.
-        Temp = Math.Log(X) / Math.Log(10.0#)
-
-        Log10 = Temp
+        Log10 = Math.Log(X) / Math.Log(10.0#)
 
         Exit Function
     End Function
