@@ -2230,7 +2230,7 @@ rehs2:
                     If (Math.Abs(B(j, ill)) > 0 And Math.Abs(B(i, jm)) > 0) Then
                         B(i, ill) = B(i, ill) - (B(j, ill) * B(i, jm) / B(j, jm))
                     End If
-                    If (Math.Abs(a(j, ill)) > 1.0E-39F And Math.Abs(a(i, jm)) > 1.0E-39F) Then
+                    If (Math.Abs(a(j, ill)) > R0min And Math.Abs(a(i, jm)) > R0min) Then
                         ' Example: a(j, jm) = 2, a(i, jm) = 1 and a(j, l) = 4 reduce a(i, l)
                         ' by 2.
                         a(i, ill) = a(i, ill) - (a(j, ill) * a(i, jm) / a(j, jm))

@@ -565,7 +565,7 @@ Increment:
 
                 Lnam = "n"
 
-                If (Math.Abs(a(M4, M6)) > 1.0E-39F) Then
+                If (Math.Abs(a(M4, M6)) > R0min) Then
 
                     For Mm4 = 1 To Nopen
                         If (Idx(M6) = Idxopen(Mm4)) Then Lnam = "y"
@@ -605,7 +605,7 @@ Increment:
                 Lnam = "n"
 
                 For M6 = 1 To Nnn
-                    If (Math.Abs(a(Row, M6)) > 1.0E-39F) Then
+                    If (Math.Abs(a(Row, M6)) > R0min) Then
                         For M10 = 1 To Flip1
                             If (Idx(M6) = Gm5(M10)) Then Lnam = "y"
                         Next
@@ -721,7 +721,7 @@ Skip:
             For I = 1 To M2
                 For L = 1 To M1
 
-                    If (Math.Abs(Tst(j, L)) > 1.0E-39F) And (Math.Abs(Tst(I, M)) > 1.0E-39F) Then
+                    If (Math.Abs(Tst(j, L)) > R0min) And (Math.Abs(Tst(I, M)) > R0min) Then
                         Tst(I, L) = Tst(I, L) - Tst(j, L) * Tst(I, M) / Tst(j, M)
                     End If
 
@@ -1027,7 +1027,7 @@ nxcode2:
                         B(I, N) = B(I, N) + B(J, N) * B(I, O) / B(J, O)
                     End If
 
-                    If ((Math.Abs(a(J, N)) > 1.0E-39F) And (Math.Abs(a(I, O)) > 1.0E-39F)) Then
+                    If ((Math.Abs(a(J, N)) > R0min) And (Math.Abs(a(I, O)) > R0min)) Then
                         a(I, N) = a(I, N) + a(J, N) * a(I, O) / a(J, O)
                     End If
 

@@ -493,14 +493,14 @@ L10:
                 If modGlodek.Chargeoption = False Or modGlodek.SkipChargeopt = True Then
                     ' Without charge optimisation, every row must be within 1e-4 relative and at
                     ' least 3 iterations must have run.
-                    If gcij(i) > 0.0001F Or modGlodek.Iter <= 2 Then modGlodek.Converged = "n"
+                    If gcij(i) > modGlodek.Eps Or modGlodek.Iter <= 2 Then modGlodek.Converged = "n"
                 Else
                     ' With charge optimisation, convergence follows the charge imbalance Diff. A
                     ' row residual above 1e-4 only clears chargeoptimized, so the charge step is
                     ' not taken on that pass.
                     If modGlodek.Diff > onumb2 Then
                         modGlodek.Converged = "n"
-                        If gcij(i) > 0.0001F Then chargeoptimized = False
+                        If gcij(i) > modGlodek.Eps Then chargeoptimized = False
                     ElseIf modGlodek.Iter <= 2 Then
                         modGlodek.Converged = "n"
                     Else
@@ -509,7 +509,7 @@ L10:
                 End If
                 ' From here on gcij is an absolute tolerance (1e-4 times the scale), used to find
                 ' the worst row below.
-                gcij(i) = 0.0001F * residold
+                gcij(i) = modGlodek.Eps * residold
             End If
         Next
 
@@ -756,8 +756,8 @@ L4:
         If adspass = "y" Then GoTo L5
         ' Econv = ln(10)*R*T/F turns log10 X into a potential: psi = -Econv*Gx. At 298.15 K this
         ' is about 0.05916 V, so Gx = -2 gives 0.1183 V. mW = F/(2RT) is about 19.5 per volt.
-        modGlodek.Econv = Math.Log(10) * 8.314F * modGlodek.Tempk / 96487
-        mLambda = 8.314F * modGlodek.Tempk / 96487
+        modGlodek.Econv = Math.Log(10) * modGlodek.Rj * modGlodek.Tempk / modGlodek.SC_Fcc
+        mLambda = modGlodek.Rj * modGlodek.Tempk / modGlodek.SC_Fcc
         mW = 1 / (2 * mLambda)
         If adspass = "n" And modGlodek.SC_AdsorptionFiniteOption = False Then adspass = "y"
 
@@ -765,7 +765,7 @@ L4:
             If modGlodek.SC_Solcon(i) > 10 ^ -310 Or modGlodek.SC_Iads(i) = 99 Then
                 ' mCnvft = SSA * Solcon / F turns a surface charge density into a molar total.
                 ' Example: SSA 600 with Solcon 1 gives 0.00622.
-                mCnvft(i) = modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i) / 96487.0#
+                mCnvft(i) = modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i) / modGlodek.SC_Fcc
                 If modGlodek.DL_PermanentSurf = True Or modGlodek.DL_PermanentInt = True Then
 
                     If modGlodek.DL_PermanentSurf = True Then
@@ -787,7 +787,7 @@ L4:
                     ElseIf modGlodek.SC_Iads(i) <> 99 And modGlodek.DL_PermanentSurf = True Then
                         ' Permanent surface charge as a density: T*F / (Solcon*SSA), the inverse
                         ' of the mCnvft conversion.
-                        mSigfix(i) = modGlodek.T(modGlodek.DL_M40(i)) * 96487 / (modGlodek.SC_Solcon(i) * modGlodek.SC_Ssa(i))
+                        mSigfix(i) = modGlodek.T(modGlodek.DL_M40(i)) * modGlodek.SC_Fcc / (modGlodek.SC_Solcon(i) * modGlodek.SC_Ssa(i))
                     ElseIf modGlodek.SC_Iads(i) <> 99 And modGlodek.DL_PermanentInt = True Then
                         mRop(i) = -modGlodek.T(modGlodek.DL_M40(i)) / modGlodek.DL_IntWaterRatio(i)
                     ElseIf modGlodek.SC_Iads(i) = 99 Then
@@ -856,7 +856,7 @@ L4:
                     End If
                 End If
 
-                mCnvft(i) = modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i) / 96487
+                mCnvft(i) = modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i) / modGlodek.SC_Fcc
                 If modGlodek.Idom = 5 Then
                     ' Surfaces 6..11 under Idom 5: potentials at (i + 11)*100 + 3 and + 5, gel
                     ' total at 1799 + (i - 6)*100. For example, surface 6 uses 1703, 1705 and
@@ -893,7 +893,7 @@ L5:
                     ' density leaves.
                     mPsip(i) = mLambda * arcsinh(mRop(i) / (2 * modGlodek.Xmu))                  ' calculation of electrical potential (Psi_o)
                     mSigfix(i) = mSign(i) * modGlodek.SC_Eep * Math.Sqrt(1000.0# * modGlodek.Xmu * (cosh(2 * mW * mPsi0(i)) - cosh(2 * mW * mPsip(i))) + -1000 * mRop(i) / 2 * 2 * mW * (mPsi0(i) - mPsip(i))) ' One Pore Filled with Permanent Water Molecules
-                    mSigrest(i) = modGlodek.T(modGlodek.DL_M40(i)) * 96487 / (modGlodek.SC_Solcon(i) * modGlodek.SC_Ssa(i)) - mSigfix(i)
+                    mSigrest(i) = modGlodek.T(modGlodek.DL_M40(i)) * modGlodek.SC_Fcc / (modGlodek.SC_Solcon(i) * modGlodek.SC_Ssa(i)) - mSigfix(i)
                 End If
 
                 SC_shapecorrection(i)
@@ -936,9 +936,9 @@ L5:
                         sum += modGlodek.SC_Refcharge(iq, i) * modGlodek.T(leapchk(iq))
 
                     Next
-                    modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) - (96487 * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
+                    modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) - (modGlodek.SC_Fcc * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
                     If modGlodek.DL_PermanentSurf = True Or modGlodek.DL_PermanentInt = True Then
-                        modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) + mSigfix(i) - (96487 * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
+                        modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) + mSigfix(i) - (modGlodek.SC_Fcc * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
                     End If
                     modGlodek.T(mM2(i)) = mSigd(i) * mCnvft(i)
                 ElseIf modGlodek.SC_Iads(i) = 6 Then
@@ -959,9 +959,9 @@ L5:
 
                     Next
 
-                    modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) - (96487 * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
+                    modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) - (modGlodek.SC_Fcc * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
                     If modGlodek.DL_PermanentSurf = True Or modGlodek.DL_PermanentInt = True Then
-                        modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) + mSigfix(i) - (96487 * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
+                        modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) + mSigfix(i) - (modGlodek.SC_Fcc * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
                     End If
                     modGlodek.T(mM2(i)) = En * mCnvft(i)    ' Head group layer for inner Helmholtz plane
                     En = mSig0(i) * mCnvft(i)
@@ -1452,7 +1452,7 @@ L5:
 
         ' mik0 is the product of mConst and the radius in metres, a dimensionless size that
         ' selects the series in the two functions below.
-        mConst = Math.Sqrt(2 * modGlodek.Xmu * 1000000 * 96487 ^ 2 / (modGlodek.SC_Ere0 * 8.314F * modGlodek.Tempk))
+        mConst = Math.Sqrt(2 * modGlodek.Xmu * 1000000 * modGlodek.SC_Fcc ^ 2 / (modGlodek.SC_Ere0 * modGlodek.Rj * modGlodek.Tempk))
         mik0 = mConst * mFs
         arg = mW * mPsi
 
