@@ -693,7 +693,7 @@ L101:   FileClose(14)
                 Jy = Iady
                 ' Near-zero concentrations and an underflowed product contribute nothing instead
                 ' of dividing by zero.
-                If C(Jy) > R0min And xp1 > 1.0E-310 Then
+                If C(Jy) > R0min And xp1 > D0min Then
                     qk = Stoica(Ijs, Jz, ipta) * GKsum / (C(Jy) * (10.0# ^ Gamma(Jy))) / xp1
                 Else
                     qk = 0.0#

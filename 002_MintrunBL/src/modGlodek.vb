@@ -94,8 +94,8 @@ Module modGlodek
     Public State As String
 
     ''' <summary>
-    ''' Matches the 1.0E-310 guard in GAU_composit, which skips a term whose scaled product has
-    ''' fallen below this size.
+    ''' A Double at or below this size counts as zero in the guards. GAU_composit, for one, skips
+    ''' a term whose scaled product has fallen below it.
     ''' </summary>
     Public Const D0min As Double = 1.0E-310
     Public Const Eps As Single = 0.0001F

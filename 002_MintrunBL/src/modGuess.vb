@@ -136,7 +136,7 @@ Module modGuess
                     ' negligible, ctot0 = 2E-3 splits into 1E-3 for each member. The 1.0E-310
                     ' floor keeps Log10 away from zero, where it returns negative infinity.
                     ctot0 = t(j0) + t(jjf)
-                    If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If ctot0 > D0min And Not Reguess(jjf) = "n" Then
                         x(jjf) = ctot0 / (1 + c1 * (actwHalternative ^ 9) * (actepeAlternative ^ 8) + c3 * c1 * (actwHalternative ^ 10) * _
                                           (actepeAlternative ^ 8) + c2 * actwHalternative)
                         gx(jjf) = Log10(x(jjf))
@@ -165,7 +165,7 @@ Module modGuess
                     iadyy(1823300)
                     c2 = 10 ^ gk(iady)
                     ctot0 = t(j0) + t(jjf)
-                    If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If ctot0 > D0min And Not Reguess(jjf) = "n" Then
                         x(jjf) = ctot0 / (1 + c1 * actwHalternative ^ 2 * actepeAlternative + _
                                           c2 * c1 * actwHalternative ^ 3 * actepeAlternative)
                         gx(jjf) = Log10(x(jjf))
@@ -204,7 +204,7 @@ Module modGuess
                     iadyy(2813303)
                     c7 = 10 ^ gk(iady)
                     ctot0 = t(j0) + t(jjf)
-                    If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If ctot0 > D0min And Not Reguess(jjf) = "n" Then
                         x(jjf) = ctot0 / (1 + c1 * actepeAlternative + _
                                           c2 * c1 * actepeAlternative / actwHalternative + _
                                           c3 * c1 * actepeAlternative / actwHalternative ^ 2 + _
@@ -241,7 +241,7 @@ Module modGuess
                     iadyy(4700021)
                     c5 = 10 ^ gk(iady)
                     ctot0 = t(j0) + t(jjf)
-                    If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If ctot0 > D0min And Not Reguess(jjf) = "n" Then
                         x(jjf) = ctot0 / (1 + c1 * actepeAlternative + c2 * c1 * actepeAlternative / _
                                           actwHalternative + c4 * c1 / ((actwHalternative ^ 8) * _
                                                                         (actepeAlternative ^ 4)) + _
@@ -284,7 +284,7 @@ Module modGuess
                     iadyy(3300612)
                     c8 = 10 ^ gk(iady)
                     ctot0 = t(j0) + t(jjf)
-                    If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If ctot0 > D0min And Not Reguess(jjf) = "n" Then
                         x(jjf) = ctot0 / (1 + c1 * (actepeAlternative ^ 2) * (actwHalternative ^ 2) + c2 * c1 * _
                                           (actepeAlternative ^ 2) * actwHalternative + c3 * c1 * _
                                           (actepeAlternative ^ 2) + _
@@ -326,7 +326,7 @@ Module modGuess
                         jjf = iadx
                     End If
                     ctot0 = t(j0) + t(jjf)
-                    If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If ctot0 > D0min And Not Reguess(jjf) = "n" Then
                         x(jjf) = ctot0 / (1 + c1 * (actwHalternative ^ 2) * actepeAlternative + c2 * (actwHalternative ^ 2) + _
                                           c3 * actwHalternative + _
                                           c4 / actwHalternative + c5 / (actwHalternative ^ 2) + c6 / _
@@ -372,7 +372,7 @@ Module modGuess
                         jjf = iadx
                     End If
                     ctot0 = t(j0) + t(jjf)
-                    If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If ctot0 > D0min And Not Reguess(jjf) = "n" Then
                         x(jjf) = ctot0 / (1 + c7 * (actwHalternative ^ 6) * (actepeAlternative ^ 3) + c2 * (actwHalternative ^ 2) + _
                                           c3 * actwHalternative + _
                                           c4 / actwHalternative + c5 / (actwHalternative ^ 2) + c6 / (actwHalternative ^ 2) + _
@@ -417,14 +417,14 @@ Module modGuess
                     ' The total of j0 counts twice because x(j0) below goes with the square of
                     ' x(jjf).
                     c9 = -1 * (2 * t(j0) + t(jjf))
-                    If -c9 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If -c9 > D0min And Not Reguess(jjf) = "n" Then
                         ' Takes the positive root of c7*y^2 + c8*y + c9 = 0, where c9 is
                         ' negative and y is the free concentration of jjf. c7 carries the j0
                         ' term, which is second order in y. If cancellation drives the root to
                         ' 1.0E-310 or below, the linear solution -c9/c8 replaces it. Example:
                         ' c7 = 1, c8 = 0 and c9 = -4 give y = 2.
                         x(jjf) = (-c8 + Math.Sqrt(c8 ^ 2 - 4 * c7 * c9)) / (2 * c7)
-                        If x(jjf) <= 1.0E-310 Then
+                        If x(jjf) <= D0min Then
                             x(jjf) = -c9 / c8
                         End If
                         gx(jjf) = Log10(x(jjf))
@@ -464,12 +464,12 @@ Module modGuess
                     c8 = 1 + c1 * actepeAlternative + c2 / actwHalternative + c3 * (actwHalternative ^ 2) + _
                     c4 / (actwHalternative ^ 3) + c5 / (actwHalternative ^ 4)
                     c9 = -1 * (t(j0) + t(jjf))
-                    If -c9 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If -c9 > D0min And Not Reguess(jjf) = "n" Then
                         ' Same quadratic form as the block above, with c6/aH^2 as the
                         ' second-order coefficient and c9 = -(t(j0) + t(jjf)). Here x(j0) is
                         ' only first order in x(jjf).
                         x(jjf) = (-c8 + Math.Sqrt(c8 ^ 2 - 4 * c7 * c9)) / (2 * c7)
-                        If x(jjf) <= 1.0E-310 Then
+                        If x(jjf) <= D0min Then
                             x(jjf) = -c9 / c8
                         End If
                         gx(jjf) = Log10(x(jjf))
@@ -505,7 +505,7 @@ Module modGuess
                         jjf = iadx
                     End If
                     ctot0 = t(j0) + t(jjf)
-                    If ctot0 > 1.0E-310 And Reguess(jjf) > "n" Then
+                    If ctot0 > D0min And Reguess(jjf) > "n" Then
                         x(jjf) = ctot0 / (1 + c1 * (actwHalternative ^ 6) * (actepeAlternative ^ 6) + _
                                           c2 * (actwHalternative ^ 7) * (actepeAlternative ^ 6) + c3 * (actwHalternative ^ 5) * _
                                           (actepeAlternative ^ 6) + c4 * actwHalternative + c5 / actwHalternative)
@@ -540,7 +540,7 @@ Module modGuess
                         jjf = iadx
                     End If
                     ctot0 = t(j0) + t(jjf)
-                    If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If ctot0 > D0min And Not Reguess(jjf) = "n" Then
                         x(jjf) = ctot0 / (1 + 1 / (c6 * actwHalternative ^ 3 * actepeAlternative ^ 2) + c4 * actwHalternative + _
                                           c5 / actwHalternative + c7 / (c6 * actwHalternative ^ 2 * actepeAlternative ^ 2))
                         gx(jjf) = Log10(x(jjf))
@@ -581,7 +581,7 @@ Module modGuess
                         jjf = iadx
                     End If
                     ctot0 = t(j0) + t(jjf)
-                    If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If ctot0 > D0min And Not Reguess(jjf) = "n" Then
                         x(jjf) = ctot0 / (1 + c1 * (actwHalternative ^ 3) * (actepeAlternative ^ 2) + c2 * c1 * _
                                           (actwHalternative ^ 4) * (actepeAlternative ^ 2) + _
                                           c3 * c1 * (actwHalternative ^ 2) * (actepeAlternative ^ 2) + _
@@ -623,7 +623,7 @@ Module modGuess
                         jjf = iadx
                     End If
                     ctot0 = t(j0) + t(jjf)
-                    If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                    If ctot0 > D0min And Not Reguess(jjf) = "n" Then
                         x(jjf) = ctot0 / (1 + c1 * (actwHalternative ^ 3) * (actepeAlternative ^ 2) + c2 * c1 * _
                                           (actwHalternative ^ 2) * (actepeAlternative ^ 2) + _
                                           c3 * (actwHalternative ^ 3) + c4 * (actwHalternative ^ 2) + c5 * actwHalternative + _
@@ -683,7 +683,7 @@ Module modGuess
                     jjf = iadx
                 End If
                 ctot0 = t(j0) + t(jjf) + t(jj0)
-                If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                If ctot0 > D0min And Not Reguess(jjf) = "n" Then
                     x(jjf) = ctot0 / (1 + c1 * (actwHalternative ^ 2) * actepeAlternative + c2 * (actwHalternative ^ 2) + _
                                       c3 * actwHalternative + c4 / actwHalternative + c5 / (actwHalternative ^ 2) + c6 / _
                                       (actwHalternative ^ 2) + 1 / (c7 * (actwHalternative ^ 6) * (actepeAlternative ^ 3)) + _
@@ -732,7 +732,7 @@ Module modGuess
                     jjf = iadx
                 End If
                 ctot0 = t(j0) + t(jjf) + t(jj0)
-                If ctot0 > 1.0E-310 And Not Reguess(jjf) = "n" Then
+                If ctot0 > D0min And Not Reguess(jjf) = "n" Then
                     x(jjf) = (ctot0 / (1 + c1 * (actwHalternative ^ 6) * (actepeAlternative ^ 6) + 1 / _
                                        (c6 * (actwHalternative ^ 3) * (actepeAlternative ^ 2)) + c2 * (actwHalternative ^ 7) * (actepeAlternative ^ 6) + _
                                        c3 * (actwHalternative ^ 5) * (actepeAlternative ^ 6) + c4 * actwHalternative + c5 / _
@@ -795,14 +795,14 @@ PubEnd:
             cx = 0
             ' Species with no total, or flagged "n", keep their current guess. This also keeps
             ' Log10 from being given zero.
-            If t(j) <= 1.0E-310 Or Reguess(j) = "n" Then GoTo LOOPTWO
+            If t(j) <= D0min Or Reguess(j) = "n" Then GoTo LOOPTWO
             If idx(j) = 140 Then
                 iadyy(3301400)
                 beta1 = 10 ^ gk(iady)
                 iadyy(3301401)
                 beta2 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     ' The free component is guessed as its total over 1 plus the sum of its
                     ' complex ratios. Example: t = 1E-3 with beta1*aH = 1 and beta2*aH^2
                     ' negligible gives x = 5E-4.
@@ -818,7 +818,7 @@ PubEnd:
                 iadyy(3305802)
                 beta3 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + beta1 * actH + beta2 * actH ^ 2 + beta3 * actH ^ 3)
                     If SC_Solcon(1) > 0 And actH > 0.000001 Then x(j) = x(j) * 0.001
                     gx(j) = Log10(x(j))
@@ -836,7 +836,7 @@ PubEnd:
                 iadyy(3309695)
                 beta5 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta1 * actH) + (beta2 * actH ^ 2) + (beta3 * actH ^ 3) + (beta4 * actH ^ 4) + _
                                  (beta5 * actH ^ 5))
                     If SC_Solcon(1) > 0 And actH > 0.000001 Then x(j) = x(j) * 0.001
@@ -859,7 +859,7 @@ PubEnd:
                 iadyy(9743306)
                 beta7 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta1 * actH) + (beta2 * actH ^ 2) + (beta3 * actH ^ 3) + (beta4 * actH ^ 4) + _
                                  (beta5 * actH ^ 5) + (beta6 * actH ^ 6) + (beta7 * actH ^ 7))
                     If SC_Solcon(1) > 0 And actH > 0.000001 Then x(j) = x(j) * 0.001
@@ -874,7 +874,7 @@ PubEnd:
                 iadyy(9033303)
                 beta4 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta2 * actH) + (beta3 * actH ^ 3) + (beta4 / actH))
                     ' Totals above 1E-4 are damped so the guess behaves as if the total were
                     ' at most 5E-4. Totals from 1E-4 to 5E-4 map to 1E-4, 5E-4 to 1E-3 map to
@@ -900,7 +900,7 @@ PubEnd:
                 iadyy(303302)
                 beta4 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta1 / actH) + (beta2 / actH ^ 2) + (beta3 / actH ^ 3) + (beta4 / actH ^ 4))
                     ' cc is an upper bound of 1E8 * aH^3, applied only in suspension mode with
                     ' idom 5 or 6. A larger guess is cut to the bound and a smaller one is
@@ -921,7 +921,7 @@ PubEnd:
                 iadyy(3307320)
                 beta2 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta2 * actH))
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -930,7 +930,7 @@ PubEnd:
                 iadyy(3307300)
                 beta3 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta3 * actH))
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -958,7 +958,7 @@ PubEnd:
                     cx = x(iadx)
                 End If
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta4 / actH) + (beta5 / actH ^ 2) + (beta6 / actH ^ 3) + (beta7 / actH ^ 4) + _
                                  (beta8 / actH) + (beta9 / actH ^ 1.3333333333333333) + (c1 * cx))
                     cc = 100 * actH ^ 3
@@ -979,7 +979,7 @@ PubEnd:
                 iadyy(2803302)
                 beta3 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta2 / actH) + (beta3 / actH ^ 2))
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -990,7 +990,7 @@ PubEnd:
                 iadyy(4703301)
                 If iady <> 0 Then beta3 = 10 ^ gk(iady) Else beta3 = 0#
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + beta2 / actH + beta3 / actH ^ 3)
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -1003,7 +1003,7 @@ PubEnd:
                 iadyy(3300612)
                 beta8 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta6 * actH) + (beta7 * actH ^ 2) + (beta8 * actH ^ 3))
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -1018,7 +1018,7 @@ PubEnd:
                 iadyy(3300603)
                 beta5 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + beta1 * (actE ^ 2) * (actH ^ 2) + (beta2 / actH) + (beta3 / _
                                actH ^ 2) + (beta4 / actH ^ 3) + (beta5 * actH))
                     gx(j) = Log10(x(j))
@@ -1034,7 +1034,7 @@ PubEnd:
                 iadyy(2113303)
                 beta5 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta2 * actH ^ 2) + (beta3 * actH) + (beta4 / actH) + (beta5 / _
                                actH ^ 2))
                     If (idom = 5 Or idom = 6) And shm_mode = "Suspension" Then
@@ -1057,7 +1057,7 @@ PubEnd:
                 iadyy(2123302)
                 c1 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta8 * actH) + (beta9 * actH ^ 2) + (c1 * actH ^ 2))
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -1068,7 +1068,7 @@ PubEnd:
                 iadyy(3613302)
                 beta4 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + beta3 * actH ^ 2 + beta4 * actH + beta5 / actH)
                     If (idom = 5 Or idom = 6) And shm_mode = "Suspension" Then x(j) = x(j) * 0.0000001
                     gx(j) = Log10(x(j))
@@ -1087,7 +1087,7 @@ PubEnd:
                 x(j) = (-f11 + Math.Sqrt(f11 ^ 2 - 4 * e11 * g11)) / (2 * e11)
                 ' If the root comes out as zero, the linear solution -g11/f11 is used instead.
                 ' That value equals t(j), so x becomes t(j) squared.
-                If Math.Abs(x(j)) <= 1.0E-310 Then x(j) = -g11 / f11
+                If Math.Abs(x(j)) <= D0min Then x(j) = -g11 / f11
                 x(j) = x(j) ^ 2
                 gx(j) = Log10(x(j))
                 Reguess(j) = "r"
@@ -1107,7 +1107,7 @@ PubEnd:
                     cx = x(iadx)
                 End If
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta2 / actH) + (beta3 / actH ^ 2) + (beta4 / actH ^ 3) + (beta5 / actH ^ 4) + (beta7 * cx))
                     If (idom = 5 Or idom = 6) And shm_mode = "Suspension" Then
                         cc = 10000000.0 * actH ^ 2
@@ -1131,7 +1131,7 @@ PubEnd:
                 iadyy(9503303)
                 If iady <> 0 Then beta5 = 10 ^ gk(iady) Else beta5 = 0
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta2 / actH) + (beta3 / actH ^ 2) + (beta4 / actH ^ 3) + _
                                  (beta5 / actH ^ 4))
                     If (idom = 5 Or idom = 6) And shm_mode = "Suspension" Then x(j) = x(j) * 0.01
@@ -1150,7 +1150,7 @@ PubEnd:
                 iadyy(3307601)
                 beta3 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + beta2 * actH + beta3 / actH)
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -1161,7 +1161,7 @@ PubEnd:
                 iadyy(3307611)
                 beta5 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + beta4 * actH + beta5 / actH)
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -1170,7 +1170,7 @@ PubEnd:
                 iadyy(3307620)
                 beta7 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + beta7 * actH)
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -1187,7 +1187,7 @@ PubEnd:
                 iadyy(7400021)
                 beta6 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + beta2 * actH + beta3 / actH + beta4 / actH + beta5 * actH + beta6)
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -1198,7 +1198,7 @@ PubEnd:
                 iadyy(7410021)
                 beta8 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta7 * (actH ^ 2)) + beta8)
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -1207,7 +1207,7 @@ PubEnd:
                 iadyy(8703300)
                 beta2 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + beta2 / actH)
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -1222,7 +1222,7 @@ PubEnd:
                 iadyy(8713303)
                 beta6 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta3 * (actH ^ 3)) + (beta4 * (actH ^ 2)) + (beta5 * actH) + (beta6 / actH))
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"
@@ -1233,7 +1233,7 @@ PubEnd:
                 iadyy(8913301)
                 beta4 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta3 / actH) + (beta4 / actH ^ 4))
                     If (idom = 5 Or idom = 6) And shm_mode = "Suspension" Then x(j) = x(j) * 0.0001
                     gx(j) = Log10(x(j))
@@ -1243,7 +1243,7 @@ PubEnd:
                 iadyy(3307701)
                 beta2 = 10 ^ gk(iady)
                 k1 = t(j)
-                If k1 > 1.0E-310 Then
+                If k1 > D0min Then
                     x(j) = k1 / (1 + (beta2 / actH ^ 2))
                     gx(j) = Log10(x(j))
                     Reguess(j) = "r"

@@ -882,7 +882,7 @@ nextspc:
 cf:         Next j
 ' A component with a total of essentially zero is skipped entirely, which avoids dividing by zero
 ' at the next step.
-cg:         If Math.Abs(kh2) <= 1.0E-310 Then
+cg:         If Math.Abs(kh2) <= D0min Then
                 GoTo cih
             End If
             Array.Clear(kj1, 0, kj1.Length)
@@ -1273,7 +1273,7 @@ cjl:            Next j
             ' The three parts sum to 100 percent. A zero total gives zeros instead of dividing by
             ' zero.
             totsite = kh2 + OxideCaltot + Sitexnbtot 'total concentration of all sites
-            If Math.Abs(totsite) > 1.0E-310 Then
+            If Math.Abs(totsite) > D0min Then
                 Totalcb = CSng(kh2 / totsite * 100.0#)
                 fractionsorbed = CSng(OxideCaltot / totsite * 100.0#)
                 OtherInert = CSng(Sitexnbtot / totsite * 100.0#) 'Fraction of other types of material
@@ -1329,7 +1329,7 @@ cio:        Next
         Diff = 0.0#
         ' Diff is the percentage imbalance. For example, cations 3.0e-3 and anions 2.8e-3 give
         ' |(-0.2e-3)/5.8e-3| = 3.45 percent.
-        If Math.Abs(Cationsum + Anionsum) > 1.0E-310 Then
+        If Math.Abs(Cationsum + Anionsum) > D0min Then
             Diff = Math.Abs((Anionsum - Cationsum) / (Anionsum + Cationsum))
         End If
         Diff = Diff * 100
@@ -1456,7 +1456,7 @@ cio:        Next
 skp:    Next
         Diff = 0.0#
         gLogActivity = Cationsum + Anionsum
-        If Math.Abs(gLogActivity) > 1.0E-310 Then
+        If Math.Abs(gLogActivity) > D0min Then
             Diff = Math.Abs((Anionsum - Cationsum) / (Anionsum + Cationsum))
         End If
         Diff = Diff * 100.0#

@@ -353,7 +353,7 @@ skip13:
 
             ' Example: Gc = -2 and Sum = 4 give a selection value of -0.5. With no counted
             ' coefficients, Gc is used unscaled.
-            If (Sum <= 1.0E-310) Then
+            If (Sum <= D0min) Then
                 mSeleckt(I) = Gc(I)
             Else
                 mSeleckt(I) = Gc(I) / Sum
@@ -982,7 +982,7 @@ nxcode2:
             M5 = Idx(O)
 
             'beware of the div by zero problem
-            If (Math.Abs(C(J)) <= 1.0E-310) Then
+            If (Math.Abs(C(J)) <= D0min) Then
                 Gc(J) = 0.0#
             Else
                 Gc(J) = Log10(Math.Abs(C(J)))
