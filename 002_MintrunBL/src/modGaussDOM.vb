@@ -211,7 +211,7 @@ L100:   'UPGRADE_WARNING: Input has a new behavior. Click for more: 'ms-help://M
 
             ' The coefficient on the site component becomes the ligand count. Component 2 is
             ' excluded, and every other component is added once to the group's acid list.
-            If Iads(j) >= 144 And Iads(j) <= 149 Then
+            If Iads(j) >= GAU_Idclf And Iads(j) <= GAU_Idcll Then
                 mBligand(mNrxcl(Ng), Ng) = bIn(j)
             ElseIf Iads(j) <> 2 Then
 
@@ -290,13 +290,13 @@ L101:   FileClose(14)
 
         For m = 1 To 6
 
-            mtactot = 144 + m - 1
+            mtactot = GAU_Idclf + m - 1
 
             iadxx(mtactot)
 
             If Iadx <> 0 Then
 
-                If (144 + m - 1) <> mIdxPOC Then
+                If (GAU_Idclf + m - 1) <> mIdxPOC Then
 
                     ' Example: mDocmg 5 and mTotacid 10 give 5 * 10 / 1000000 = 5e-5.
                     mCs = mDocmg * mTotacid(m) / 1000000.0#
@@ -345,7 +345,7 @@ L101:   FileClose(14)
 
             For m = 1 To 6
 
-                ml = 144 + m - 1
+                ml = GAU_Idclf + m - 1
 
                 iadxx(ml)
 
@@ -373,7 +373,7 @@ L101:   FileClose(14)
 
             For m = 1 To 6
 
-                ml = 144 + m - 1
+                ml = GAU_Idclf + m - 1
 
                 iadxx(ml)
 
@@ -388,13 +388,13 @@ L101:   FileClose(14)
 
             For m = 1 To 6
 
-                ml = 144 + m - 1
+                ml = GAU_Idclf + m - 1
 
                 iadxx(ml)
 
                 i = Iadx
 
-                ml = 144 + m - 1
+                ml = GAU_Idclf + m - 1
 
                 iadyy(ml)
 
@@ -408,7 +408,7 @@ L101:   FileClose(14)
 
         For m = 1 To 6
 
-            ml = 144 + m - 1
+            ml = GAU_Idclf + m - 1
 
             iadxx(ml)
 
@@ -422,7 +422,7 @@ L101:   FileClose(14)
 
                     ix = Iady
 
-                    ml = 144 + m - 1
+                    ml = GAU_Idclf + m - 1
 
                     iadyy(ml)
 
@@ -463,7 +463,7 @@ L101:   FileClose(14)
         GAU_GACcon = f / (1 + f) - 0.3 * Xmu
         For i = 1 To itmx
 
-            If (Idy(i) >= 144 And Idy(i) <= 149) Or (Idy(i) >= ir And Idy(i) <= irmax) Then Gamma(i) = -Aa * Spcz(i) * Spcz(i) * GAU_GACcon
+            If (Idy(i) >= GAU_Idclf And Idy(i) <= GAU_Idcll) Or (Idy(i) >= ir And Idy(i) <= irmax) Then Gamma(i) = -Aa * Spcz(i) * Spcz(i) * GAU_GACcon
 
         Next i
 
@@ -605,7 +605,7 @@ L101:   FileClose(14)
         ' none, ipta stays 0.
         For i = 1 To Nnn
 
-            If B(iy, i) > 0.0# And Idx(i) >= 144 And Idx(i) <= 149 Then
+            If B(iy, i) > 0.0# And Idx(i) >= GAU_Idclf And Idx(i) <= GAU_Idcll Then
                 iterm1 = i
                 If Idx(i) = 144 Then ipta = 1
                 If Idx(i) = 145 Then ipta = 2

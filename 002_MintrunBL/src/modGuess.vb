@@ -1855,7 +1855,7 @@ loop1:
                 ' Charged organics count only when their charge is variable, and then they are
                 ' scaled down by GAU_Domr. Otherwise they reach the mIdypass test, which
                 ' idypassfill sets False for 144 to 149, so they add nothing.
-                If (idy(j) >= 144 And idy(j) <= 149) Then 'for charged organics
+                If (idy(j) >= GAU_Idclf And idy(j) <= GAU_Idcll) Then 'for charged organics
                     If GAU_Domchrg <> "VARIABLE" Then GoTo LJump1
                     Cij = c(j) / GAU_Domr
                     GoTo LJump3
@@ -2292,7 +2292,7 @@ rehs2:
             If (idy(i) >= 20990000 And idy(i) <= 20999999) Then mIdypass(i) = False
             If (idy(i) >= 21990000 And idy(i) <= 21999999) Then mIdypass(i) = False
             If (idy(i) >= 22990000 And idy(i) <= 22999999) Then mIdypass(i) = False
-            If (idy(i) >= 144 And idy(i) <= 149) Then mIdypass(i) = False
+            If (idy(i) >= GAU_Idclf And idy(i) <= GAU_Idcll) Then mIdypass(i) = False
             If (idy(i) >= id1 And idy(i) <= id2) Then mIdypass(i) = False
         Next i
     End Sub
