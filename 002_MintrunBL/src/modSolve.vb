@@ -48,7 +48,7 @@ Module modSolve
         Dim chargeoptimized As Boolean
         Dim systemtemp As String
         Dim nc As Integer
-        Dim ph As Integer
+        Dim siteid As Integer
         Dim faqq As Double
         Dim finfactor(6, 3) As Double
         Dim gcij(), ra(), gk(), rg(), rx(), gx(), rc(), tcopy() As Double
@@ -60,7 +60,7 @@ Module modSolve
         Dim ij As Integer
         Dim ik As Integer
         Dim counterionaccounting As String
-        Dim alkchk(100) As Integer
+        Dim isoqueue(100) As Integer
 
         Dim namchng As String
         Dim imaxa As Integer
@@ -71,8 +71,8 @@ Module modSolve
         Dim inocount As Integer
 
         Dim coln As Integer
-        Dim colm As Integer
-        Dim noct As Integer
+        Dim id2 As Integer
+        Dim id1 As Integer
 
         Dim chargecorr As Boolean
         Dim faqq2 As Double
@@ -113,12 +113,12 @@ Module modSolve
         If modGlodek.SC_AdsorptionFiniteOption = True Then
             For i As Integer = 1 To 3
                 If modGlodek.SC_AdsorptionFiniteNo(i) >= 1 Then
-                    ph = modGlodek.SC_AdsorptionFiniteNo(i)
+                    siteid = modGlodek.SC_AdsorptionFiniteNo(i)
                     For ijk As Integer = 1 To 6
                         ' Component id pattern: surface n, site k gives 1610 + k + (n - 1)*20,
                         ' e.g. n = 2, k = 3 gives 1633.
-                        ph = 1610 + ijk + ((modGlodek.SC_AdsorptionFiniteNo(i) - 1) * 20)
-                        Call iadxx(ph)
+                        siteid = 1610 + ijk + ((modGlodek.SC_AdsorptionFiniteNo(i) - 1) * 20)
+                        Call iadxx(siteid)
                         If Iadx > 0 Then
                             finfactor(ijk, i) = modGlodek.T(Iadx) / modGlodek.SC_Solcon(modGlodek.SC_AdsorptionFiniteNo(i))
                         Else
@@ -253,8 +253,8 @@ L1:
 
         ' Z is only added to while it is built, so it must be cleared every iteration.
         Array.Clear(modGlodek.Z, 0, modGlodek.Z.Length)
-        noct = 1440000
-        colm = 1499999
+        id1 = 1440000
+        id2 = 1499999
 
 
         ' Finite adsorption is rescaled only after 10 iterations, once concentrations have settled
@@ -313,7 +313,7 @@ L1:
             ElseIf modGlodek.Idy(i) > 13010000 And modGlodek.Idy(i) < 13649999 And (modGlodek.Isomodeltype = "Langmuir-Freundlich" Or modGlodek.Isomodeltype = "NICA" Or modGlodek.Isomodeltype = "Temkin" Or modGlodek.Idom = 6 Or modGlodek.Isooption = "Total dissolved") Then
                 If modGlodek.Idom = 6 Then
                     inocount += 1
-                    alkchk(inocount) = i
+                    isoqueue(inocount) = i
                     GoTo L3
                 End If
                 Call Iso_CorrectlogK(i, nc, r, gk)
@@ -356,16 +356,16 @@ L3:
                 For ijk As Integer = 1 To inocount
                     ' Iso_CorrectlogK returns the corrected log K in r, and the mass-action sum is
                     ' added to it.
-                    Call Iso_CorrectlogK(alkchk(ijk), nc, r, gk)
-                    For jpta = 1 To modGlodek.Jmax(alkchk(ijk))
-                        r += modGlodek.a(alkchk(ijk), modGlodek.Jpta(alkchk(ijk), jpta)) * modGlodek.Gx(modGlodek.Jpta(alkchk(ijk), jpta))
+                    Call Iso_CorrectlogK(isoqueue(ijk), nc, r, gk)
+                    For jpta = 1 To modGlodek.Jmax(isoqueue(ijk))
+                        r += modGlodek.a(isoqueue(ijk), modGlodek.Jpta(isoqueue(ijk), jpta)) * modGlodek.Gx(modGlodek.Jpta(isoqueue(ijk), jpta))
                     Next
                     If r < -300.0# Then
-                        modGlodek.Gc(alkchk(ijk)) = -300.0#
+                        modGlodek.Gc(isoqueue(ijk)) = -300.0#
                     Else
-                        modGlodek.Gc(alkchk(ijk)) = r
+                        modGlodek.Gc(isoqueue(ijk)) = r
                     End If
-                    If modGlodek.Gc(alkchk(ijk)) > 300.0# Then
+                    If modGlodek.Gc(isoqueue(ijk)) > 300.0# Then
                         modGlodek.Converged = "n"
                         If notries < 4 And modGlodek.Idom > 1 Then
                             chargecorr = True
@@ -376,17 +376,17 @@ L3:
                             Exit Sub
                         End If
                     End If
-                    modGlodek.C(alkchk(ijk)) = 10 ^ modGlodek.Gc(alkchk(ijk))
+                    modGlodek.C(isoqueue(ijk)) = 10 ^ modGlodek.Gc(isoqueue(ijk))
                 Next
             End If
 
         Next
 
-        ' Idom is an Integer, so this covers 1..4. Species in the noct..colm id range take Gc and
+        ' Idom is an Integer, so this covers 1..4. Species in the id1..id2 id range take Gc and
         ' C from GAU_composit instead of mass action.
         If modGlodek.Idom > 0 And modGlodek.Idom < 4.5 Then
             For j As Integer = 1 To nc
-                If modGlodek.Idy(j) >= noct And modGlodek.Idy(j) <= colm Then
+                If modGlodek.Idy(j) >= id1 And modGlodek.Idy(j) <= id2 Then
                     Call modGaussDOM.GAU_composit(j, modGlodek.GAU_Gclig)
                     modGlodek.Gc(j) = modGlodek.GAU_Gclig
                     modGlodek.C(j) = 10 ^ modGlodek.GAU_Gclig
