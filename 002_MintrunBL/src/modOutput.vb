@@ -1408,7 +1408,6 @@ cio:        Next
         ' then sets Diff as the percentage imbalance.
         Dim nc As Integer
         Dim GA As Single
-        Dim gLogActivity As Double
         Dim index As Integer
         Dim Nb1 As Integer
         Dim Nb2 As Integer
@@ -1455,8 +1454,7 @@ cio:        Next
             End If
 skp:    Next
         Diff = 0.0#
-        gLogActivity = Cationsum + Anionsum
-        If Math.Abs(gLogActivity) > D0min Then
+        If Math.Abs(Cationsum + Anionsum) > D0min Then
             Diff = Math.Abs((Anionsum - Cationsum) / (Anionsum + Cationsum))
         End If
         Diff = Diff * 100.0#
@@ -1467,7 +1465,7 @@ skp:    Next
     ''' sum, charge times concentration, over groups 1 and 2 of the species belonging to that slot.
     ''' </summary>
     Sub SHM_Calczconc(ByRef zconc() As Double)
-        Dim End_renamed As Integer
+        Dim idbase As Integer
         Dim nb2 As Integer
         Dim j As Integer
         Dim id As Integer
@@ -1478,12 +1476,12 @@ skp:    Next
             If SC_Solcon(gb) > 0 And Idom = 5 Then
                 '.....humic acid group
                 'Find solid fac groups
-                End_renamed = (gb + 11) * 1000000
+                idbase = (gb + 11) * 1000000
                 ' For slot 6 this covers IDs above 17000000 and below 17989999, plus 1701 to 1799.
                 id = (gb + 11) * 100 + 1
                 For j = 1 To nb2
-                    If Idy(j) > End_renamed And Idy(j) < _
-                       End_renamed + 989999 Or Idy(j) >= id And _
+                    If Idy(j) > idbase And Idy(j) < _
+                       idbase + 989999 Or Idy(j) >= id And _
                        Idy(j) < id + 99 Then zconc(gb) = zconc(gb) _
                                + Spcz(j) * C(j)
                 Next
@@ -1491,27 +1489,27 @@ skp:    Next
                 If gb = 6 Then
                     ' In the Idom 6 case, for slot 6 this covers 13410001 to 13429998 plus 1341
                     ' and 1342.
-                    End_renamed = 13410000
+                    idbase = 13410000
                     id = 1341
                 ElseIf gb = 7 Then
-                    End_renamed = 13430000
+                    idbase = 13430000
                     id = 1343
                 ElseIf gb = 8 Then
-                    End_renamed = 13510000
+                    idbase = 13510000
                     id = 1351
                 ElseIf gb = 9 Then
-                    End_renamed = 13530000
+                    idbase = 13530000
                     id = 1353
                 ElseIf gb = 10 Then
-                    End_renamed = 13610000
+                    idbase = 13610000
                     id = 1361
                 ElseIf gb = 11 Then
-                    End_renamed = 13630000
+                    idbase = 13630000
                     id = 1363
                 End If
                 For j = 1 To nb2
-                    If Idy(j) > End_renamed And Idy(j) < _
-                        End_renamed + 19999 Or Idy(j) >= id And _
+                    If Idy(j) > idbase And Idy(j) < _
+                        idbase + 19999 Or Idy(j) >= id And _
                        Idy(j) <= id + 1 Then zconc(gb) = zconc(gb) + Spcz(j) * C(j) ' Dissolved + precipitate, Dissolved + biomass
                 Next
             End If
