@@ -10,7 +10,7 @@
 ' list). Tolerance: relative 1e-4 on f and concentrations, 1e-4 absolute on Q* and pH.
 Public Class BlmTests
 
-    ' The newest header layout (modMaindrive.2.vb): the only one that reads the BLM mode and endpoint.
+    ' The newest header layout (modMaindrive.Input.vb): the only one that reads the BLM mode and endpoint.
     Private Shared ReadOnly Header As String = """" & HeaderLiteral("3.1") & """"
     Private Const FixedPh As String = "3,1" & vbLf & "330,7.5,0,""H+1"""
 

@@ -55,10 +55,10 @@ Public Module EngineRun
 
     ''' <summary>
     ''' The minin.vda header literal of a layout version (e.g. "2.3", "3.1") as the engine compares it
-    ''' (modMaindrive.2.vb), taken from the engine's source so that no test file carries it.
+    ''' (modMaindrive.Input.vb), taken from the engine's source so that no test file carries it.
     ''' </summary>
     Public Function HeaderLiteral(version As String) As String
-        Dim src = File.ReadAllText(Path.Combine(DataFolder(), "..", "src", "modMaindrive.2.vb"))
+        Dim src = File.ReadAllText(Path.Combine(DataFolder(), "..", "src", "modMaindrive.Input.vb"))
         Return Text.RegularExpressions.Regex.Match(src, """([^""]*" & version.Replace(".", "\.") & " input file)""").Groups(1).Value
     End Function
 
