@@ -10,12 +10,6 @@ Partial Module modMaindrive
         Dim I As Integer
         Dim KOU As Integer
         Dim IFF As Integer
-        Dim IF_Renamed As Integer
-        Dim JF As Integer
-        Dim JL As Integer
-        Dim loopTo As Integer
-        Dim loopTo1 As Integer
-        JL += 1
 
 Lerr1:
         ' A number missing from the file ends the search with Ermsg empty.
@@ -23,26 +17,22 @@ Lerr1:
         A = LineInput(13)
         Ermsg = Nothing
         If Left(A, 6) = "MV3.10" Then
-            IF_Renamed = Val(Mid(A, 8, 2))
-            JF = Val(Mid(A, 11, 2))
-            IFF = Int(IF_Renamed)
-            KOU = Int(JF)
+            IFF = Val(Mid(A, 8, 2))
+            KOU = Val(Mid(A, 11, 2))
         End If
         ' End of file right after a header exits without reading its text, leaving Ermsg empty.
         If EOF(13) Then GoTo Lerr3
         ' A non-matching entry's KOU text lines are skipped so the next read lands on the
         ' following header.
         If IFF <> Ierr Then
-            loopTo = KOU
-            For I = 1 To loopTo
+            For I = 1 To KOU
                 A = LineInput(13)
             Next I
             GoTo Lerr1
         End If
 
 
-        loopTo1 = KOU
-        For I = 1 To loopTo1
+        For I = 1 To KOU
             A = LineInput(13)
             Ermsg += A
         Next I
@@ -68,9 +58,7 @@ Lerr3:
         Dim bFound As Boolean
 
         bFound = False
-        Dim loopTo As Integer
-        loopTo = Nnn
-        For I = 1 To loopTo
+        For I = 1 To Nnn
             If Idx(I) = idtt Then
                 bFound = True
                 Exit For
@@ -101,9 +89,7 @@ Lerr3:
         End If
 
         bFound = False
-        Dim loopTo As Integer
-        loopTo = nlen
-        For I = 1 To loopTo
+        For I = 1 To nlen
             If Idy(I) = idtt Then
                 bFound = True
                 Exit For

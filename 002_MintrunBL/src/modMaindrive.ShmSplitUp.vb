@@ -24,7 +24,7 @@ Partial Module modMaindrive
             If (finder) Then
                 ' Assigning to an Integer rounds the quotient, e.g. 1702 gives 602/100 = 6.02, so
                 ' z1 = 6.
-                z1 = Int(baseg - 1100) / 100
+                z1 = (baseg - 1100) / 100
                 Idx(finder) = baseg + 9
                 ' With c = mConcb(z1), f1 = 2.5/f2 and e1 = 0.025c/f2, so four f1 shares plus four
                 ' e1 shares sum to 1. For example, c = 0 gives f1 = 0.25 and e1 = 0.
@@ -85,7 +85,7 @@ Partial Module modMaindrive
                 End If
             Next i
             If (finder) Then
-                z1 = Int(baseg - 1100) / 100
+                z1 = (baseg - 1100) / 100
                 Idx(finder) = baseg + 80
                 ' Keep the unscaled totals, since the entry is scaled in place before the other
                 ' site classes are split from them.

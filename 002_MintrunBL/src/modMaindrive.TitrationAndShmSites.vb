@@ -458,7 +458,7 @@ Partial Module modMaindrive
 
         ' This rounds down to whole hundreds above 1700; for example, 1923 gives 200, which
         ' selects column 8. Values of 600 and above add no constant.
-        icharge = CInt(Int(CDbl(idt(2) - 1700) / 100) * 100)
+        icharge = CInt(Int((idt(2) - 1700) / 100) * 100)
         ' r10 runs in four groups of four. For example, r10 = 7 gives r100 = 3 and hetsiteb = 2.
         If (r10 < 4.5#) Then
             r100 = r10
@@ -512,7 +512,7 @@ Partial Module modMaindrive
         Dim v As Integer
         Dim icharge As Integer
 
-        icharge = CInt(Int(CDbl(idt(2) - 1700) / 100) * 100)
+        icharge = CInt(Int((idt(2) - 1700) / 100) * 100)
         ' At the first site, entries from 3 up are shifted one slot higher so that at(2) and at(3)
         ' can both hold the two bidentate partners.
         If (r10 = 1) Then

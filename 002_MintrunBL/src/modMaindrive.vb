@@ -115,7 +115,6 @@ Partial Module modMaindrive
         Dim nxt As String = "y"
         Dim done As String = "n"
 
-        Dim action1 As String = CStr(0)
         Dim varciter As Integer
 
         mMprob = 0
@@ -227,8 +226,6 @@ Partial Module modMaindrive
 
             If (Ierr = 0) Then
                 Do
-                    action1 = Trim(Action)
-
                     mIdumcmp = 0
                     ' When Action is "precipitated" and Nxf + Netgain equals Nnn, dummycmp is
                     ' applied to mGk2 and mIdumcmp is set so actvty runs after kcorr2 on this
