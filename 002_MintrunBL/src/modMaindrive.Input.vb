@@ -14,55 +14,55 @@ Partial Module modMaindrive
         '(I=I) FILE
         '***********************************************************************
 
-        Dim k, kk, j, ncomp, idd, idet, ipfet, gz As Integer
-        Dim name, sss, te, clt, clu, spname As String
-        Dim gex, ttt As Single
-        Dim oh As Integer
+        Dim k, kk, j, ncomp, idd, idet, ipfet, spid As Integer
+        Dim reguessflag, compname, dissolvedflag, clt, clu, spname As String
+        Dim logguess, tempc As Single
+        Dim nmatched As Integer
         Dim stx As Double
-        Dim xxx As Double
-        Dim nj, nl, neo, sn, sm, mn, i As Integer
-        Dim chgx, inconfig, invconfig, ccddfb As Boolean
+        Dim totconc As Double
+        Dim nj, nl, neo, id1, id2, mn, i As Integer
+        Dim vmt20, vmt21, vmt23, vmt25 As Boolean
         Dim workdummy As Object
         Dim DaO As Object
         Dim DP As Single
         Dim pebl As Single
-        Dim isot, lden As String
+        Dim blmtoxmode, lden As String
         Dim subx, isub As Integer
-        Dim asena, asenc, bsenc, bsen, basena, basenb, basedot As Single
+        Dim logk, charge, dhval, maxgkval, dhaval, dhbval, alkfctval As Single
         Dim valsfrom As String
-        Dim sadxa, molsb As String
-        Dim strsalt, blmversion As String
+        Dim compdabase, thermodabase As String
+        Dim blmdabase, blmendpoint As String
         Dim strsurf As Double
-        Dim charge2, sen3 As Boolean
-        Dim igamc, idxr, iadsorb, sdd, abb, nndaa, ilimit, ihi, ispet, ascs, ichargecount, kjl As Integer
+        Dim charge2, remapped As Boolean
+        Dim igamc, compid, iadsorb, row998, row999, ncomprecords, ilimit, ihi, ionslot, lastcomp, compcount, kc As Integer
         Dim coef(12) As Single
         Dim jdx(12) As Integer
         Dim isoname(10) As String
         Dim Namemm() As String
         ReDim Namemm(120)
-        Dim qrstu() As String
-        ReDim qrstu(120)
-        Dim startparsx As Boolean
-        Dim diffdoubleoption As Boolean
-        Dim subxrs() As Integer
-        ReDim subxrs(360)
+        Dim comprefix() As String
+        ReDim comprefix(120)
+        Dim hasid2 As Boolean
+        Dim vmt24 As Boolean
+        Dim dbcompid() As Integer
+        ReDim dbcompid(360)
         Dim Namedb() As String
         ReDim Namedb(360)
-        Dim Spczrt() As Single
-        ReDim Spczrt(360)
+        Dim dbcharge() As Single
+        ReDim dbcharge(360)
         Dim dbdha() As Single
         ReDim dbdha(360)
         Dim dbdhb() As Single
         ReDim dbdhb(360)
-        Dim subxi() As Single
-        ReDim subxi(360)
+        Dim dbgfw() As Single
+        ReDim dbgfw(360)
 
         ' Options carried over from the previous problem are reset here, so a problem that omits
         ' an optional block does not inherit it.
         mSweep = Nothing
         mOnlymultioption = Nothing
 
-        isot = "n"
+        blmtoxmode = "n"
         lden = "n"
 
         SC_FhHioption = False
@@ -91,14 +91,14 @@ Partial Module modMaindrive
         Input(35, DaviesB)
         FileClose(31)
         FileClose(35)
-        ccddfb = False
-        diffdoubleoption = False
+        vmt25 = False
+        vmt24 = False
 
 
         DL_Diffuse = False
 
 
-        inconfig = False
+        vmt21 = False
 
         mCalledfromintype = False
 
@@ -133,54 +133,54 @@ Partial Module modMaindrive
         ' The header strings are compared exactly, trailing spaces included. "3.0 input file" with
         ' zero, one or two trailing spaces are three different formats, so the header must not be
         ' trimmed.
-        If workdummy = "Visual MINTEQ 2.0 input file " Or workdummy = "Visual MINTEQ 2.1 input file" Or workdummy = "Visual MINTEQ 2.2 input file" Or workdummy = "Visual MINTEQ 2.3 input file" Or workdummy = "Visual MINTEQ 2.4 input file" Or workdummy = "Visual MINTEQ 2.5 input file" Or workdummy = "Visual MINTEQ 2.6 input file" Or workdummy = "Visual MINTEQ 3.0 input file" Or workdummy = "Visual MINTEQ 3.0 input file " Or workdummy = "Visual MINTEQ 3.0 input file  " Or workdummy = "Visual MINTEQ 3.1 input file" Then chgx = True
-        If workdummy = "Visual MINTEQ 2.1 input file" Or workdummy = "Visual MINTEQ 2.2 input file" Or workdummy = "Visual MINTEQ 2.3 input file" Or workdummy = "Visual MINTEQ 2.4 input file" Or workdummy = "Visual MINTEQ 2.5 input file" Or workdummy = "Visual MINTEQ 2.6 input file" Or workdummy = "Visual MINTEQ 3.0 input file" Or workdummy = "Visual MINTEQ 3.0 input file " Or workdummy = "Visual MINTEQ 3.0 input file  " Or workdummy = "Visual MINTEQ 3.1 input file" Then inconfig = True
-        If workdummy = "Visual MINTEQ 2.3 input file" Then invconfig = True
+        If workdummy = "Visual MINTEQ 2.0 input file " Or workdummy = "Visual MINTEQ 2.1 input file" Or workdummy = "Visual MINTEQ 2.2 input file" Or workdummy = "Visual MINTEQ 2.3 input file" Or workdummy = "Visual MINTEQ 2.4 input file" Or workdummy = "Visual MINTEQ 2.5 input file" Or workdummy = "Visual MINTEQ 2.6 input file" Or workdummy = "Visual MINTEQ 3.0 input file" Or workdummy = "Visual MINTEQ 3.0 input file " Or workdummy = "Visual MINTEQ 3.0 input file  " Or workdummy = "Visual MINTEQ 3.1 input file" Then vmt20 = True
+        If workdummy = "Visual MINTEQ 2.1 input file" Or workdummy = "Visual MINTEQ 2.2 input file" Or workdummy = "Visual MINTEQ 2.3 input file" Or workdummy = "Visual MINTEQ 2.4 input file" Or workdummy = "Visual MINTEQ 2.5 input file" Or workdummy = "Visual MINTEQ 2.6 input file" Or workdummy = "Visual MINTEQ 3.0 input file" Or workdummy = "Visual MINTEQ 3.0 input file " Or workdummy = "Visual MINTEQ 3.0 input file  " Or workdummy = "Visual MINTEQ 3.1 input file" Then vmt21 = True
+        If workdummy = "Visual MINTEQ 2.3 input file" Then vmt23 = True
         If workdummy = "Visual MINTEQ 2.4 input file" Then
-            invconfig = True
-            diffdoubleoption = True
+            vmt23 = True
+            vmt24 = True
         End If
         If workdummy = "Visual MINTEQ 2.5 input file" Then
-            invconfig = True
-            diffdoubleoption = True
-            ccddfb = True
+            vmt23 = True
+            vmt24 = True
+            vmt25 = True
         End If
         If workdummy = "Visual MINTEQ 2.6 input file" Then
-            invconfig = True
-            diffdoubleoption = True
-            ccddfb = True
+            vmt23 = True
+            vmt24 = True
+            vmt25 = True
             Vmt60 = True
         End If
         ' Each later format sets every flag of the earlier formats as well, since its layout only
         ' adds fields.
         If workdummy = "Visual MINTEQ 3.0 input file" Then
-            invconfig = True
-            diffdoubleoption = True
-            ccddfb = True
+            vmt23 = True
+            vmt24 = True
+            vmt25 = True
             Vmt60 = True
             Vmt70 = True
         End If
         If workdummy = "Visual MINTEQ 3.0 input file " Then
-            invconfig = True
-            diffdoubleoption = True
-            ccddfb = True
+            vmt23 = True
+            vmt24 = True
+            vmt25 = True
             Vmt60 = True
             Vmt70 = True
             Vmt71 = True
         End If
         If workdummy = "Visual MINTEQ 3.0 input file  " Then
-            invconfig = True
-            diffdoubleoption = True
-            ccddfb = True
+            vmt23 = True
+            vmt24 = True
+            vmt25 = True
             Vmt60 = True
             Vmt70 = True
             Vmt71 = True
             Vmt72 = True
         End If
         If workdummy = "Visual MINTEQ 3.1 input file" Then
-            invconfig = True
-            diffdoubleoption = True
-            ccddfb = True
+            vmt23 = True
+            vmt24 = True
+            vmt25 = True
             Vmt60 = True
             Vmt70 = True
             Vmt71 = True
@@ -190,17 +190,17 @@ Partial Module modMaindrive
 
         ' For every recognised header, and for the bare "Visual MINTEQ input file ", one more
         ' field precedes idd and is skipped.
-        If workdummy = "Visual MINTEQ input file " Or chgx = True Then Input(1, workdummy)
+        If workdummy = "Visual MINTEQ input file " Or vmt20 = True Then Input(1, workdummy)
         Input(1, idd)
         Input(1, workdummy)
-        Input(1, molsb)
-        Dbnamecheck(molsb, idd)
+        Input(1, thermodabase)
+        Dbnamecheck(thermodabase, idd)
         Input(1, Sdabase)
         Dbnamecheck(Sdabase, idd)
 
-        Input(1, sadxa)
+        Input(1, compdabase)
 
-        Dbnamecheck(sadxa, idd)
+        Dbnamecheck(compdabase, idd)
 
         Input(1, Odabase)
 
@@ -215,13 +215,13 @@ Partial Module modMaindrive
         FileClose(4)
         ' Any of these three databases named "no" aborts the run. Odabase is checked later, and
         ' only when a Gaussian model is used.
-        If sadxa = "no" Or molsb = "no" Or Sdabase = "no" Then
+        If compdabase = "no" Or thermodabase = "no" Or Sdabase = "no" Then
             Ierr = 14
             Call Erreur()
             Exit Sub
         Else
-            FileOpen(3, sadxa, OpenMode.Input)
-            FileOpen(2, molsb, OpenMode.Input)
+            FileOpen(3, compdabase, OpenMode.Input)
+            FileOpen(2, thermodabase, OpenMode.Input)
             FileOpen(4, Sdabase, OpenMode.Input)
 
         End If
@@ -235,12 +235,12 @@ Partial Module modMaindrive
             End If
         End If
 
-        ttt = workdummy
+        tempc = workdummy
         Input(1, workdummy)
         Input(1, Fions)
         Input(1, DaO)
         ' The 273.16 offset matches the 298.16 used in Vh, so Vh is exactly zero at 25 °C.
-        Tempk = ttt + 273.16
+        Tempk = tempc + 273.16
         clt = workdummy
         ' Here 2.302585 is ln 10 and 8.314*0.001 is R in kJ/(mol K). For example, 35 °C gives
         ' Tempk 308.16 and Vh about -0.00569; 25 °C gives 0.
@@ -320,7 +320,7 @@ Partial Module modMaindrive
 
         If Idom > 0 And Idom < 4.5 Then GAU_ReadParam()
 
-        If Idom = 5 Then SHM_ReadParam(sadxa, chgx, inconfig, invconfig, diffdoubleoption, Vmt60)
+        If Idom = 5 Then SHM_ReadParam(compdabase, vmt20, vmt21, vmt23, vmt24, Vmt60)
 
         If Idom = 6 Then NICA_ReadParam(Vmt60)
 
@@ -330,16 +330,16 @@ Partial Module modMaindrive
             Exit Sub
         End If
 
-        Call StoreComponentDatabase(ncomp, subxrs, Namedb, Spczrt, dbdha, dbdhb, subxi)
+        Call StoreComponentDatabase(ncomp, dbcompid, Namedb, dbcharge, dbdha, dbdhb, dbgfw)
 
 
         Input(1, SC_Iads(1))
         Input(1, SC_Numads)
         Input(1, SC_Iabq(1))
 
-        If SC_Numads > 0.5 And SC_Iabq(1) > 0 Then SC_ReadAdsorptionParam(chgx, inconfig, Vmt60, ihi) '*******FINITE AD/DES OPTION
+        If SC_Numads > 0.5 And SC_Iabq(1) > 0 Then SC_ReadAdsorptionParam(vmt20, vmt21, Vmt60, ihi) '*******FINITE AD/DES OPTION
 
-        ichargecount = 0
+        compcount = 0
 
         Input(1, workdummy)
         If TypeOf workdummy Is String Then
@@ -348,7 +348,7 @@ Partial Module modMaindrive
                 Input(1, Isodatabase)
                 ' Only name and value pairs are stored; each stx value is read just to move past
                 ' it in the file.
-                If invconfig = True Then
+                If vmt23 = True Then
                     Input(1, Iso_LSrat) 'NEW: LS/L OF ISOTHERMS
                     Input(1, Iso_elcount)
                     For i = 1 To Iso_elcount
@@ -373,122 +373,122 @@ Partial Module modMaindrive
         If TypeOf workdummy Is String Then
             If workdummy = "BLM included in this problem" Then
                 BLMoption = True
-                Input(1, strsalt)
+                Input(1, blmdabase)
                 Input(1, strsurf)
                 ' Files of the 3.1 format carry three extra BLM fields.
                 If Vmt73 = True Then
                     Input(1, valsfrom)
                     Input(1, BLM_FQoption)
-                    Input(1, blmversion)
+                    Input(1, blmendpoint)
                 End If
 
                 Input(1, workdummy)
             End If
         End If
 
-        ' nndaa is the number of component records that follow. The loop below reads records until
+        ' ncomprecords is the number of component records that follow. The loop below reads records until
         ' the count of accepted components reaches it.
-        Input(1, nndaa)
+        Input(1, ncomprecords)
 nexxx:
-        If ichargecount >= nndaa Then
+        If compcount >= ncomprecords Then
             ' After the last component record, one more field is consumed.
             Input(1, workdummy)
             GoTo nexde
         End If
-        Input(1, idxr)
-        Input(1, xxx)
-        Input(1, gex)
-        Input(1, name)
-        ' Without ccddfb, te is never read, so every component ends up with Tdissolved "n".
-        If ccddfb = True Then Input(1, te)
-        Input(1, sss)
+        Input(1, compid)
+        Input(1, totconc)
+        Input(1, logguess)
+        Input(1, reguessflag)
+        ' Without vmt25, dissolvedflag is never read, so every component ends up with Tdissolved "n".
+        If vmt25 = True Then Input(1, dissolvedflag)
+        Input(1, compname)
 
 
         If mIsweep = 1 Then
-            If idxr = mIdxtitr(1) Then
-                If mSweep = "TOTAL CONC" And Not mMulgen = "Titration/mixing" Then mStartval = xxx
+            If compid = mIdxtitr(1) Then
+                If mSweep = "TOTAL CONC" And Not mMulgen = "Titration/mixing" Then mStartval = totconc
             End If
         End If
 
         ' Totals are divided by the L/S ratio and the log guess is shifted by the same factor. For
         ' example, with ratio 10, 0.01 becomes 0.001 and a guess of -2 becomes -3. Near-zero
         ' totals are left as they are.
-        If mIsolidoption = 1 And xxx > 0.0000000000000001 Then
-            xxx = xxx / mLsratio
-            gex = gex - Log10(mLsratio)
+        If mIsolidoption = 1 And totconc > 0.0000000000000001 Then
+            totconc = totconc / mLsratio
+            logguess = logguess - Log10(mLsratio)
         End If
-        sen3 = False
+        remapped = False
 
 
         If SHM_Bulk = 2 Then
-            ' A dropped record is not counted. nndaa is lowered by one so the loop still stops
+            ' A dropped record is not counted. ncomprecords is lowered by one so the loop still stops
             ' after reading every record.
-            If idxr = 1902 Or idxr = 2002 And Not SHM_HFAtype(9) = "Other" Or idxr = 1903 Or idxr = 1905 Or idxr = 2003 And Not SHM_HFAtype(9) = "Other" Or idxr = 2005 And Not SHM_HFAtype(9) = "Other" Or idxr = 1999 Or idxr = 2099 And Not SHM_HFAtype(9) = "Other" Then nndaa = nndaa - 1 : GoTo nexxx
-            If idxr = 1801 Then
-                idxr = 1701
-                sen3 = True
-            ElseIf idxr = 1901 Then
-                idxr = 1801
-                sen3 = True
+            If compid = 1902 Or compid = 2002 And Not SHM_HFAtype(9) = "Other" Or compid = 1903 Or compid = 1905 Or compid = 2003 And Not SHM_HFAtype(9) = "Other" Or compid = 2005 And Not SHM_HFAtype(9) = "Other" Or compid = 1999 Or compid = 2099 And Not SHM_HFAtype(9) = "Other" Then ncomprecords = ncomprecords - 1 : GoTo nexxx
+            If compid = 1801 Then
+                compid = 1701
+                remapped = True
+            ElseIf compid = 1901 Then
+                compid = 1801
+                remapped = True
             End If
-            If sen3 Then
+            If remapped Then
                 For i = 1 To ncomp
-                    If (idxr = 1701 And subxrs(i) = 1801) Or (idxr = 1801 And subxrs(i) = 1901) Or (idxr = 1901 And subxrs(i) = 2001) Then
-                        subxrs(i) = subxrs(i) - 100
+                    If (compid = 1701 And dbcompid(i) = 1801) Or (compid = 1801 And dbcompid(i) = 1901) Or (compid = 1901 And dbcompid(i) = 2001) Then
+                        dbcompid(i) = dbcompid(i) - 100
                     End If
                 Next
             End If
         End If
 
-        ichargecount += 1
+        compcount += 1
         ' Idx, Namemm and the other component arrays hold 120 entries.
-        If ichargecount > 120 Then
+        If compcount > 120 Then
             Ierr = 1
             Call Erreur()
             Exit Sub
         End If
 
-        Idx(ichargecount) = idxr
-        Namemm(ichargecount) = sss
+        Idx(compcount) = compid
+        Namemm(compcount) = compname
 
         If Iso_elcount > 0 Then
             For i = 1 To Iso_elcount
-                If sss = isoname(i) Then Iso_elid(i) = idxr
+                If compname = isoname(i) Then Iso_elid(i) = compid
             Next
         End If
 
-        If Idx(ichargecount) = 1607 Or Idx(ichargecount) = 1627 Or Idx(ichargecount) = 1647 Or Idx(ichargecount) = 1667 Or Idx(ichargecount) = 1687 Then
+        If Idx(compcount) = 1607 Or Idx(compcount) = 1627 Or Idx(compcount) = 1647 Or Idx(compcount) = 1667 Or Idx(compcount) = 1687 Then
             DL_PermanentSurf = True
         End If
 
-        If Idx(ichargecount) = 1608 Or Idx(ichargecount) = 1628 Or Idx(ichargecount) = 1648 Or Idx(ichargecount) = 1668 Or Idx(ichargecount) = 1688 Then
+        If Idx(compcount) = 1608 Or Idx(compcount) = 1628 Or Idx(compcount) = 1648 Or Idx(compcount) = 1668 Or Idx(compcount) = 1688 Then
             DL_PermanentInt = True
         End If
 
 
         ' Ids 127 to 129 always get the fixed total 1E-16, whatever the file gives.
-        If Idx(ichargecount) >= 127 And Idx(ichargecount) <= 129 Then xxx = 0.0000000000000001
+        If Idx(compcount) >= 127 And Idx(compcount) <= 129 Then totconc = 0.0000000000000001
 
         If Idom = 5 Then
-            If Idx(ichargecount) = 1702 Or Idx(ichargecount) = 1802 Or Idx(ichargecount) = 1902 Or Idx(ichargecount) = 2002 Or Idx(ichargecount) = 2102 Or Idx(ichargecount) = 2202 Then
+            If Idx(compcount) = 1702 Or Idx(compcount) = 1802 Or Idx(compcount) = 1902 Or Idx(compcount) = 2002 Or Idx(compcount) = 2102 Or Idx(compcount) = 2202 Then
                 ' A guess of 0 means none was given. The default is log10(total) - 3, so a total
                 ' of 1E-4 gives -7.
-                If gex = 0 Then gex = Log10(xxx) - 3
+                If logguess = 0 Then logguess = Log10(totconc) - 3
             End If
         End If
 
         If SHM_Bulk = 2 Then
-            If Idx(ichargecount) = 1702 Or Idx(ichargecount) = 1802 Or Idx(ichargecount) = 1902 Or Idx(ichargecount) = 2002 Or Idx(ichargecount) = 2102 Or Idx(ichargecount) = 2202 Then
+            If Idx(compcount) = 1702 Or Idx(compcount) = 1802 Or Idx(compcount) = 1902 Or Idx(compcount) = 2002 Or Idx(compcount) = 2102 Or Idx(compcount) = 2202 Then
                 ' The hundreds digit is mapped to a site index: 1702 gives 6, 1802 gives 7 and
                 ' 1902 gives 8. Only 6 and 7 are overwritten here.
-                isub = Int(Idx(ichargecount) / 100) - 11
+                isub = Int(Idx(compcount) / 100) - 11
                 If isub = 7 Then
-                    xxx = SHM_Sitconc(7)
-                    gex = Log10(SHM_Sitconc(7)) - 3
-                    Namemm(ichargecount) = "/HFA(7)(aq)"
+                    totconc = SHM_Sitconc(7)
+                    logguess = Log10(SHM_Sitconc(7)) - 3
+                    Namemm(compcount) = "/HFA(7)(aq)"
                 ElseIf isub = 6 Then
-                    xxx = SHM_Sitconc(6)
-                    gex = Log10(SHM_Sitconc(6)) - 3
+                    totconc = SHM_Sitconc(6)
+                    logguess = Log10(SHM_Sitconc(6)) - 3
                 End If
             Else
                 isub = 0
@@ -498,96 +498,96 @@ nexxx:
 
         ' With the 3.0 format that has two trailing spaces, or a later one, and Icoralk set, the
         ' total of id 140 is halved.
-        If Idx(ichargecount) = 140 And Icoralk > 0 And Vmt72 = True Then xxx = xxx * 0.5
+        If Idx(compcount) = 140 And Icoralk > 0 And Vmt72 = True Then totconc = totconc * 0.5
 
-        If Idx(ichargecount) = 1607 Or Idx(ichargecount) = 1627 Or Idx(ichargecount) = 1647 Or Idx(ichargecount) = 1667 Or Idx(ichargecount) = 1687 Or Idx(ichargecount) = 1707 Or Idx(ichargecount) = 1807 Or Idx(ichargecount) = 1907 Or Idx(ichargecount) = 2007 Or Idx(ichargecount) = 2107 Or Idx(ichargecount) = 2207 Then DL_Diffuse = True
+        If Idx(compcount) = 1607 Or Idx(compcount) = 1627 Or Idx(compcount) = 1647 Or Idx(compcount) = 1667 Or Idx(compcount) = 1687 Or Idx(compcount) = 1707 Or Idx(compcount) = 1807 Or Idx(compcount) = 1907 Or Idx(compcount) = 2007 Or Idx(compcount) = 2107 Or Idx(compcount) = 2207 Then DL_Diffuse = True
 
 
-        If (Idx(ichargecount) = 1701 Or Idx(ichargecount) = 1801 Or Idx(ichargecount) = 1901 Or Idx(ichargecount) = 2001 Or Idx(ichargecount) = 2101 Or Idx(ichargecount) = 2201) And SHM_Mode = "Suspension" Then
-            gex = Log10(xxx) - 2
-        ElseIf Idx(ichargecount) = 998 Then
+        If (Idx(compcount) = 1701 Or Idx(compcount) = 1801 Or Idx(compcount) = 1901 Or Idx(compcount) = 2001 Or Idx(compcount) = 2101 Or Idx(compcount) = 2201) And SHM_Mode = "Suspension" Then
+            logguess = Log10(totconc) - 2
+        ElseIf Idx(compcount) = 998 Then
             DL_Diffuse = True
-            If Idom = 6 Then gex = -5
-            ' sdd and abb keep the positions of ids 998 and 999. The diffuse-layer duplicates
+            If Idom = 6 Then logguess = -5
+            ' row998 and row999 keep the positions of ids 998 and 999. The diffuse-layer duplicates
             ' below copy their data.
-            sdd = ichargecount
-        ElseIf Idx(ichargecount) = 999 Then
-            abb = ichargecount
+            row998 = compcount
+        ElseIf Idx(compcount) = 999 Then
+            row999 = compcount
 
         End If
 
         ' For ids 1341 to 1364, the file's guess is replaced by log10 of the total.
-        If Idx(ichargecount) >= 1341 And Idx(ichargecount) <= 1364 Then gex = Log10(xxx)
+        If Idx(compcount) >= 1341 And Idx(compcount) <= 1364 Then logguess = Log10(totconc)
 
 
-        If ((Idx(ichargecount) >= 1611 And Idx(ichargecount) <= 1619) Or (Idx(ichargecount) >= 1631 And Idx(ichargecount) <= 1639) Or (Idx(ichargecount) >= 1651 And Idx(ichargecount) <= 1659)) And SHM_Mode = "Suspension" Then
-            gex = Log10(xxx) - 2
+        If ((Idx(compcount) >= 1611 And Idx(compcount) <= 1619) Or (Idx(compcount) >= 1631 And Idx(compcount) <= 1639) Or (Idx(compcount) >= 1651 And Idx(compcount) <= 1659)) And SHM_Mode = "Suspension" Then
+            logguess = Log10(totconc) - 2
 
-        ElseIf (Idx(ichargecount) >= 1611 And Idx(ichargecount) <= 1619) Or (Idx(ichargecount) >= 1631 And Idx(ichargecount) <= 1639) Or (Idx(ichargecount) >= 1651 And Idx(ichargecount) <= 1659) Then
-            gex = Log10(xxx)
-        ElseIf (Idx(ichargecount) >= 1601 And Idx(ichargecount) <= 1603) Or (Idx(ichargecount) >= 1621 And Idx(ichargecount) <= 1623) Or (Idx(ichargecount) >= 1641 And Idx(ichargecount) <= 1643) Then
+        ElseIf (Idx(compcount) >= 1611 And Idx(compcount) <= 1619) Or (Idx(compcount) >= 1631 And Idx(compcount) <= 1639) Or (Idx(compcount) >= 1651 And Idx(compcount) <= 1659) Then
+            logguess = Log10(totconc)
+        ElseIf (Idx(compcount) >= 1601 And Idx(compcount) <= 1603) Or (Idx(compcount) >= 1621 And Idx(compcount) <= 1623) Or (Idx(compcount) >= 1641 And Idx(compcount) <= 1643) Then
             ' For these surface ids, a guess of 0 defaults to -16.
-            If gex = 0 Then
-                gex = -16
+            If logguess = 0 Then
+                logguess = -16
             End If
         End If
 
-        Gx(ichargecount) = gex
+        Gx(compcount) = logguess
 
 
-        X(ichargecount) = 10 ^ (gex)
+        X(compcount) = 10 ^ (logguess)
 
-        T(ichargecount) = xxx
+        T(compcount) = totconc
 
         ' Only "n" or "N" disables the re-guess; any other text enables it.
-        If name = "N" Then name = "n"
-        If name = "n" Then
-            Reguess(ichargecount) = "n"
+        If reguessflag = "N" Then reguessflag = "n"
+        If reguessflag = "n" Then
+            Reguess(compcount) = "n"
         Else
-            Reguess(ichargecount) = "y"
+            Reguess(compcount) = "y"
         End If
-        If te = "y" Or te = "Y" Then
-            Tdissolved(ichargecount) = "y"
-        ElseIf te = "t" Or te = "T" Then
+        If dissolvedflag = "y" Or dissolvedflag = "Y" Then
+            Tdissolved(compcount) = "y"
+        ElseIf dissolvedflag = "t" Or dissolvedflag = "T" Then
 
-            isot = "y"
-            Tdissolved(ichargecount) = "t"
+            blmtoxmode = "y"
+            Tdissolved(compcount) = "t"
             ' Surface-bound totals get a tiny placeholder amount. Without Q*, it is strsurf *
             ' 1E-16, so strsurf 100 gives 1E-14.
             If BLM_FQoption = "Q*" Then
-                T(ichargecount) = 0.00000000000000005
+                T(compcount) = 0.00000000000000005
             Else
-                T(ichargecount) = strsurf * 0.0000000000000001 '*SPECIFIC SURFACE AREA *0.1 nm
+                T(compcount) = strsurf * 0.0000000000000001 '*SPECIFIC SURFACE AREA *0.1 nm
             End If
         Else
-            Tdissolved(ichargecount) = "n"
+            Tdissolved(compcount) = "n"
         End If
 
-        If Math.Abs(gex) <= 1.0E-310 Then
-            X(ichargecount) = 1.0#
+        If Math.Abs(logguess) <= 1.0E-310 Then
+            X(compcount) = 1.0#
 
         Else
 
-            X(ichargecount) = 10 ^ (gex)
+            X(compcount) = 10 ^ (logguess)
         End If
 
         GoTo nexxx
 
 nexde:
 
-        If DL_Diffuse = True Then Call DL_DifDuplicateComponents(ichargecount, sdd, abb, inconfig, qrstu) '********hfo diffuse layer option
+        If DL_Diffuse = True Then Call DL_DifDuplicateComponents(compcount, row998, row999, vmt21, comprefix) '********hfo diffuse layer option
 
-        ascs = ichargecount
+        lastcomp = compcount
 
         If Idom = 5 Then
-            SHM_SplitUpComponents(ascs, ichargecount)
+            SHM_SplitUpComponents(lastcomp, compcount)
         End If
 
 
 
         If BLMoption = True And (Idom = 5 Or Idom = 6) Then
             If Idom = 5 Then
-                For i = 1 To ichargecount
+                For i = 1 To compcount
                     If Idx(i) = 1700 Then
                         'multiply by 12000
                         T(i) = T(i) * 12000 * SHM_HStoC
@@ -596,7 +596,7 @@ nexde:
                     End If
                 Next i
             Else
-                For i = 1 To ichargecount
+                For i = 1 To compcount
                     If Idx(i) = 1340 Then
                         'multiply by 12000
                         T(i) = T(i) * 12000 * SHM_HStoC
@@ -608,46 +608,46 @@ nexde:
         End If
 
         'SPLIT UP COMPONENTS WITH (POSSIBLY) ONLY H+ AND OH- WHERE ONE IS POSITIVELY CHARGED AND THE OTHER NEGATIVE
-        If SC_FhHioption = True Then SC_SplitUp(ascs, ichargecount, Namemm)
+        If SC_FhHioption = True Then SC_SplitUp(lastcomp, compcount, Namemm)
 
-        ascs = ichargecount
-        startparsx = False
+        lastcomp = compcount
+        hasid2 = False
 
         ' Component id 2 must always exist. If the file lacks it, it is appended with a zero total
         ' and activity 1.
-        For i = 1 To ascs
-            If Idx(i) = 2 Then startparsx = True
+        For i = 1 To lastcomp
+            If Idx(i) = 2 Then hasid2 = True
         Next i
-        If startparsx = False Then
-            ascs = ascs + 1
+        If hasid2 = False Then
+            lastcomp = lastcomp + 1
             lden = "y"
-            Idx(ascs) = 2
-            Gx(ascs) = 0
-            T(ascs) = 0
-            X(ascs) = 1
+            Idx(lastcomp) = 2
+            Gx(lastcomp) = 0
+            T(lastcomp) = 0
+            X(lastcomp) = 1
         End If
-        ichargecount = ascs
+        compcount = lastcomp
 
 
-        ' Namemm and qrstu hold 120 entries, so no more components are accepted.
-        If ichargecount > 120 Then
+        ' Namemm and comprefix hold 120 entries, so no more components are accepted.
+        If compcount > 120 Then
             Ierr = 1
             Call Erreur()
             Exit Sub
         End If
 
-        Nnn = ichargecount
+        Nnn = compcount
         For j = 1 To 6
             Nn(j) = 0
         Next j
 
         Array.Clear(a, 0, a.Length)
 
-        sn = 1440000
-        sm = 1499999
+        id1 = 1440000
+        id2 = 1499999
 
         nj = Nnn
-        oh = 0
+        nmatched = 0
 
         '****FROM ALL COMPONENTS IN THE GIVEN DATABASE
         'FIND THE SPECIES INP TO RUN AND ASSIGN SOME OF THE VALUES
@@ -658,69 +658,69 @@ nexde:
             ' Diffuse-layer ids 1000 to 1023 have no database entry of their own. Even ids copy
             ' the data of the 998 component and odd ids copy the 999 component.
             If DL_Diffuse = True And Idx(i) > 999 And Idx(i) < 1024 Then
-                oh = oh + 1
+                nmatched = nmatched + 1
                 If Idx(i) = 1000 Or Idx(i) = 1002 Or Idx(i) = 1004 Or Idx(i) = 1006 Or Idx(i) = 1008 Or Idx(i) = 1010 Or Idx(i) = 1012 Or Idx(i) = 1014 Or Idx(i) = 1016 Or Idx(i) = 1018 Or Idx(i) = 1020 Or Idx(i) = 1022 Then
-                    Namn(i) = qrstu(i) & Namn(sdd)
+                    Namn(i) = comprefix(i) & Namn(row998)
                     If Idom = 6 Then
                         'SOLID SPECIES**************************************************************
-                        subx = Mid(qrstu(i), 2, 1)
+                        subx = Mid(comprefix(i), 2, 1)
                         If SHM_HFAstate(subx) = "Solid" And Not Right(Namn(i), 3) = "(s)" Then
                             Namn(i) = Namn(i) & "(s)"
                         End If
                     End If
-                    Spcz(i) = Spcz(sdd)
-                    Dha(i) = Dha(sdd)
-                    Dhb(i) = Dhb(sdd)
+                    Spcz(i) = Spcz(row998)
+                    Dha(i) = Dha(row998)
+                    Dhb(i) = Dhb(row998)
                     Idy(i) = Idx(i)
-                    a(i, i) = a(sdd, sdd)
-                    Gk(i) = Gk(sdd)
-                    Dh(i) = Dh(sdd)
-                    Maxgk(i) = Maxgk(sdd)
+                    a(i, i) = a(row998, row998)
+                    Gk(i) = Gk(row998)
+                    Dh(i) = Dh(row998)
+                    Maxgk(i) = Maxgk(row998)
                 Else
-                    Namn(i) = qrstu(i) & Namn(abb)
-                    Spcz(i) = Spcz(abb)
-                    Dha(i) = Dha(abb)
-                    Dhb(i) = Dhb(abb)
+                    Namn(i) = comprefix(i) & Namn(row999)
+                    Spcz(i) = Spcz(row999)
+                    Dha(i) = Dha(row999)
+                    Dhb(i) = Dhb(row999)
                     Idy(i) = Idx(i)
-                    a(i, i) = a(abb, abb)
-                    Gk(i) = Gk(abb)
-                    Dh(i) = Dh(abb)
-                    Maxgk(i) = Maxgk(abb)
+                    a(i, i) = a(row999, row999)
+                    Gk(i) = Gk(row999)
+                    Dh(i) = Dh(row999)
+                    Maxgk(i) = Maxgk(row999)
                 End If
             Else
                 For j = 1 To ncomp
-                    If subxrs(j) = Idx(i) Then
-                        oh = oh + 1
+                    If dbcompid(j) = Idx(i) Then
+                        nmatched = nmatched + 1
                         Namn(i) = Namedb(j)
                         ' Surface ids 1601 to 1699 keep the name given in the input file.
-                        If subxrs(j) >= 1601 And subxrs(j) <= 1699 Then Namn(i) = Namemm(i)
-                        Spcz(i) = Spczrt(j)
+                        If dbcompid(j) >= 1601 And dbcompid(j) <= 1699 Then Namn(i) = Namemm(i)
+                        Spcz(i) = dbcharge(j)
                         Dha(i) = dbdha(j)
                         Dhb(i) = dbdhb(j)
                         Idy(i) = Idx(i)
                         a(i, i) = 1
                         Exit For
-                    ElseIf SC_FhHioption = True AndAlso ((subxrs(j) = 1611 And (Idx(i) = 1615 Or Idx(i) = 1616)) Or (subxrs(j) = 1612 And (Idx(i) = 1617 Or Idx(i) = 1618)) Or (subxrs(j) = 1613 And (Idx(i) = 1619 Or Idx(i) = 1620)) Or (subxrs(j) = 1631 And (Idx(i) = 1635 Or Idx(i) = 1636)) Or (subxrs(j) = 1632 And (Idx(i) = 1637 Or Idx(i) = 1638)) Or (subxrs(j) = 1633 And (Idx(i) = 1639 Or Idx(i) = 1640)) Or (subxrs(j) = 1651 And (Idx(i) = 1655 Or Idx(i) = 1656)) Or (subxrs(j) = 1652 And (Idx(i) = 1657 Or Idx(i) = 1658)) Or (subxrs(j) = 1653 And (Idx(i) = 1659 Or Idx(i) = 1660))) Then
-                        oh = oh + 1
+                    ElseIf SC_FhHioption = True AndAlso ((dbcompid(j) = 1611 And (Idx(i) = 1615 Or Idx(i) = 1616)) Or (dbcompid(j) = 1612 And (Idx(i) = 1617 Or Idx(i) = 1618)) Or (dbcompid(j) = 1613 And (Idx(i) = 1619 Or Idx(i) = 1620)) Or (dbcompid(j) = 1631 And (Idx(i) = 1635 Or Idx(i) = 1636)) Or (dbcompid(j) = 1632 And (Idx(i) = 1637 Or Idx(i) = 1638)) Or (dbcompid(j) = 1633 And (Idx(i) = 1639 Or Idx(i) = 1640)) Or (dbcompid(j) = 1651 And (Idx(i) = 1655 Or Idx(i) = 1656)) Or (dbcompid(j) = 1652 And (Idx(i) = 1657 Or Idx(i) = 1658)) Or (dbcompid(j) = 1653 And (Idx(i) = 1659 Or Idx(i) = 1660))) Then
+                        nmatched = nmatched + 1
                         Namn(i) = Namemm(i)
-                        Spcz(i) = Spczrt(j)
+                        Spcz(i) = dbcharge(j)
                         Dha(i) = dbdha(j)
                         Dhb(i) = dbdhb(j)
                         Idy(i) = Idx(i)
                         a(i, i) = 1
                         Exit For
-                    ElseIf subxrs(j) = 1702 And (Idx(i) > 1710 And Idx(i) < 1778) Or subxrs(j) = 1802 And (Idx(i) > 1810 And Idx(i) < 1878) Or subxrs(j) = 1902 And (Idx(i) > 1910 And Idx(i) < 1978) Or subxrs(j) = 2002 And (Idx(i) > 2010 And Idx(i) < 2078) Or subxrs(j) = 2102 And (Idx(i) > 2110 And Idx(i) < 2178) Or subxrs(j) = 2202 And (Idx(i) > 2210 And Idx(i) < 2278) Then
+                    ElseIf dbcompid(j) = 1702 And (Idx(i) > 1710 And Idx(i) < 1778) Or dbcompid(j) = 1802 And (Idx(i) > 1810 And Idx(i) < 1878) Or dbcompid(j) = 1902 And (Idx(i) > 1910 And Idx(i) < 1978) Or dbcompid(j) = 2002 And (Idx(i) > 2010 And Idx(i) < 2078) Or dbcompid(j) = 2102 And (Idx(i) > 2110 And Idx(i) < 2178) Or dbcompid(j) = 2202 And (Idx(i) > 2210 And Idx(i) < 2278) Then
                         subx = Int(Idx(i) / 100) - 11
                         Namn(i) = Namedb(j)
-                        oh = oh + 1
+                        nmatched = nmatched + 1
                         Spcz(i) = 0
                         Idy(i) = Idx(i)
                         a(i, i) = 1
                         Exit For
-                    ElseIf subxrs(j) = 1701 And (Idx(i) > 1780 And Idx(i) < 1798) Or subxrs(j) = 1801 And (Idx(i) > 1880 And Idx(i) < 1898) Or subxrs(j) = 1901 And (Idx(i) > 1980 And Idx(i) < 1998) Or subxrs(j) = 2001 And (Idx(i) > 2080 And Idx(i) < 2098) Or subxrs(j) = 2101 And (Idx(i) > 2180 And Idx(i) < 2198) Or subxrs(j) = 2201 And (Idx(i) > 2280 And Idx(i) < 2298) Then
+                    ElseIf dbcompid(j) = 1701 And (Idx(i) > 1780 And Idx(i) < 1798) Or dbcompid(j) = 1801 And (Idx(i) > 1880 And Idx(i) < 1898) Or dbcompid(j) = 1901 And (Idx(i) > 1980 And Idx(i) < 1998) Or dbcompid(j) = 2001 And (Idx(i) > 2080 And Idx(i) < 2098) Or dbcompid(j) = 2101 And (Idx(i) > 2180 And Idx(i) < 2198) Or dbcompid(j) = 2201 And (Idx(i) > 2280 And Idx(i) < 2298) Then
                         subx = Int(Idx(i) / 100) - 11
                         Namn(i) = Namedb(j)
-                        oh = oh + 1
+                        nmatched = nmatched + 1
                         Spcz(i) = 0
                         Idy(i) = Idx(i)
                         a(i, i) = 1
@@ -730,7 +730,7 @@ nexde:
             End If
         Next i
         ' Each component must match exactly once; otherwise, the database lacks one of them.
-        If oh <> nj Then
+        If nmatched <> nj Then
             Ierr = 6
             Call Erreur()
             Exit Sub
@@ -751,7 +751,7 @@ nexde:
 
                 If Idx(i) = 998 Or Idx(i) = 999 Then
 
-                    If inconfig = True Then
+                    If vmt21 = True Then
 
                         ' The first counterion flag set among 2 to 6 picks the offset. For
                         ' example, flag 3 turns 998 into 1002 and 999 into 1003, with the prefix
@@ -760,21 +760,21 @@ nexde:
 
                             If DL_Counterionvalue(2) = 1 Then
                                 Idx(i) = Idx(i) + 2
-                                ispet = 2
+                                ionslot = 2
                             ElseIf DL_Counterionvalue(3) = 1 Then
                                 Idx(i) = Idx(i) + 4
-                                ispet = 3
+                                ionslot = 3
                             ElseIf DL_Counterionvalue(4) = 1 Then
                                 Idx(i) = Idx(i) + 6
-                                ispet = 4
+                                ionslot = 4
                             ElseIf DL_Counterionvalue(5) = 1 Then
                                 Idx(i) = Idx(i) + 8
-                                ispet = 5
+                                ionslot = 5
                             ElseIf DL_Counterionvalue(6) = 1 Then
                                 Idx(i) = Idx(i) + 10
-                                ispet = 6
+                                ionslot = 6
                             End If
-                            Namn(i) = "(" & Trim(Str(ispet)) & ")" & Namn(i)
+                            Namn(i) = "(" & Trim(Str(ionslot)) & ")" & Namn(i)
                             Idy(i) = Idx(i)
 
                         Else
@@ -820,12 +820,12 @@ nexde:
 
         If Isodatabase <> "" And Iso_elcount > 0 Then
 
-            ' Each isotherm element takes the subxi value of the database component with the same
+            ' Each isotherm element takes the dbgfw value of the database component with the same
             ' id.
             For k = 1 To Iso_elcount
                 For kk = 1 To ncomp
-                    If Iso_elid(k) = subxrs(kk) Then
-                        mIsogfw(k) = subxi(kk)
+                    If Iso_elid(k) = dbcompid(kk) Then
+                        mIsogfw(k) = dbgfw(kk)
                     End If
                 Next kk
             Next k
@@ -857,7 +857,7 @@ nexde:
         End If
 
         ' Species groups 2 to 6 are read in order from the start of file 2. Each group ends with a
-        ' record whose gz is 0.
+        ' record whose spid is 0.
         Seek(2, 1)
 
 
@@ -869,28 +869,28 @@ nexde:
 1615:
             While True 'The loop only stops at the end of the species group
 
-                Input(2, gz)
+                Input(2, spid)
                 Input(2, spname)
-                Input(2, bsenc)
-                Input(2, asena)
-                Input(2, bsen)
+                Input(2, dhval)
+                Input(2, logk)
+                Input(2, maxgkval)
                 Input(2, DP)
-                Input(2, asenc)
-                Input(2, basena)
-                Input(2, basenb)
-                Input(2, basedot)
+                Input(2, charge)
+                Input(2, dhaval)
+                Input(2, dhbval)
+                Input(2, alkfctval)
                 Input(2, ipfet)
 
                 charge2 = False
                 'the number of components in the reaction, respectively ipfet
 
-                For kjl = 1 To ipfet
+                For kc = 1 To ipfet
 
-                    Input(2, coef(kjl))
-                    Input(2, jdx(kjl))
-                    If jdx(kjl) = 998 Or jdx(kjl) = 999 Then charge2 = True
+                    Input(2, coef(kc))
+                    Input(2, jdx(kc))
+                    If jdx(kc) = 998 Or jdx(kc) = 999 Then charge2 = True
 
-                Next kjl
+                Next kc
 
                 Input(2, pebl)
                 Input(2, workdummy)
@@ -898,29 +898,29 @@ nexde:
 
                 ' A record is read completely before it is filtered, so skipping it keeps the file
                 ' position on a record boundary.
-                If inconfig = True And charge2 = True Then GoTo 1615
+                If vmt21 = True And charge2 = True Then GoTo 1615
 
                 ' With SIT, group-2 records flagged DP = 1 are skipped.
                 If i = 2 And Kkdav = 3 And DP = 1 Then GoTo 1615
 
-                If gz = 0 Then Exit While '********************
+                If spid = 0 Then Exit While '********************
 
                 ' When Iprint is 0, group 5 is read only to get past it.
                 If (Iprint = 0 And i = 5) Then GoTo 1615
 
                 '-----START READING IN INFORMATION ABOUT THE COMPONENT OF INTEREST------
 
-                For kjl = 1 To ipfet
+                For kc = 1 To ipfet
 
                     ' A species is dropped as soon as iadxx leaves Iadx at 0 for any of its
                     ' reaction components.
-                    Call iadxx(jdx(kjl))
+                    Call iadxx(jdx(kc))
 
                     If Iadx = 0 Then
                         GoTo 1615
                     End If
 
-                Next kjl
+                Next kc
 
                 j = j + 1
                 If j > 4000 Then
@@ -929,31 +929,31 @@ nexde:
                     Exit Sub
                 End If
 
-                Idy(j) = gz
-                Gk(j) = asena
+                Idy(j) = spid
+                Gk(j) = logk
                 ' Aqflag is cleared per problem and marks group-2 species with -1.
                 If i = 2 Then Aqflag(j) = -1
-                Gk_Orig(j) = asena
-                Dha(j) = basena
-                Dhb(j) = basenb
-                Spcz(j) = asenc
-                Dh(j) = bsenc
+                Gk_Orig(j) = logk
+                Dha(j) = dhaval
+                Dhb(j) = dhbval
+                Spcz(j) = charge
+                Dh(j) = dhval
                 Namn(j) = spname
-                Maxgk(j) = bsen
-                Alkfct(j) = basedot
+                Maxgk(j) = maxgkval
+                Alkfct(j) = alkfctval
 
-                For kjl = 1 To ipfet
-                    Call iadxx(jdx(kjl))
-                    a(j, Iadx) = coef(kjl) ' coefficient values corresponding to the component
-                Next kjl
+                For kc = 1 To ipfet
+                    Call iadxx(jdx(kc))
+                    a(j, Iadx) = coef(kc) ' coefficient values corresponding to the component
+                Next kc
 
-                ' From here on, sdd no longer points to component 998.
-                sdd = j
+                ' From here on, row998 no longer points to component 998.
+                row998 = j
             End While
 
-            If i = 2 And Idom = 5 Then Call SHM_Gelspecies(j, inconfig)
+            If i = 2 And Idom = 5 Then Call SHM_Gelspecies(j, vmt21)
 
-            If i = 2 And BLMoption = True Then Call BLM_Readspecies(j, strsalt, blmversion, strsurf, isot)
+            If i = 2 And BLMoption = True Then Call BLM_Readspecies(j, blmdabase, blmendpoint, strsurf, blmtoxmode)
 
             If i = 2 And DL_Diffuse = True Then
                 Call DL_DifReadSpecies(j)
@@ -972,7 +972,7 @@ nexde:
 
 
         Fxdph = "n"
-        Call intype(sn, sm)
+        Call intype(id1, id2)
 
     End Sub
 
