@@ -197,7 +197,6 @@ Partial Module modMaindrive
     Public Sub DL_DifDuplicateComponents(ByRef j As Integer, ByRef j20 As Integer, ByRef j21 As Integer, ByRef vmt21 As Boolean, ByRef comprefix() As String)
         Dim addelectron As Boolean
 
-        Dim ncomp As Integer
         Dim idp As Integer
 
         Dim nops As Integer
@@ -206,7 +205,6 @@ Partial Module modMaindrive
         ' Surfaces 1 to 11 are always scanned. nops counts surfaces whose counterion value is 1,
         ' and this count includes surfaces that the next test skips.
         For idp = 1 To 11
-            ncomp = idp
             addelectron = False
             If DL_Counterionvalue(idp) = 1 Then
                 nops = nops + 1
@@ -219,7 +217,7 @@ Partial Module modMaindrive
                 j = j + 1
                 ' The code is offset by 2 per surface. For surface 3 that is Idx(j20) + 4. j ends
                 ' as the last index used.
-                Idx(j) = Idx(j20) + 2 * (ncomp - 1)
+                Idx(j) = Idx(j20) + 2 * (idp - 1)
                 comprefix(j) = "(" & Trim(Str(idp)) & ")"
 
                 Gx(j) = Gx(j20)
@@ -231,7 +229,7 @@ Partial Module modMaindrive
                 ' set.
                 If Idom <> 6 And j21 > 0 Then
                     j = j + 1
-                    Idx(j) = Idx(j21) + 2 * (ncomp - 1)
+                    Idx(j) = Idx(j21) + 2 * (idp - 1)
                     comprefix(j) = "(" & Trim(Str(idp)) & ")"
 
                     Gx(j) = Gx(j21)
@@ -415,26 +413,12 @@ Partial Module modMaindrive
         For j = 1 To 600
             If EOF(3) Then Exit For
 
-            Dim idyt As Integer
-            Dim mvt5 As String
-            Dim svt5 As Single
-            Dim mvt3 As Single
-            Dim mvt4 As Single
-            Dim mvt6 As Single
-
-            Input(3, idyt)
-            Input(3, mvt5)
-            Input(3, svt5)
-            Input(3, mvt3)
-            Input(3, mvt4)
-            Input(3, mvt6)
-
-            compidyt(j) = idyt
-            compspcnam(j) = mvt5
-            compspz(j) = svt5
-            compspcdha(j) = mvt3
-            compspcdhb(j) = mvt4
-            compspcgfw(j) = mvt6
+            Input(3, compidyt(j))
+            Input(3, compspcnam(j))
+            Input(3, compspz(j))
+            Input(3, compspcdha(j))
+            Input(3, compspcdhb(j))
+            Input(3, compspcgfw(j))
             componentnumber = j
         Next
     End Sub

@@ -104,7 +104,7 @@ l30:
 			End If
 		End If
 		
-		iadyy((2))
+		iadyy(2)
 		iw = Iady
 		
 		If (Kkdav = 3) Then
