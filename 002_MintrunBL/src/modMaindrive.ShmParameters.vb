@@ -6,8 +6,8 @@ Partial Module modMaindrive
         Dim DFAAcon As Double, DHAAcon As Double
         Dim konvalue As Double
         Dim DfaZeta(2) As Double
-        Dim Qfuchi(11) As Double, Qakura(11) As Double
-        Dim Qsigma(11) As Double, Qmikkai(11) As Double
+        Dim LogkA(11) As Double, LogkB(11) As Double
+        Dim DeltaA(11) As Double, DeltaB(11) As Double
         Dim Dbname_faa As String, Dbname_haa As String
         Dim Dbname_dfa As String, Dbname_dha As String
         Dim K As Integer, Kk As Integer
@@ -105,13 +105,13 @@ Partial Module modMaindrive
                 Input(15, Name)
                 Input(15, mConcb(K))
                 Input(15, Name)
-                Input(15, Qfuchi(K))
+                Input(15, LogkA(K))
                 Input(15, Name)
-                Input(15, Qakura(K))
+                Input(15, LogkB(K))
                 Input(15, Name)
-                Input(15, Qsigma(K))
+                Input(15, DeltaA(K))
                 Input(15, Name)
-                Input(15, Qmikkai(K))
+                Input(15, DeltaB(K))
                 Input(15, Name)
                 Input(15, mLogkc(K))
                 Input(15, Name)
@@ -302,13 +302,13 @@ Partial Module modMaindrive
                         Input(15, Akura)
                     End If
                     Input(15, Name)
-                    Input(15, Qfuchi(K))
+                    Input(15, LogkA(K))
                     Input(15, Name)
-                    Input(15, Qakura(K))
+                    Input(15, LogkB(K))
                     Input(15, Name)
-                    Input(15, Qsigma(K))
+                    Input(15, DeltaA(K))
                     Input(15, Name)
-                    Input(15, Qmikkai(K))
+                    Input(15, DeltaB(K))
                     If K = 6 Then
                         Input(15, Name)
                         Input(15, mLogkcf)
@@ -391,18 +391,18 @@ Partial Module modMaindrive
             SC_Cap1(6) = mfFAinSolidHS * SC_Cap1(mSfa) + mfHAinSolidHS * SC_Cap1(mSha)
             SC_Ssa(6) = mfFAinSolidHS * SC_Ssa(mSfa) + mfHAinSolidHS * SC_Ssa(mSha)
             mConcb(6) = mfFAinSolidHS * mConcb(mSfa) + mfHAinSolidHS * mConcb(mSha)
-            Qfuchi(6) = mfFAinSolidHS * Qfuchi(mSfa) + mfHAinSolidHS * Qfuchi(mSha)
-            Qakura(6) = mfFAinSolidHS * Qakura(mSfa) + mfHAinSolidHS * Qakura(mSha)
-            Qsigma(6) = mfFAinSolidHS * Qsigma(mSfa) + mfHAinSolidHS * Qsigma(mSha)
-            Qmikkai(6) = mfFAinSolidHS * Qmikkai(mSfa) + mfHAinSolidHS * Qmikkai(mSha)
+            LogkA(6) = mfFAinSolidHS * LogkA(mSfa) + mfHAinSolidHS * LogkA(mSha)
+            LogkB(6) = mfFAinSolidHS * LogkB(mSfa) + mfHAinSolidHS * LogkB(mSha)
+            DeltaA(6) = mfFAinSolidHS * DeltaA(mSfa) + mfHAinSolidHS * DeltaA(mSha)
+            DeltaB(6) = mfFAinSolidHS * DeltaB(mSfa) + mfHAinSolidHS * DeltaB(mSha)
             SC_Radius(7) = mfFAinDissolvedHS * SC_Radius(mDfa) + mfHAinDissolvedHS * SC_Radius(mDha)
             SC_Cap1(7) = mfFAinDissolvedHS * SC_Cap1(mDfa) + mfHAinDissolvedHS * SC_Cap1(mDha)
             SC_Ssa(7) = mfFAinDissolvedHS * SC_Ssa(mDfa) + mfHAinDissolvedHS * SC_Ssa(mDha)
             mConcb(7) = mfFAinDissolvedHS * mConcb(mDfa) + mfHAinDissolvedHS * mConcb(mDha)
-            Qfuchi(7) = mfFAinDissolvedHS * Qfuchi(mDfa) + mfHAinDissolvedHS * Qfuchi(mDha)
-            Qakura(7) = mfFAinDissolvedHS * Qakura(mDfa) + mfHAinDissolvedHS * Qakura(mDha)
-            Qsigma(7) = mfFAinDissolvedHS * Qsigma(mDfa) + mfHAinDissolvedHS * Qsigma(mDha)
-            Qmikkai(7) = mfFAinDissolvedHS * Qmikkai(mDfa) + mfHAinDissolvedHS * Qmikkai(mDha)
+            LogkA(7) = mfFAinDissolvedHS * LogkA(mDfa) + mfHAinDissolvedHS * LogkA(mDha)
+            LogkB(7) = mfFAinDissolvedHS * LogkB(mDfa) + mfHAinDissolvedHS * LogkB(mDha)
+            DeltaA(7) = mfFAinDissolvedHS * DeltaA(mDfa) + mfHAinDissolvedHS * DeltaA(mDha)
+            DeltaB(7) = mfFAinDissolvedHS * DeltaB(mDfa) + mfHAinDissolvedHS * DeltaB(mDha)
 
             ' Only source slots 8 and above are cleared, since slots 6 and 7 now hold the merged
             ' solid and dissolved sets.
@@ -429,17 +429,17 @@ Partial Module modMaindrive
         ' Slots with no data keep zero Q values, which give zero constants.
         For K = 6 To 11
             For Kk = 1 To 4
-                ' The four proton-site constants are spread evenly around the median Qfuchi. (2*Kk
-                ' - 5)/6 gives -0.5, -1/6, +1/6 and +0.5 for Kk = 1 to 4. With Qfuchi = 3 and
-                ' Qsigma = 3 this yields 4.5, 3.5, 2.5 and 1.5.
-                mLogkfa(Kk, K) = CSng(Qfuchi(K) - (Qsigma(K) * (2 * Kk - 5) / 6.0#))
+                ' The four proton-site constants are spread evenly around the median LogkA. (2*Kk
+                ' - 5)/6 gives -0.5, -1/6, +1/6 and +0.5 for Kk = 1 to 4. With LogkA = 3 and
+                ' DeltaA = 3 this yields 4.5, 3.5, 2.5 and 1.5.
+                mLogkfa(Kk, K) = CSng(LogkA(K) - (DeltaA(K) * (2 * Kk - 5) / 6.0#))
             Next Kk
             For Kk = 5 To 8
                 If mConcb(K) > 0.0# Then
-                    ' Sites 5 to 8 use the same symmetric spread around Qakura. They are set only
+                    ' Sites 5 to 8 use the same symmetric spread around LogkB. They are set only
                     ' when mConcb is positive, so with no value there the earlier entries in
                     ' mLogkfa are kept.
-                    mLogkfa(Kk, K) = CSng(Qakura(K) - (Qmikkai(K) * (2 * Kk - 13) / 6.0#))
+                    mLogkfa(Kk, K) = CSng(LogkB(K) - (DeltaB(K) * (2 * Kk - 13) / 6.0#))
                 End If
             Next Kk
         Next K
