@@ -5,9 +5,7 @@ Public Class MintStart
 
         Dim strFILE_NAME As String
         Dim strmintin As String
-        Dim response, response2 As String
-        Dim oneline As String
-        Dim res As Integer
+        Dim response As String
         Dim Mintrunstarttime As Double
         Dim Mintruntime As Double
         Dim endtime As Double
@@ -20,7 +18,6 @@ Public Class MintStart
         SHM_DissFArat = 1.0#
 
         response = "N"
-        response2 = "Y"
 
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         'open input files

@@ -6,7 +6,7 @@ Partial Module modMaindrive
 	
 	
 	Public Sub SHM_Gelspecies(ByRef i As Integer, ByRef vmt21 As Boolean)
-		Dim j(12) As Single
+		Dim stoich(12) As Single
 		Dim m(12) As Integer
 		Dim clogam As Double
 		Dim gkVal As Single
@@ -74,7 +74,7 @@ Partial Module modMaindrive
 					Input(19, alkfctVal)
 					Input(19, ncp)
 					For k = 1 To ncp
-						Input(19, j(k))
+						Input(19, stoich(k))
 						Input(19, m(k))
 						' Component codes 1799 and 1703 move with the period. At year 1999 they
 						' become 1999 and 1903.
@@ -120,11 +120,11 @@ Partial Module modMaindrive
 					
 					For k = 1 To ncp
 						iadxx(m(k))
-						a(i, Iadx) = j(k)
+						a(i, Iadx) = stoich(k)
 					Next k
 					
-					' For example, j(1) = 2 subtracts log10(2), about 0.301.
-					Gk(i) = j(1) * mLogkc(anz) + clogam - Log10(CDbl(j(1)))
+					' For example, stoich(1) = 2 subtracts log10(2), about 0.301.
+					Gk(i) = stoich(1) * mLogkc(anz) + clogam - Log10(CDbl(stoich(1)))
 				Loop 
 				
 			End If
@@ -140,26 +140,26 @@ Partial Module modMaindrive
 		Dim stoich(12) As Single
 		Dim nr, nc As Integer
 		Dim k, j, l As Integer
-		Dim species, name, name1, name2, name3, name5, vorz, oldspecies As String
+		Dim species, name, name1, name2, name3, compmissing, vorz, oldspecies As String
 		Dim h, clogk0 As Double
 		Dim alkfctVal As Single
 		Dim Jfound As Boolean
 		Dim clogk1, wa1, ph50, tox, eslope As Double
 		Dim wa, concfactor As Single
 		Dim dhaVal, dhbVal, spczVal As Single
-		Dim leng, lll As Integer
+		Dim leng, slashpos As Integer
 		
 		Jfound = False
 		' determine ID & endpoint,
 		leng = Len(blmendpoint)
 		' Expects "name1 / name2 / name3" with one space around each slash.
-		lll = InStr(blmendpoint, "/")
-		name1 = Mid(blmendpoint, 1, lll - 2)
-		blmendpoint = Mid(blmendpoint, lll + 2, leng - lll)
+		slashpos = InStr(blmendpoint, "/")
+		name1 = Mid(blmendpoint, 1, slashpos - 2)
+		blmendpoint = Mid(blmendpoint, slashpos + 2, leng - slashpos)
 		leng = Len(blmendpoint)
-		lll = InStr(blmendpoint, "/")
-		name2 = Mid(blmendpoint, 1, lll - 2)
-		name3 = Mid(blmendpoint, lll + 2, leng - lll)
+		slashpos = InStr(blmendpoint, "/")
+		name2 = Mid(blmendpoint, 1, slashpos - 2)
+		name3 = Mid(blmendpoint, slashpos + 2, leng - slashpos)
 		
 		'if value of model paper for EC50 is privided by user, he transfers
 		'the value of ph50 = 0.5 in field SP-LOW of mintrabl_file.txt
@@ -222,7 +222,7 @@ Partial Module modMaindrive
 				Input(20, vorz)         '    last line with m(1)
 			Else
 				For l = 1 To 10               ' second line of field k
-					name5 = "n"
+					compmissing = "n"
 					Input(20, nr)
 					' In a matched block, nr = 0 ends all reading. Later blocks are never looked
 					' at.
@@ -263,11 +263,11 @@ Partial Module modMaindrive
 					For nc = 1 To k
 						iadxx(m(nc))
 						If Iadx = 0 Then
-							name5 = "y"
+							compmissing = "y"
 						End If
 					Next nc
 					' Any component missing from the base data drops the whole species.
-					If name5 = "y" Then
+					If compmissing = "y" Then
 					Else
 						i = i + 1
 						If i > 4000 Then

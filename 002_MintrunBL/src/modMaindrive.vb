@@ -106,7 +106,7 @@ Partial Module modMaindrive
 
         '_____________________________________________________________________
         ' Section: Declarations
-        Dim idum12 As Integer
+        Dim storedcount As Integer
 
         Dim j As Integer
         Dim n As Integer
@@ -133,8 +133,8 @@ Partial Module modMaindrive
         ' File 27 is opened and closed here only for that read.
         If Transportoption = True Then
             FileOpen(27, Rundirectory2 & "\tranprob.dat", OpenMode.Input)
-            Input(27, idum12)
-            Transprob = idum12 + 1
+            Input(27, storedcount)
+            Transprob = storedcount + 1
             FileClose(27)
         End If  '***********************************************************
 
