@@ -1,4 +1,3 @@
-Imports VB = Microsoft.VisualBasic
 Partial Module modMaindrive
     Public Sub Erreur()
         Dim A As String

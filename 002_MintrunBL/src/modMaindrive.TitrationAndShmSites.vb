@@ -417,12 +417,12 @@ Partial Module modMaindrive
     Public Sub SHM_searchcomp(ByRef cdabase As String, ByRef sitename() As String)
         Dim found As Integer
         Dim noset As Integer
-        Dim compnoo As Integer
-        Dim compnamo As String
-        Dim tstate As Single
-        Dim dhorsingle As Single
-        Dim dhplusorminus As Single
-        Dim statec As Single
+        Dim compno As Integer
+        Dim compname As String
+        Dim compgfw As Single
+        Dim compdha As Single
+        Dim compdhb As Single
+        Dim compcharge As Single
 
 
         ' Set 1 is never looked up, so with fewer than two sets there is nothing to do.
@@ -436,14 +436,14 @@ Partial Module modMaindrive
         For noset = 2 To mNumsetsi
             found = 1
             Do
-                Input(3, compnoo)
-                Input(3, compnamo)
-                Input(3, statec)
-                Input(3, dhorsingle)
-                Input(3, dhplusorminus)
-                Input(3, tstate)
-                mComno(noset) = compnoo
-                If Trim(compnamo) = sitename(noset) Then Exit Do
+                Input(3, compno)
+                Input(3, compname)
+                Input(3, compcharge)
+                Input(3, compdha)
+                Input(3, compdhb)
+                Input(3, compgfw)
+                mComno(noset) = compno
+                If Trim(compname) = sitename(noset) Then Exit Do
                 If EOF(3) Then Exit Do
                 found = found + 1
                 If found > 400 Then Exit Do
