@@ -165,17 +165,17 @@ Partial Module modMaindrive
             ' Models 2, 3, 5 and 6 need a nonzero first capacitance, and models 3 and 6 also need
             ' a second. A value at or below 1E-310 counts as zero.
             If SC_Iads(nscann) > 1 And SC_Iads(nscann) <> 99 Then
-                If SC_Solcon(nscann) <= 1.0E-310 Or SC_Ssa(nscann) <= 1.0E-310 Then
+                If SC_Solcon(nscann) <= D0min Or SC_Ssa(nscann) <= D0min Then
                     Ierr = 4
                     Erreur()
                     ' Returning here leaves the later surfaces and the finite-adsorption records
                     ' unread, so file 1 is left in the middle of a record.
                     Return
-                ElseIf (SC_Iads(nscann) = 2 Or SC_Iads(nscann) = 3 Or SC_Iads(nscann) = 5 Or SC_Iads(nscann) = 6) And System.Math.Abs(SC_Cap1(nscann)) <= 1.0E-310 Then
+                ElseIf (SC_Iads(nscann) = 2 Or SC_Iads(nscann) = 3 Or SC_Iads(nscann) = 5 Or SC_Iads(nscann) = 6) And System.Math.Abs(SC_Cap1(nscann)) <= D0min Then
                     Ierr = 4
                     Erreur()
                     Return
-                ElseIf (SC_Iads(nscann) = 3 Or SC_Iads(nscann) = 6) And System.Math.Abs(SC_Cap2(nscann)) <= 1.0E-310 Then
+                ElseIf (SC_Iads(nscann) = 3 Or SC_Iads(nscann) = 6) And System.Math.Abs(SC_Cap2(nscann)) <= D0min Then
                     Ierr = 4
                     Erreur()
                     Return

@@ -244,7 +244,7 @@ Partial Module modMaindrive
         clt = workdummy
         ' Here 2.302585 is ln 10 and 8.314*0.001 is R in kJ/(mol K). For example, 35 °C gives
         ' Tempk 308.16 and Vh about -0.00569; 25 °C gives 0.
-        Vh = ((298.16 - Tempk) / (298.16 * Tempk * 2.302585F * 8.314F * 0.001))
+        Vh = ((298.16 - Tempk) / (298.16 * Tempk * Vhc * Rj * 0.001))
 
 
         Input(1, Icoralk)
@@ -563,7 +563,7 @@ nexxx:
             Tdissolved(compcount) = "n"
         End If
 
-        If Math.Abs(logguess) <= 1.0E-310 Then
+        If Math.Abs(logguess) <= D0min Then
             X(compcount) = 1.0#
 
         Else

@@ -38,7 +38,7 @@ Partial Module modMaindrive
 			' ++ modification for Model VI
 			If Idx(s0) >= 1601 And Idx(s0) <= 1699 Then GoTo l10
 			If Idx(s0) >= 1701 And Idx(s0) <= 2299 Then GoTo l10
-			If Idx(s0) >= 144 And Idx(s0) <= 149 Then GoTo l10
+			If Idx(s0) >= GAU_Idclf And Idx(s0) <= GAU_Idcll Then GoTo l10
 			' ++ end Model VI modification
 			
 			sum = sum + T(s0)
@@ -59,7 +59,7 @@ l10:
 						If Idx(s0) >= 1090 And Idx(s0) <= 1091 Then GoTo l20
 						If Idx(s0) >= 1200 And Idx(s0) <= 1699 Then GoTo l20
 						If Idx(s0) >= 1701 And Idx(s0) <= 2299 Then GoTo l20
-						If Idx(s0) >= 144 And Idx(s0) <= 149 Then GoTo l20
+						If Idx(s0) >= GAU_Idclf And Idx(s0) <= GAU_Idcll Then GoTo l20
 						' ++ end Model VI modification
 						
 						sum = sum + 10 ^ -(Gk(s2))
@@ -292,7 +292,7 @@ l30:
 			knt = knt + 1
 			y7(knt) = 0
 			For s10 = 1 To Nnn
-				If (System.Math.Abs(a(s3, s10)) > 1.0E-39F) Then
+				If (System.Math.Abs(a(s3, s10)) > R0min) Then
 					y7(knt) = y7(knt) + 1
 					ss = y7(knt)
 					conband(knt, ss) = Idx(s10)
@@ -368,7 +368,7 @@ nbr1:
 				q = 0
 				
 				For s10 = 1 To Nnn
-					If (System.Math.Abs(a(s3, s10)) > 1.0E-39F) Then
+					If (System.Math.Abs(a(s3, s10)) > R0min) Then
 						sum2 = sum2 + 1
 						For ss = 1 To Nopen
 							If (Idx(s10) = Idxopen(ss)) Then
@@ -411,7 +411,7 @@ nbr1:
 			For s10 = 1 To Nnn
 				' Rows match when the same components are nonzero in both. The coefficient values
 				' are not compared, and only exact zero counts as absent on the group-3 side.
-				If ((System.Math.Abs(a(s3, s10)) > 0 And System.Math.Abs(a(s9, s10)) <= 1.0E-39F) Or (System.Math.Abs(a(s3, s10)) <= 1.0E-39F And System.Math.Abs(a(s9, s10)) > 0)) Then
+				If ((System.Math.Abs(a(s3, s10)) > 0 And System.Math.Abs(a(s9, s10)) <= R0min) Or (System.Math.Abs(a(s3, s10)) <= R0min And System.Math.Abs(a(s9, s10)) > 0)) Then
 					again = "n"
 				End If
 			Next s10

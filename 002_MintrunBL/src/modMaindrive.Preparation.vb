@@ -352,9 +352,9 @@ Partial Module modMaindrive
         End If
 
         ' 8.314 is the gas constant in J/(mol K).
-        SC_Ee = Sqrt(8 * diel * 8.876E-09F * 8.314F * Tempk)
-        SC_Eep = Sqrt(0.004 * diel * 8.876E-09F * 8.314F * Tempk)
-        SC_Ere0 = CSng(diel * 8.876E-09F)
+        SC_Ee = Sqrt(8 * diel * SC_E0 * Rj * Tempk)
+        SC_Eep = Sqrt(0.004 * diel * SC_E0 * Rj * Tempk)
+        SC_Ere0 = CSng(diel * SC_E0)
         ' SC_Ee, SC_Eep and SC_Ere0 need the plain diel, so they must be computed before diel is
         ' replaced by sqrt(diel*T).
         diel = Sqrt(diel * Tempk)
@@ -372,7 +372,7 @@ Partial Module modMaindrive
         For i = 1 To ix2
             If Idx(i) >= 1601 And Idx(i) <= 2299 Then       'Excludes all Homg and Heterog binding
                 Continue For
-            ElseIf Idx(i) >= 144 And Idx(i) <= 149 Then     'Excludes all DOC-electrons
+            ElseIf Idx(i) >= GAU_Idclf And Idx(i) <= GAU_Idcll Then     'Excludes all DOC-electrons
                 Continue For
             Else
                 pix = pix + T(i)                            'All other cases: compute total charge
@@ -387,7 +387,7 @@ Partial Module modMaindrive
                     If Idx([is]) = Idy(i) Then
                         ' A value of Gx that is not zero counts as preset and is kept. Only zero
                         ' values get -Gk as their starting guess.
-                        If Math.Abs(Gx([is])) < 1.0E-310 Then Gx([is]) = -Gk(i) : X([is]) = 10 ^ Gx([is])
+                        If Math.Abs(Gx([is])) < D0min Then Gx([is]) = -Gk(i) : X([is]) = 10 ^ Gx([is])
                     End If
                 Next
             Next
@@ -446,7 +446,7 @@ Partial Module modMaindrive
         sum1 = pix + sum
         ' The imbalance is |negative - positive| / (negative + positive). Example: 0.012 positive
         ' and 0.008 negative give 20 %. A zero total leaves it at 0.
-        If Math.Abs(sum1) > 1.0E-310 Then rvar1 = Math.Abs((sum - pix) / (sum + pix))
+        If Math.Abs(sum1) > D0min Then rvar1 = Math.Abs((sum - pix) / (sum + pix))
         rvar1 = rvar1 * 100
         ' Error 8 is raised only when mIcharg is 0.
         If rvar1 > 30 And mIcharg = 0 Then

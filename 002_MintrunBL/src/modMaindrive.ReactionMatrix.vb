@@ -226,7 +226,7 @@ Partial Module modMaindrive
 								If titrIsGas And speciesId = mIdxtitr(1) Or Aqflag(row) = 0 Then
 									' Magnitudes at or below 1e-310 count as "not given". A zero
 									' input therefore leaves log K, Dh and C unchanged.
-									If Math.Abs(logKIn) > 1.0E-310 Then
+									If Math.Abs(logKIn) > D0min Then
 										Gk(row) = logKIn
 									End If
 								ElseIf mIsweep = 1 And mIdxtitr(1) = speciesId And mSweep = "ACTIVITY" Then
@@ -234,15 +234,15 @@ Partial Module modMaindrive
 									Gk(row) = Gk(row) + logKIn
 									Aqflag(row) = logKIn
 								Else
-									If Math.Abs(logKIn) > 1.0E-310 Then
+									If Math.Abs(logKIn) > D0min Then
 										Gk(row) = Gk(row) + logKIn
 									End If
 									Aqflag(row) = logKIn
 								End If
-								If Math.Abs(dhIn) > 1.0E-310 Then
+								If Math.Abs(dhIn) > D0min Then
 									Dh(row) = dhIn
 								End If
-								If Math.Abs(totConc) > 1.0E-310 Then
+								If Math.Abs(totConc) > D0min Then
 									C(row) = totConc
 								End If
 								' Type-3 components in these id ranges (above 2) are passed to
@@ -320,7 +320,7 @@ NextLine:
 						Gk(nRows) = logKInList(row)
 						' A zero input log K or Dh falls back to the database value. C is set only
 						' for a positive input concentration.
-						If Math.Abs(Gk(nRows)) <= 1.0E-310 Then
+						If Math.Abs(Gk(nRows)) <= D0min Then
 							Gk(nRows) = logKIn
 						End If
 						Gk_Orig(nRows) = Gk(nRows)
@@ -328,10 +328,10 @@ NextLine:
 						Dhb(nRows) = dhbIn
 						Spcz(nRows) = chargeIn
 						Dh(nRows) = dhList(row)
-						If Math.Abs(Dh(nRows)) <= 1.0E-310 Then
+						If Math.Abs(Dh(nRows)) <= D0min Then
 							Dh(nRows) = dhDb
 						End If
-						If concIn(row) > 1.0E-310 Then
+						If concIn(row) > D0min Then
 							C(nRows) = concIn(row)
 						End If
 						Namn(nRows) = speciesName

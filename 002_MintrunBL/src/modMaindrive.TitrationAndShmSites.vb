@@ -51,7 +51,7 @@ Partial Module modMaindrive
                         Gk(ii) = mGkold(ii)
                         If Idom = 6 Then Gk_Orig(ii) = Gk_Orig(ii) + Dh(ii) * Vh
                     Next ii
-                    Vh = ((298.16 - TempK) / (298.16 * TempK * 2.302585F * 8.314F * 0.001))
+                    Vh = ((298.16 - TempK) / (298.16 * TempK * Vhc * Rj * 0.001))
                     Call prep()
                     For ii = Nn(1) + 1 To Nn(1) + Nn(2)
                         mGk2(ii) = Gk(ii)
