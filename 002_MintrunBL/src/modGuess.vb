@@ -20,8 +20,8 @@ Module modGuess
         '******************************************************************************
         ' guess to furnish the initial iterate
         '******************************************************************************
-        Dim irahtay As Boolean
-        Dim irahtay2 As Boolean
+        Dim found760761 As Boolean
+        Dim found761762 As Boolean
         Dim istart As Integer
         Dim iend As Integer
         Dim k As Integer
@@ -44,8 +44,8 @@ Module modGuess
         Dim c01 As Double
         Dim actwHalternative As Single
         Dim actepeAlternative As Double
-        Dim basalterw As Boolean
-        Dim basalterhe As Boolean
+        Dim found210211 As Boolean
+        Dim found211212 As Boolean
 
         'Determine the H+ activity used for the guesses
         If fxdph = "y" Then
@@ -75,8 +75,8 @@ Module modGuess
                 actepeAlternative = 10 ^ gx(iadx)
             End If
         End If
-        basalterw = False
-        basalterhe = False
+        found210211 = False
+        found211212 = False
         ' guess1 first sets every component from its own total. The coupled redox blocks below
         ' then overwrite both members of each pair they find, so this call has to stay ahead
         ' of them.
@@ -301,7 +301,7 @@ Module modGuess
                     End If
                 End If
                 If idy(j) = 2102110 Then
-                    basalterw = True
+                    found210211 = True
                     iadyy(2102110)
                     c1 = 10 ^ gk(iady)
                     iadyy(2113300)
@@ -341,7 +341,7 @@ Module modGuess
                     End If
                 End If
                 If idy(j) = 2112120 Then
-                    basalterhe = True
+                    found211212 = True
                     iadyy(2113300)
                     c2 = 10 ^ gk(iady)
                     iadyy(2113301)
@@ -482,7 +482,7 @@ Module modGuess
                     End If
                 End If
                 If idy(j) = 7607610 Then
-                    irahtay = True
+                    found760761 = True
                     iadyy(7607610)
                     c1 = 10 ^ gk(iady)
                     iadyy(3307600)
@@ -519,7 +519,7 @@ Module modGuess
                     End If
                 End If
                 If idy(j) = 7617620 Then
-                    irahtay2 = True
+                    found761762 = True
                     iadyy(3307610)
                     c4 = 10 ^ gk(iady)
                     iadyy(3307611)
@@ -641,7 +641,7 @@ Module modGuess
             ' When both reactions around component 211 are present, the three-member total
             ' t(210)+t(211)+t(212) is split again for 211 alone. This replaces the 211 guess
             ' from the two single blocks, while 210 and 212 keep their earlier values.
-            If basalterw And basalterhe Then
+            If found210211 And found211212 Then
                 iadxx(210)
                 j0 = iadx
                 iadxx(211)
@@ -696,7 +696,7 @@ Module modGuess
             End If
             ' Same treatment for 760, 761 and 762: only 761 is redone from the combined
             ' three-member total.
-            If irahtay And irahtay2 Then
+            If found760761 And found761762 Then
                 iadyy(7607610)
                 c1 = 10 ^ gk(iady)
                 iadyy(3307600)

@@ -749,7 +749,7 @@ Skip:
         Dim I, J, L As Int32, Aa As String
         Dim Pl(24) As Double
         Dim Gd(24) As Int32
-        Dim Yyyy(24), Zzzzz(24) As Int32
+        Dim compids(24), mineralids(24) As Int32
         Dim noflip, N6, subscript As Int32
         Dim M3, jmin, m6, jc As Int32
         Dim Flip As Int32
@@ -788,13 +788,13 @@ Skip:
 
             If (Gd(I) <> 0) Then
                 M3 = M3 + 1
-                Yyyy(M3) = Gd(I)
+                compids(M3) = Gd(I)
             End If
         Next
 
         jmin = M3
 
-        System.Array.Clear(Zzzzz, 0, Zzzzz.Length)
+        System.Array.Clear(mineralids, 0, mineralids.Length)
 
         Imin = 0
 
@@ -808,7 +808,7 @@ Skip:
             For J = 1 To Nxf
                 ' Only the first matching type 4 entry per component is taken. Pl keeps that
                 ' phase's C for the weighting below.
-                If (Idepend(J, 2) = Yyyy(I)) And (Idepend(J, 3) = 4) Then
+                If (Idepend(J, 2) = compids(I)) And (Idepend(J, 3) = 4) Then
 
                     'a mineral has been located
                     iadyy(Idepend(J, 1))
@@ -816,7 +816,7 @@ Skip:
                     jc = jc + 1
 
                     Pl(jc) = C(Iady)
-                    Zzzzz(jc) = Idepend(J, 1)
+                    mineralids(jc) = Idepend(J, 1)
 
                     Exit For
                 End If
@@ -826,7 +826,7 @@ Skip:
         If (jc = 0) Then
 
             For I = 1 To jmin
-                Ydiv = Yyyy(I) \ 10
+                Ydiv = compids(I) \ 10
 
                 For J = 1 To Nxf
 
@@ -865,7 +865,7 @@ Skip:
             'not more than one phase on  the list, alternative procedure is not required
         ElseIf (jc = 1) Then
 
-            iadyy(Zzzzz(1))
+            iadyy(mineralids(1))
             Imin = Iady
         ElseIf (jc >= 2) Then
 
@@ -874,7 +874,7 @@ Skip:
 
                 cw(J) = 0.0#
 
-                iadyy(Zzzzz(J))
+                iadyy(mineralids(J))
                 I = Iady
 
                 For m6 = 1 To Nnn
@@ -895,7 +895,7 @@ Skip:
             Next
 
             Xmin = cw(1)
-            iadyy(Zzzzz(1))
+            iadyy(mineralids(1))
             If (Iady <> 0) Then
                 Imin = Iady
             End If
@@ -904,7 +904,7 @@ Skip:
 
                 If (cw(J) < Xmin) Then
                     Xmin = cw(J)
-                    iadyy(Zzzzz(J))
+                    iadyy(mineralids(J))
                     Imin = Iady
                 End If
 
