@@ -1897,9 +1897,9 @@ Ljump1000:
     ''' gamma holds log10 activity coefficients, which kcorr subtracts from the log constants.
     ''' </summary>
     Sub act_coef()
-        Dim a As Double
+        Dim sitdh As Double
         Dim s As Double
-        Dim sitb As Double
+        Dim daviesterm As Double
         Dim i As Integer
         Dim ii As Integer
         Dim nn1 As Integer
@@ -1908,7 +1908,7 @@ Ljump1000:
         Dim id2 As Integer
         Dim ij As Integer
         Dim jz As Integer
-        Dim is2 As Single
+        Dim zeff As Single
 
         'This subroutine computes the activity coefficients :
         ' Davies equation, extended Debye-Huckel equation and specific interaction theory
@@ -1939,7 +1939,7 @@ Ljump1000:
         ' Davies term: gamma = -aa * z^2 * (sqrt(I)/(1 + sqrt(I)) - DaviesB * I). Example with
         ' aa = 0.5, DaviesB = 0.2, I = 0.01 and z = 1: 0.1/1.1 - 0.002 = 0.0889, so gamma =
         ' -0.0445.
-        sitb = (s / (1 + s)) - (DaviesB * xmu)
+        daviesterm = (s / (1 + s)) - (DaviesB * xmu)
         ' mIdypass must already be allocated. Growing it keeps the existing flags, and the new
         ' entries start False, so those species get no correction.
         If nn2 > UBound(mIdypass, 1) Then
@@ -1950,7 +1950,7 @@ Ljump1000:
                 If spcz(i) = 0 Then
                     gamma(i) = 0
                 Else
-                    gamma(i) = -aa * spcz(i) * spcz(i) * sitb
+                    gamma(i) = -aa * spcz(i) * spcz(i) * daviesterm
                     If (((idy(i) >= 1711) And (idy(i) <= 1798)) Or _
                     ((idy(i) >= 1811) And (idy(i) <= 1898)) Or _
                     ((idy(i) >= 1911) And (idy(i) <= 1998)) Or _
@@ -1965,8 +1965,8 @@ Ljump1000:
                         ' dissolved compounds are corrected, using the charge scaled by the
                         ' active fraction.
                         If (SHM_HFAstate(jz) = "Dissolved") Then
-                            is2 = CSng(spcz(i) * SHM_Actfraction(jz))
-                            gamma(i) = -aa * is2 * is2 * sitb
+                            zeff = CSng(spcz(i) * SHM_Actfraction(jz))
+                            gamma(i) = -aa * zeff * zeff * daviesterm
                         Else
                             gamma(i) = 0
                         End If
@@ -2005,11 +2005,11 @@ NextOnei:
                 ' SIT: gamma = -aa * z^2 * sqrt(I)/(1 + 1.5 * sqrt(I)) plus the sum of
                 ' sitparam(i, k) * c(k) over aqueous species k. It replaces the Davies value
                 ' for every species reached.
-                a = -aa * spcz(i) * spcz(i) * s / (1 + 1.5 * s)
+                sitdh = -aa * spcz(i) * spcz(i) * s / (1 + 1.5 * s)
                 For ii = 1 To nn1
                     gam1(i) = gam1(i) + sitparam(i, ii) * c(ii)
                 Next ii
-                gamma(i) = (a + gam1(i))
+                gamma(i) = (sitdh + gam1(i))
 NextOneA:
             Next i
         End If
