@@ -30,7 +30,7 @@ Module modGuess
         Dim jjf As Integer
         Dim jj0 As Integer
         Dim jpe As Integer
-        Dim Jay As Integer
+        Dim jcol As Integer
         Dim c1 As Double
         Dim c2 As Double
         Dim c3 As Double
@@ -744,13 +744,13 @@ Module modGuess
         End If
         'count the reguessed species
         k = 0
-        For Jay = 1 To nnn
-            If Reguess(Jay) = "r" Then
+        For jcol = 1 To nnn
+            If Reguess(jcol) = "r" Then
                 k = k + 1
-                iadyy(idx(Jay))
+                iadyy(idx(jcol))
                 j = iady
             End If
-        Next Jay
+        Next jcol
 PubEnd:
     End Sub
 
@@ -1263,36 +1263,36 @@ LOOPTWO:
         ' interchange column Jjex and J0ex
         '******************************************************************************
         Dim k As Integer
-        Dim iidum As Integer
-        Dim ddum1 As Double
-        Dim ddum2 As String
+        Dim idswap As Integer
+        Dim valswap As Double
+        Dim flagswap As String
         Dim ii As Integer
         ' k covers all rows of nn(1) to nn(6), so the coefficients of every block stay aligned
         ' with the swapped columns.
         k = nn(1) + nn(2) + nn(3) + nn(4) + nn(5) + nn(6)
-        iidum = idx(J0ex)
+        idswap = idx(J0ex)
         idx(J0ex) = idx(Jjex)
-        idx(Jjex) = iidum
-        ddum1 = x(J0ex)
+        idx(Jjex) = idswap
+        valswap = x(J0ex)
         x(J0ex) = x(Jjex)
-        x(Jjex) = ddum1
-        ddum1 = gx(J0ex)
+        x(Jjex) = valswap
+        valswap = gx(J0ex)
         gx(J0ex) = gx(Jjex)
-        gx(Jjex) = ddum1
-        ddum1 = t(J0ex)
+        gx(Jjex) = valswap
+        valswap = t(J0ex)
         t(J0ex) = t(Jjex)
-        t(Jjex) = ddum1
-        ddum2 = tdissolved(J0ex)
+        t(Jjex) = valswap
+        flagswap = tdissolved(J0ex)
         tdissolved(J0ex) = tdissolved(Jjex)
-        tdissolved(Jjex) = ddum2
+        tdissolved(Jjex) = flagswap
         For ii = 1 To k
-            ddum1 = a(ii, J0ex)
+            valswap = a(ii, J0ex)
             a(ii, J0ex) = a(ii, Jjex)
             ' Values pass through a Double temporary and are written back with CSng.
-            a(ii, Jjex) = CSng(ddum1)
-            ddum1 = b(ii, J0ex)
+            a(ii, Jjex) = CSng(valswap)
+            valswap = b(ii, J0ex)
             b(ii, J0ex) = b(ii, Jjex)
-            b(ii, Jjex) = CSng(ddum1)
+            b(ii, Jjex) = CSng(valswap)
         Next ii
     End Sub
 
