@@ -1323,7 +1323,7 @@ LOOPTWO:
         Dim nrow As Integer
         Dim nsol As Integer
         Dim idcaly(100) As Integer
-        Dim test As Boolean
+        Dim sweepfixed As Boolean
         Dim nt1 As Integer
         Dim naqs As Integer
         Dim naq(100) As Integer
@@ -1393,7 +1393,7 @@ LOOPTWO:
             ' Propagation: a row whose entries are all fixed but one fixes the remaining one.
             ' This repeats until a full sweep adds nothing.
             Do
-                test = False
+                sweepfixed = False
                 For x0 = 1 To nsol
                     If idcaly(x0) <> 0 Then
                         nent = idcaly(x0)
@@ -1414,12 +1414,12 @@ LOOPTWO:
                             nxf = nxf + 1
                             Idfixed(nxf) = m1
                             reg(nxf) = dep1(x0)
-                            test = True
+                            sweepfixed = True
                             idcaly(x0) = 0
                         End If
                     End If
                 Next x0
-            Loop While test
+            Loop While sweepfixed
         End If
         If nxf <> nsol Then
             'rebuild the matrix without the fixed species
@@ -1770,7 +1770,7 @@ loop1:
     ''' </summary>
     Sub ion_str()
         Dim ii As Integer
-        Dim icflm As Integer
+        Dim nn1 As Integer
         Dim id1 As Integer
         Dim id2 As Integer
         Dim csum As Double
@@ -1785,7 +1785,7 @@ loop1:
         ' computes the ion strength
         ' stores the activities
         '******************************************************************************
-        icflm = nn(1) + nn(2)
+        nn1 = nn(1) + nn(2)
         csum = 0
         dj = nn(1) + nn(2) + nn(3)
         id1 = 1440000
@@ -1804,7 +1804,7 @@ loop1:
                 Exit Sub
             End If
         Else
-            For j = 1 To icflm
+            For j = 1 To nn1
                 If mIdypass(j) = False Then Continue For
                 If idy(j) < id1 Or idy(j) > id2 Then
                     ' Log concentration from mass action: gk(j) plus the sum of a(j,k) * gx(k)
@@ -1828,7 +1828,7 @@ loop1:
             Next j
 
             'Adjust concentrations for gases with partial pressure > 0
-            For j = icflm + 1 To dj
+            For j = nn1 + 1 To dj
                 ' For these rows the log concentration comes from gamma and aqflag alone, not
                 ' from mass action.
                 If aqflag(j) > 0 Then
@@ -1839,7 +1839,7 @@ loop1:
 
             'Modify concentrations for composites of organics if used
             If idom > 0.5 And idom < 4.5 Then
-                For ii = 1 To icflm
+                For ii = 1 To nn1
                     If idy(ii) >= id1 And idy(ii) <= id2 Then
                         GAU_composit(ii, GAU_Gclig)
                         gc(ii) = GAU_Gclig
@@ -1849,7 +1849,7 @@ loop1:
             End If
 
             For j = 1 To dj
-                If j > icflm And aqflag(j) <= 0 Then GoTo Ljump1000
+                If j > nn1 And aqflag(j) <= 0 Then GoTo Ljump1000
                 If (spcz(j) = 0) Then GoTo Ljump1000
                 z = spcz(j) ' the DOM branches below jump past the z assignment at LJump1
                 ' Charged organics count only when their charge is variable, and then they are
@@ -2183,7 +2183,7 @@ rehs2:
     ''' and gk.
     ''' </summary>
     Public Sub AqTransform(ByRef Idfixed() As Integer, ByRef idyfxer() As Integer)
-        Dim test As Double
+        Dim tchange As Double
         Dim iii As Integer
         Dim i As Integer
         Dim j As Integer
@@ -2241,11 +2241,11 @@ rehs2:
             ' are.
             For ill = 1 To iii
                 If B(j, jm) <> 0 Then
-                    test = B(j, ill) * t(jm) / B(j, jm)
+                    tchange = B(j, ill) * t(jm) / B(j, jm)
                 Else
-                    test = 0
+                    tchange = 0
                 End If
-                t(ill) = t(ill) - test
+                t(ill) = t(ill) - tchange
             Next ill
             ' Log constants are combined the same way. Example: a(i, jm) = 1, a(j, jm) = 2 and
             ' gk(j) = 4 lower gk(i) by 2.
