@@ -2306,11 +2306,11 @@ rehs2:
         Dim nnt, nni, nnk, nnl As Integer
         Dim j As Integer
         Dim id1, id2 As Integer
-        Dim sgn, sgs, sge As Single
+        Dim sitcoef, zsum, sge As Single
         Dim sitx, sity As String
         nnt = nn(1) + nn(2) + nn(3) + nn(4) + nn(5) + nn(6)
         ReDim sitparam(nnt, nnt)
-        Dim idyid(nnt, nnt) As Boolean
+        Dim sitread(nnt, nnt) As Boolean
         id1 = 1440000
         id2 = 1499999
         If (iter <= 1) Then
@@ -2343,11 +2343,11 @@ rehs2:
                 Else
                     ' Example: a charge sum of -2 gives -0.15, 0 gives 0, 1 gives 0.2 and 2
                     ' gives 0.4.
-                    sgs = spcz(nni) + spcz(nnk)
-                    If sgs < 0 Then
-                        sitparam(nni, nnk) = 0.15 * (sgs + 1)
+                    zsum = spcz(nni) + spcz(nnk)
+                    If zsum < 0 Then
+                        sitparam(nni, nnk) = 0.15 * (zsum + 1)
                     Else
-                        sitparam(nni, nnk) = 0.2 + 0.2 * (sgs - 1)
+                        sitparam(nni, nnk) = 0.2 + 0.2 * (zsum - 1)
                     End If
                 End If
 NextOneL:
@@ -2365,20 +2365,20 @@ NextOneK:
             End If
             Input(34, sitx)
             Input(34, sity)
-            Input(34, sgn)
+            Input(34, sitcoef)
             Input(34, sge)
             For nni = 1 To nnt
                 If (sitx = namn(nni)) Then
                     For nnl = 1 To nnt
                         If (sity = namn(nnl)) Then
                             'fill in both terms of the SIT coefficient matrix
-                            sitparam(nni, nnl) = sgn
+                            sitparam(nni, nnl) = sitcoef
                             ' Names must match namn exactly, and only the first matching pair
                             ' of names is used from each record. A later record for the same
                             ' pair overrides an earlier one, in both directions.
-                            idyid(nni, nnl) = True
-                            sitparam(nnl, nni) = sgn
-                            idyid(nnl, nni) = True
+                            sitread(nni, nnl) = True
+                            sitparam(nnl, nni) = sitcoef
+                            sitread(nnl, nni) = True
                             GoTo sgskip
                         End If
                     Next nnl
