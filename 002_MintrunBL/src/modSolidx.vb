@@ -15,7 +15,7 @@ Module modSolidx
         'saturation indexes of all solid phases in the system are
         'listed as well as the names and indexes of the liquid and gas phases
         '-------------------------------------------------------------------
-        Dim a As String
+        Dim conconly As String
 
         'flow path changed 6/20/01
         'solxx now calls either the satxx, if crc disanky has not been called, or
@@ -38,8 +38,8 @@ Module modSolidx
         ' AmountofSolids is skipped when the Nn(3) and Nn(4) groups are empty. Passing "n" makes
         ' it update T and Gk as well.
         If SumMinGas <> 0 Then
-            a = "n"
-            AmountofSolids(a)
+            conconly = "n"
+            AmountofSolids(conconly)
         End If
 
         'call (for the first time) the subroutine sat
@@ -71,7 +71,7 @@ Module modSolidx
         'make iap independant of call from crc disanky
         Dim Kfound, I, J, L As Int32
         Dim Aa, Activepo, Cite, Phasename As String
-        Dim jgoon As Int32
+        Dim nterms As Int32
         Dim Q, p, Dysolv As Double
         Dim Dvr, Pl, Bg, N9, Dijk, Ecoef, Ik, Tstarop As Single
         Dim Logkr As Double
@@ -154,7 +154,7 @@ Module modSolidx
             End If
 
             ' Cleared for each record so terms from a longer previous record do not carry over.
-            ' jgoon may be at most 12.
+            ' nterms may be at most 12.
             System.Array.Clear(Gg, 0, Gg.Length)
             System.Array.Clear(Idep, 0, Idep.Length)
             '******************************flow path changed 6/20/01
@@ -169,8 +169,8 @@ Module modSolidx
             FileSystem.Input(4, Dijk)
             FileSystem.Input(4, Ecoef)
             FileSystem.Input(4, Ik)
-            FileSystem.Input(4, jgoon)
-            For I = 1 To jgoon
+            FileSystem.Input(4, nterms)
+            For I = 1 To nterms
                 FileSystem.Input(4, Gg(I))
                 FileSystem.Input(4, Idep(I))
             Next
@@ -185,7 +185,7 @@ Module modSolidx
             'begin to calculate dysolv, which is the first term in the eq to calculate iap
             Q = 0.0#
 
-            For M = 1 To jgoon
+            For M = 1 To nterms
                 'get iadx
                 iadxx(Idep(M))
                 J = Iadx
@@ -449,20 +449,20 @@ nexti:
         'phases.
         'find the best candidate phase
 
-        Dim Row, Flip, Firstrow, Lastrow, Startrow As Int32
+        Dim Row, Candidates, Firstrow, Lastrow, Startrow As Int32
         Dim minerallimit As Double
         Dim Prv As String
-        Dim Gotaple As Int32
-        Dim Dum1, Flip1 As Int32
+        Dim Printpass As Int32
+        Dim Passes, Gm5count As Int32
 
-        Dum1 = 0
-        Flip1 = 0
-        Gotaple = 1
+        Passes = 0
+        Gm5count = 0
+        Printpass = 1
 
 Again:
         minerallimit = 0.0#
 
-        Flip = 0
+        Candidates = 0
 
         M4 = 0
         Firstrow = Nn(1) + Nn(2) + Nn(3) + Nn(4) + 1
@@ -473,7 +473,7 @@ Again:
                 GoTo Increment
             End If
 
-            Flip = Flip + 1
+            Candidates = Candidates + 1
 
             ' The comparison is strict and starts from 0.0, so a value of 0 is never chosen and on
             ' ties the lowest row wins.
@@ -487,10 +487,10 @@ Increment:
         'm4=0 implies there are no more solids with pivot values
         If M4 = 0 Then Exit Sub
 
-        Dum1 = Dum1 + 1
+        Passes = Passes + 1
         Netgain = Netgain + 1
 
-        If (Gotaple = 1) AndAlso ((Iprint = 2 Or Iprint = 0) And K1 = 0) Then
+        If (Printpass = 1) AndAlso ((Iprint = 2 Or Iprint = 0) And K1 = 0) Then
             outcmp()
             Lastime = "n"
             Dontprintspecies = True
@@ -499,7 +499,7 @@ Increment:
             outpc()
             State = "over"
             iap()
-            Gotaple = Gotaple + 1
+            Printpass = Printpass + 1
         End If
 
         'remember idy(m1) contains which row it should be in
@@ -558,7 +558,7 @@ Increment:
             iadyy(m1)
             M4 = Iady
 
-            ' Gm5 lists the Idx values of the new phase's columns that are not open. Flip1 is not
+            ' Gm5 lists the Idx values of the new phase's columns that are not open. Gm5count is not
             ' reset at Again, so the list builds up over both passes. Gm5 holds at most 24
             ' entries.
             For M6 = 1 To Nnn
@@ -572,8 +572,8 @@ Increment:
                     Next
 
                     If (Lnam = "n") Then
-                        Flip1 = Flip1 + 1
-                        Gm5(Flip1) = Idx(M6)
+                        Gm5count = Gm5count + 1
+                        Gm5(Gm5count) = Idx(M6)
 
                     End If
 
@@ -606,7 +606,7 @@ Increment:
 
                 For M6 = 1 To Nnn
                     If (Math.Abs(a(Row, M6)) > R0min) Then
-                        For M10 = 1 To Flip1
+                        For M10 = 1 To Gm5count
                             If (Idx(M6) = Gm5(M10)) Then Lnam = "y"
                         Next
                     End If
@@ -639,7 +639,7 @@ Increment1:
 
             ' A second pass runs only on the first trip through Again, and only if more than two
             ' remaining candidates were not blocked. At most two phases are added per call.
-            If (M5 > 2) And (Dum1 < 2) Then
+            If (M5 > 2) And (Passes < 2) Then
                 GoTo Again
             End If
         End If
