@@ -217,10 +217,9 @@ Module modSolidx
             ' all other coefficients 0, p = -8.48 at any temperature.
             For M = 1 To Mk
                 If (N(M) = Kfound) And (Pl <> 1) Then
-                    Dim Tempx, Tempx1 As Double
+                    Dim Tempx As Double
                     Tempx = (Pt(M) + H(M) * Tempk + B(M) / Tempk)
-                    Tempx1 = Gm(M)
-                    p = Tempx + Tempx1 * Log10(Tempk) + G(M) * Tempk * Tempk + T(M) / (Tempk * Tempk) + D(M) / Math.Sqrt(Tempk)
+                    p = Tempx + Gm(M) * Log10(Tempk) + G(M) * Tempk * Tempk + T(M) / (Tempk * Tempk) + D(M) / Math.Sqrt(Tempk)
                     Exit For
                 End If
             Next
