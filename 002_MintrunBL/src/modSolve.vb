@@ -49,7 +49,7 @@ Module modSolve
         Dim systemtemp As String
         Dim nc As Integer
         Dim siteid As Integer
-        Dim faqq As Double
+        Dim sc6orig As Double
         Dim finfactor(6, 3) As Double
         Dim gcij(), ra(), gk(), rg(), rx(), gx(), rc(), tcopy() As Double
         Dim nicaflag() As Boolean
@@ -75,7 +75,7 @@ Module modSolve
         Dim id1 As Integer
 
         Dim chargecorr As Boolean
-        Dim faqq2 As Double
+        Dim sc7orig As Double
         Dim residold As Double
         Dim resmax As Double
         Dim r As Double
@@ -208,8 +208,8 @@ L0:
         counterionaccounting = "n"
         namchng = "n"
         If modGlodek.SHM_FAcalc Then
-            faqq = modGlodek.SC_Solcon(6)
-            faqq2 = modGlodek.SC_Solcon(7)
+            sc6orig = modGlodek.SC_Solcon(6)
+            sc7orig = modGlodek.SC_Solcon(7)
         End If
 
         ' namchng was just set to "n", so this block runs on the first pass of a call, not on
@@ -449,13 +449,13 @@ L3:
         End If
 
         ' Charge imbalance tolerance: 1e-5, or 2e-4 when SHM_FAcalc is on.
-        Dim onumb2 As Single = 0.00001
+        Dim difftolerance As Single = 0.00001
 
         If modGlodek.SHM_FAcalc Then
-            onumb2 = 0.0002
+            difftolerance = 0.0002
         End If
         If ij > 10 And modGlodek.SHM_FAcalc Then
-            Call SHM_wssr9(nc, faqq, faqq2, tcopy)
+            Call SHM_wssr9(nc, sc6orig, sc7orig, tcopy)
         End If
 
 
@@ -498,7 +498,7 @@ L10:
                     ' With charge optimisation, convergence follows the charge imbalance Diff. A
                     ' row residual above 1e-4 only clears chargeoptimized, so the charge step is
                     ' not taken on that pass.
-                    If modGlodek.Diff > onumb2 Then
+                    If modGlodek.Diff > difftolerance Then
                         modGlodek.Converged = "n"
                         If gcij(i) > modGlodek.Eps Then chargeoptimized = False
                     ElseIf modGlodek.Iter <= 2 Then
@@ -742,7 +742,7 @@ L4:
         Dim elsplu As Integer
         Dim iq As Integer
         Dim sum As Double
-        Dim leapchk(6) As Integer
+        Dim siteindex(6) As Integer
 
         If modGlodek.Iter = 0 Then
             Array.Clear(modGlodek.DL_M40, 0, modGlodek.DL_M40.Length)
@@ -833,9 +833,9 @@ L4:
                     For iq = 1 To modGlodek.SC_Nosurfsites(i)
                         ij = 1610 + iq + ((i - 1) * 20)
                         iadyy(ij)
-                        leapchk(iq) = Iady
+                        siteindex(iq) = Iady
 
-                        If leapchk(iq) <> 0 Then modGlodek.Spcz(leapchk(iq)) = modGlodek.SC_Refcharge(iq, i)
+                        If siteindex(iq) <> 0 Then modGlodek.Spcz(siteindex(iq)) = modGlodek.SC_Refcharge(iq, i)
                     Next
                 End If
             End If
@@ -932,8 +932,8 @@ L5:
                     For iq = 1 To modGlodek.SC_Nosurfsites(i)
                         ij = 1610 + (iq + (i - 1) * 20)
                         iadxx(ij)
-                        leapchk(iq) = Iadx
-                        sum += modGlodek.SC_Refcharge(iq, i) * modGlodek.T(leapchk(iq))
+                        siteindex(iq) = Iadx
+                        sum += modGlodek.SC_Refcharge(iq, i) * modGlodek.T(siteindex(iq))
 
                     Next
                     modGlodek.T(mM0(i)) = mCnvft(i) * (mSig0(i) - (modGlodek.SC_Fcc * sum / (modGlodek.SC_Ssa(i) * modGlodek.SC_Solcon(i))))
@@ -954,8 +954,8 @@ L5:
                     For iq = 1 To modGlodek.SC_Nosurfsites(i)
                         ij = 1610 + (iq + (i - 1) * 20)
                         iadxx(ij)
-                        leapchk(iq) = Iadx
-                        sum += modGlodek.SC_Refcharge(iq, i) * modGlodek.T(leapchk(iq))
+                        siteindex(iq) = Iadx
+                        sum += modGlodek.SC_Refcharge(iq, i) * modGlodek.T(siteindex(iq))
 
                     Next
 
@@ -1165,7 +1165,7 @@ L5:
         Dim fe As Integer
         Dim chks As Integer
         Dim U2 As Integer
-        Dim zero9 As Integer
+        Dim nspecies As Integer
         iadxx(140)
         ka = Iadx
         iadyy(140)
@@ -1244,8 +1244,8 @@ L5:
 
         End If
         intrs = 0
-        zero9 = modGlodek.Nn(1) + modGlodek.Nn(2)
-        For ia = 1 To zero9
+        nspecies = modGlodek.Nn(1) + modGlodek.Nn(2)
+        For ia = 1 To nspecies
             ' Species with a factor below 1e-5 do not count.
             If modGlodek.Alkfct(ia) < 10 ^ -5 Then
                 GoTo 200
@@ -1653,7 +1653,7 @@ L5:
         Dim df As Double
         Dim jf As Double
         Dim pb As Double
-        Dim faqq As Double
+        Dim secantstep As Double
         Dim g1 As Double
         Static diffnegative As Double
         Static g As Double
@@ -1705,18 +1705,18 @@ L5:
                     gis = g - (g - g1) * diffnegative / (diffnegative - jf)
                     pb = gis - g
 
-                    faqq = pb
+                    secantstep = pb
                     If Math.Abs(pb) < sm Then
                         modGlodek.Gk(i) = gis
                     ElseIf Math.Abs(pb) < 1.0# And (modGlodek.Iter > 200 And modGlodek.Iter < 300) Then
                         modGlodek.Gk(i) = gis
-                        faqq = sm
+                        secantstep = sm
                     End If
                 End If
 
                 ' Otherwise a fixed step of ssm is taken: down when cations exceed anions, up
                 ' otherwise.
-                If chargepass <> "y" Or Math.Abs(faqq) > sm Then
+                If chargepass <> "y" Or Math.Abs(secantstep) > sm Then
                     g = modGlodek.Gk(i)
                     If modGlodek.Cationsum > modGlodek.Anionsum Then
                         pb = -modGlodek.Diff / 3.0#
@@ -2408,38 +2408,38 @@ NextSurface:
         Dim B1, buih, buini, BuajladdW As Double
         Dim buadsite2 As Double
         Dim bu As Integer
-        Dim pexx1, iph, pexx2 As Integer
+        Dim firstcompid, iph, siteid As Integer
         Dim adsorbmatrix As Integer
         Dim surfaddW, Innerbeta_stern As Integer
-        Dim adsorbW, noonanecomp As Long
+        Dim idstart, idend As Long
         Dim adsorbdiff As Integer
-        Dim scjaga4 As Integer
-        Dim scjaga5 As Integer
-        Dim scc1cond As Integer
+        Dim firstsolid As Integer
+        Dim lastsolid As Integer
+        Dim nc As Integer
         Dim minsorberfin As Integer
 
         ' Indexes: species 1..Nn(1)+Nn(2), and the Nn(4) block follows the first three groups.
-        scc1cond = modGlodek.Nn(1) + modGlodek.Nn(2)
-        scjaga4 = modGlodek.Nn(1) + modGlodek.Nn(2) + modGlodek.Nn(3) + 1
-        scjaga5 = modGlodek.Nn(1) + modGlodek.Nn(2) + modGlodek.Nn(3) + modGlodek.Nn(4)
+        nc = modGlodek.Nn(1) + modGlodek.Nn(2)
+        firstsolid = modGlodek.Nn(1) + modGlodek.Nn(2) + modGlodek.Nn(3) + 1
+        lastsolid = modGlodek.Nn(1) + modGlodek.Nn(2) + modGlodek.Nn(3) + modGlodek.Nn(4)
         For AdsorpNo As Integer = 1 To 3
 
             If modGlodek.SC_AdsorptionFiniteNo(AdsorpNo) >= 1 Then
                 If modGlodek.Nn(4) = 0 Then
                     modGlodek.SC_Solcon(modGlodek.SC_AdsorptionFiniteNo(AdsorpNo)) = 10 ^ -16
                 Else
-                    For scc2 As Integer = scjaga4 To scjaga5
+                    For scc2 As Integer = firstsolid To lastsolid
                         If modGlodek.Namn(scc2) = modGlodek.SC_AdsorptionFiniteName(AdsorpNo) Then
                             B1 = 0.0#
-                            pexx1 = modGlodek.SC_AdsorptionFiniteFirstComp(AdsorpNo)
-                            iadxx(pexx1)
+                            firstcompid = modGlodek.SC_AdsorptionFiniteFirstComp(AdsorpNo)
+                            iadxx(firstcompid)
                             minsorberfin = Iadx
                             If minsorberfin = 0 Then
                                 ' A missing component ends the routine, so later finite surfaces
                                 ' are skipped for this call.
                                 Exit Sub
                             End If
-                            For scc3 As Integer = 1 To scc1cond
+                            For scc3 As Integer = 1 To nc
                                 If Math.Abs(modGlodek.B(scc3, minsorberfin)) <= 0.001 Then
                                     GoTo Och
                                 End If
@@ -2459,8 +2459,8 @@ Och:                        Next
                 For iph = 1 To 6
                     If finfactor(iph, AdsorpNo) > 0 Then
 
-                        pexx2 = 1610 + iph + ((modGlodek.SC_AdsorptionFiniteNo(AdsorpNo) - 1) * 20)
-                        iadxx(pexx2)
+                        siteid = 1610 + iph + ((modGlodek.SC_AdsorptionFiniteNo(AdsorpNo) - 1) * 20)
+                        iadxx(siteid)
                         ' Site totals follow the new solid concentration through the fractions
                         ' stored at the start.
                         modGlodek.T(Iadx) = modGlodek.SC_Solcon(modGlodek.SC_AdsorptionFiniteNo(AdsorpNo)) * finfactor(iph, AdsorpNo)
@@ -2470,12 +2470,12 @@ Och:                        Next
                 If modGlodek.SC_Solcon(modGlodek.SC_AdsorptionFiniteNo(AdsorpNo)) = 10 ^ -16 Then GoTo NextAdsorp
 
                 surfaddW = 1611 + (modGlodek.SC_AdsorptionFiniteNo(AdsorpNo) - 1) * 20
-                adsorbW = surfaddW * 10000
+                idstart = surfaddW * 10000
                 ' Species of surface n lie strictly between (1611 + (n - 1)*20)*10000 and that
                 ' value plus 50000.
-                noonanecomp = (surfaddW + 5) * 10000
-                For adsorbmatrix = 1 To scc1cond
-                    If modGlodek.Idy(adsorbmatrix) > adsorbW And modGlodek.Idy(adsorbmatrix) < noonanecomp Then
+                idend = (surfaddW + 5) * 10000
+                For adsorbmatrix = 1 To nc
+                    If modGlodek.Idy(adsorbmatrix) > idstart And modGlodek.Idy(adsorbmatrix) < idend Then
                         adsorbdiff = modGlodek.Idy(adsorbmatrix) \ 10000
                         iadxx(adsorbdiff)
                         minsorberfin = Iadx
