@@ -70,7 +70,7 @@ Module modGaussDOM
         Dim nr As Integer
         Dim Tacsum As Single
         Dim nacid(6) As Integer
-        Dim mexit As String
+        Dim listed As String
         Dim ij As Integer
         Dim ik As Integer
         Dim j As Integer
@@ -222,15 +222,15 @@ L100:   'UPGRADE_WARNING: Input has a new behavior. Click for more: 'ms-help://M
 
                 Else
 
-                    mexit = "N"
+                    listed = "N"
 
                     For ik = 1 To nacid(Ng)
 
-                        If Iads(j) = mIdxcl(ik, Ng) Then mexit = "Y"
+                        If Iads(j) = mIdxcl(ik, Ng) Then listed = "Y"
 
                     Next ik
 
-                    If mexit = "N" Then
+                    If listed = "N" Then
                         nacid(Ng) = nacid(Ng) + 1
                         mIdxcl(nacid(Ng), Ng) = Iads(j)
                     End If
@@ -337,7 +337,7 @@ L101:   FileClose(14)
 
         Dim ix As Integer, i As Integer, k As Integer, ml As Integer
 
-        Dim icharge As Double
+        Dim sitecharge As Double
 
         If GAU_Domchrg = "VARIABLE" Then
 
@@ -384,7 +384,7 @@ L101:   FileClose(14)
             Next m
 
             ' Example: GAU_Domr 5 and spczSum / mCs of 0.2 give -5 + 4 * 0.2 = -4.2.
-            icharge = (GAU_Domr * -1.0!) + ((GAU_Domr - 1.0!) * spczSum / mCs)
+            sitecharge = (GAU_Domr * -1.0!) + ((GAU_Domr - 1.0!) * spczSum / mCs)
 
             For m = 1 To 6
 
@@ -400,7 +400,7 @@ L101:   FileClose(14)
 
                 k = Iady
 
-                If i <> 0 Then Spcz(k) = icharge
+                If i <> 0 Then Spcz(k) = sitecharge
 
             Next m
 
@@ -448,7 +448,7 @@ L101:   FileClose(14)
 
         Dim f As Double
 
-        Dim GAU_GACcon As Double
+        Dim Daviesterm As Double
 
         Dim itmx As Integer, i As Integer, ir As Integer, irmax As Integer
 
@@ -460,10 +460,10 @@ L101:   FileClose(14)
 
         f = Math.Sqrt(Xmu)
 
-        GAU_GACcon = f / (1 + f) - 0.3 * Xmu
+        Daviesterm = f / (1 + f) - 0.3 * Xmu
         For i = 1 To itmx
 
-            If (Idy(i) >= GAU_Idclf And Idy(i) <= GAU_Idcll) Or (Idy(i) >= ir And Idy(i) <= irmax) Then Gamma(i) = -Aa * Spcz(i) * Spcz(i) * GAU_GACcon
+            If (Idy(i) >= GAU_Idclf And Idy(i) <= GAU_Idcll) Or (Idy(i) >= ir And Idy(i) <= irmax) Then Gamma(i) = -Aa * Spcz(i) * Spcz(i) * Daviesterm
 
         Next i
 
@@ -487,8 +487,8 @@ L101:   FileClose(14)
 
         Dim G(32) As Double, S(32) As Double, epsg(32) As Double
 
-        Dim w(32) As Double, l(14) As Double, Twosqr As Double, Twosqrtpi As Double, D2 As Integer
-        Dim iterm1 As Integer, N34 As Integer
+        Dim w(32) As Double, l(14) As Double, Twosqr As Double, Sqrtpi As Double, D2 As Integer
+        Dim iterm1 As Integer, Npoints As Integer
 
         '*******************************
         ' prepare of classic gauss-hermite integration
@@ -594,10 +594,10 @@ L101:   FileClose(14)
 
         S(32) = 7.31067642738406E-23
 
-        N34 = 32
+        Npoints = 32
 
-        ' 4 * Atan(1) is pi, so Twosqrtpi holds sqrt(pi), about 1.7725.
-        Twosqrtpi = Math.Sqrt(4.0# * Math.Atan(1.0#))
+        ' 4 * Atan(1) is pi, so Sqrtpi holds sqrt(pi), about 1.7725.
+        Sqrtpi = Math.Sqrt(4.0# * Math.Atan(1.0#))
 
         Twosqr = Math.Sqrt(2.0#)
 
@@ -645,9 +645,9 @@ L101:   FileClose(14)
 
         ' With mSigma 0 every epsg is equal, and because the weights sum to sqrt(pi), isum reduces
         ' to T * qkc / (1 + sum of b * qkc), a single-site isotherm.
-        For ix = 1 To N34
+        For ix = 1 To Npoints
 
-            w(ix) = qkc(Ijs) * T(iterm1) / Twosqrtpi
+            w(ix) = qkc(Ijs) * T(iterm1) / Sqrtpi
 
             epsg(ix) = 1.0# / (10.0# ^ (mSigma(ipta) * Twosqr * G(ix)))
 
@@ -667,7 +667,7 @@ L101:   FileClose(14)
         ' at 914, so GKsum / xp1 equals isum.
         xp1 = epsg(1) / (10.0# ^ 80.0#)
 
-        For ix = 2 To N34
+        For ix = 2 To Npoints
 
             xp1 = xp1 * epsg(ix)
 
@@ -675,7 +675,7 @@ L101:   FileClose(14)
 
         GKsum = 0.0#
 
-        For ix = 1 To N34
+        For ix = 1 To Npoints
 
             GKsum = GKsum + (w(ix) * xp1 / epsg(ix))
 
