@@ -219,19 +219,19 @@ Module modOutput
         Dim Namn As String
         Dim LayerNo As String
         Dim iflag2 As String
-        Dim Type1 As Boolean
-        Dim data1(240) As Double
+        Dim zreported As Boolean
+        Dim humconc(240) As Double
         Dim LogActivity As Double
         Dim Activity As Double
         Dim dGf As Single
         Dim dhead(240) As Single
         Dim dGk(240) As Double
         Dim dGamma(240) As Double
-        Dim p3(240) As Double
+        Dim humlogconc(240) As Double
         Dim ZcatnSHM(11) As Double
-        Dim aqname(240) As String
+        Dim humsweep(240) As String
         Dim inoduplhumic(240) As Integer
-        Dim iduphuminu(240) As String
+        Dim humready(240) As String
         Dim newname As String
 
         If SHM_Humoxcomplex > 0.5 And SC_Numads > 1.5 Then
@@ -260,7 +260,7 @@ Module modOutput
         nxx = Nnn
         index = 0
         ics = 1
-        Type1 = False
+        zreported = False
         ' mNohumic is reset, but mNamnhumic keeps its old strings. Only entries 1 to mNohumic are
         ' valid.
         mNohumic = 0
@@ -376,7 +376,7 @@ Module modOutput
                 For ks = 1 To mNohumic
                     If mNamnout(ks1) = mNamnhumic(ks) Then
                         inoduplhumic(ks) = inoduplhumic(ks) + 1
-                        data1(ks) = data1(ks) + C(ks1)
+                        humconc(ks) = humconc(ks) + C(ks1)
                         GoTo Duphum
                     End If
                 Next ks
@@ -409,14 +409,14 @@ Module modOutput
                 mNamn2humic(mNohumic) = newname
 
                 mIdyhumic(mNohumic) = Idy(ks1)
-                data1(mNohumic) = C(ks1)
+                humconc(mNohumic) = C(ks1)
                 dhead(mNohumic) = Dh(ks1)
                 dGk(mNohumic) = Gk(ks1)
                 dGamma(mNohumic) = Gamma(ks1)
-                iduphuminu(mNohumic) = "n"
+                humready(mNohumic) = "n"
                 ' The Boolean is stored as the text "True" or "False". Option Strict Off converts
                 ' it back when it is compared with True later.
-                aqname(mNohumic) = mSweepspecs(ks1)
+                humsweep(mNohumic) = mSweepspecs(ks1)
             End If
 Duphum:
         Next ks1
@@ -464,7 +464,7 @@ Duphum:
                     If mNamnout(j) <> mNamnhumic(ks) Then GoTo uniquehum
                     mNoduplhumic(ks) = mNoduplhumic(ks) + 1
                     If mNoduplhumic(ks) <> inoduplhumic(ks) Then GoTo uniquehum
-                    iduphuminu(ks) = "y"
+                    humready(ks) = "y"
                     GoTo nosum
 uniquehum:
                 Next ks
@@ -591,9 +591,9 @@ abc:
                         End If
                     Next ks1
                 End If
-                ' Type1 makes the Z- totals report once per call, even if this branch were reached
+                ' zreported makes the Z- totals report once per call, even if this branch were reached
                 ' again.
-                If (Idom = 5 Or Idom = 6) And Not (Type1) Then
+                If (Idom = 5 Or Idom = 6) And Not (zreported) Then
                     For ks1 = 6 To 11
                         If SC_Solcon(ks1) > 0 Then
                             Namn = "Z-(" & Microsoft.VisualBasic.Trim(Str(ks1)) & ")"
@@ -617,7 +617,7 @@ abc:
                             Next iiv
                         End If
                     Next ks1
-                    Type1 = True
+                    zreported = True
                 End If
             End If
             If index = 3 Then
@@ -661,33 +661,33 @@ nosum:
             'Store outer layer value for humic material
             '
             For ks = 1 To mNohumic
-                If iduphuminu(ks) <> "n" Then
+                If humready(ks) <> "n" Then
                     ' Log10 here is the module function, which returns 0 for a sum of 0 or less.
                     ' An empty entry therefore reports a log of 0.
-                    p3(ks) = Log10(data1(ks))
+                    humlogconc(ks) = Log10(humconc(ks))
                     If index >= 3 Then
                         If index = 4 Then
-                            If data1(ks) < 0 Then
-                                data1(ks) = 0
+                            If humconc(ks) < 0 Then
+                                humconc(ks) = 0
                             End If
                         End If
-                    ElseIf data1(ks) > Concval Then
+                    ElseIf humconc(ks) > Concval Then
                         ' The activity coefficient is the one stored from the entry's first
                         ' occurrence.
-                        LogActivity = p3(ks) + dGamma(ks)
+                        LogActivity = humlogconc(ks) + dGamma(ks)
                         Activity = 10 ^ (LogActivity)
                         dGf = 10 ^ (dGamma(ks))
-                        If aqname(ks) = True Then
+                        If humsweep(ks) = True Then
                             '
                             'Fug=activity
                             '
                             For iiv = 1 To Countess
                                 If mNamnhumic(ks) = Coname(iiv) Then
                                     If Cotype(iiv) = "Concentration" Then
-                                        Sweepvalue(iiv) = data1(ks)
+                                        Sweepvalue(iiv) = humconc(ks)
                                     End If
                                     If Cotype(iiv) = "Log Concentration" Then
-                                        Sweepvalue(iiv) = Math.Log10(data1(ks))
+                                        Sweepvalue(iiv) = Math.Log10(humconc(ks))
                                     End If
                                     If Cotype(iiv) = "Activity" Then
                                         Sweepvalue(iiv) = Activity
@@ -701,7 +701,7 @@ nosum:
                     End If
                     ' Clearing the flag stops the same entry being reported again before its next
                     ' last occurrence.
-                    iduphuminu(ks) = "n"
+                    humready(ks) = "n"
                 End If
             Next ks
 nextspc:
@@ -1407,7 +1407,7 @@ cio:        Next
         ' Sums charge times concentration over groups 1 to 3 into cation and anion equivalents,
         ' then sets Diff as the percentage imbalance.
         Dim nc As Integer
-        Dim GA As Single
+        Dim charge As Single
         Dim index As Integer
         Dim Nb1 As Integer
         Dim Nb2 As Integer
@@ -1424,7 +1424,7 @@ cio:        Next
         nx2 = Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5) + Nn(6)
         '.. Changed to Nn(3), from OSTI inconsistency in charge balance output. This was using totconc (adsnb).
         For j = 1 To Nb2
-            GA = Spcz(j)
+            charge = Spcz(j)
             '
             ' .. Not consider charges of DOM, HFO in mt problems. All charges lumped into ofe and caf.
             ' .. Not consider charges of permanently-charged surface species
@@ -1445,12 +1445,12 @@ cio:        Next
                     GoTo skp
                 End If
             End If
-            If GA > 0 Then
-                Cationsum = Cationsum + GA * C(j)
+            If charge > 0 Then
+                Cationsum = Cationsum + charge * C(j)
             Else
                 ' Anion charge is negative, so subtracting it adds a positive amount. For example,
                 ' charge -2 at 1e-3 adds 2e-3. A charge of zero adds nothing.
-                Anionsum = Anionsum - GA * C(j)
+                Anionsum = Anionsum - charge * C(j)
             End If
 skp:    Next
         Diff = 0.0#
