@@ -756,16 +756,16 @@ nextspc:
         Dim kh2 As Double
         Dim totsite As Double
         Dim isentp As Integer
-        Dim sitebCA(120) As Double
+        Dim boundDOM(120) As Double
         Dim Gamad As Double
         Dim OxideCaltot As Double
         Dim ExtraOxidetot As Double
         Dim Clayinnertot As Double
         Dim Itype As Integer
         Dim Iaq As Integer
-        Dim OxinbA(120) As Double
-        Dim Sitexnb(120) As Double
-        Dim Sitexnbtot As Double
+        Dim boundOxide(120) As Double
+        Dim boundSOM(120) As Double
+        Dim Othertot As Double
         Dim Itm(8) As Integer
         Dim kj1(240) As Integer
         Dim kj2(240) As Integer
@@ -780,13 +780,13 @@ nextspc:
         Dim p8(240) As Double
         Dim p9(240) As Double
         Dim p10(240) As Double
-        Dim totSiconbP(11) As Double
-        Dim totsiConbC(11) As Double
-        Dim totsitcbdp(11) As Double
-        Dim totSiteNb(11) As Double
-        Dim totsitecbd(11) As Double
+        Dim slotsorbedpct(11) As Double
+        Dim slotdissolved(11) As Double
+        Dim slotsorbed(11) As Double
+        Dim slotdissolvedpct(11) As Double
+        Dim slottotal(11) As Double
         Dim X As Double
-        Dim sitecbM(120) As Double
+        Dim boundClay(120) As Double
         Dim fractionsorbed As Single
         Dim Totalcb As Single
         Dim OtherInert As Single
@@ -1124,19 +1124,19 @@ cih:    Next i
         kinertc = 0
         keka = 0
         keka1 = 0
-        Array.Clear(sitebCA, 0, sitebCA.Length)
-        Array.Clear(Sitexnb, 0, Sitexnb.Length)
-        Array.Clear(sitecbM, 0, sitecbM.Length)
-        Array.Clear(OxinbA, 0, OxinbA.Length)
-        Array.Clear(totsiConbC, 0, totsiConbC.Length)
-        Array.Clear(totSiteNb, 0, totSiteNb.Length)
-        Array.Clear(totsitcbdp, 0, totsitcbdp.Length)
-        Array.Clear(totsitecbd, 0, totsitecbd.Length)
-        Array.Clear(totSiconbP, 0, totSiconbP.Length)
+        Array.Clear(boundDOM, 0, boundDOM.Length)
+        Array.Clear(boundSOM, 0, boundSOM.Length)
+        Array.Clear(boundClay, 0, boundClay.Length)
+        Array.Clear(boundOxide, 0, boundOxide.Length)
+        Array.Clear(slotdissolved, 0, slotdissolved.Length)
+        Array.Clear(slotdissolvedpct, 0, slotdissolvedpct.Length)
+        Array.Clear(slotsorbed, 0, slotsorbed.Length)
+        Array.Clear(slottotal, 0, slottotal.Length)
+        Array.Clear(slotsorbedpct, 0, slotsorbedpct.Length)
         For i = 1 To nxx
             kh2 = 0
             OxideCaltot = 0
-            Sitexnbtot = 0
+            Othertot = 0
             ' These component IDs get no dissolved and sorbed split and no sweep value.
             If Idx(i) >= 1090 And Idx(i) <= 1092 Then GoTo cjm
             If Idx(i) >= 1601 And Idx(i) <= 1603 Then GoTo cjm
@@ -1206,7 +1206,7 @@ cih:    Next i
                 ElseIf (Idy(j) >= 1341 And Idy(j) <= 1364 Or Idy(j) >= 13410000 And Idy(j) <= 13649999 _
                         ) And Idom = 6 And (SHM_Mode = "Suspension") And Aqflag2(j) = 1 Then
                     OxideCaltot = OxideCaltot + B(j, i) * C(j)
-                    Sitexnb(i) = Sitexnb(i) + B(j, i) * C(j)
+                    boundSOM(i) = boundSOM(i) + B(j, i) * C(j)
                 ElseIf Left(mNamnout(j), 1) = "(" _
                             And (Right(mNamnout(j), 1) = "D" Or Right(mNamnout(j), 4) = "D(s)") _
                             And (DL_PermanentSurf Or DL_PermanentInt) Then
@@ -1216,7 +1216,7 @@ cih:    Next i
                         OxideCaltot = OxideCaltot + B(j, i) * C(j)
                     End If
                 ElseIf Left(mNamnout(j), 2) = "S-" And Right(mNamnout(j), 3) = "(s)" Then
-                    Sitexnbtot = Sitexnbtot + B(j, i) * C(j)
+                    Othertot = Othertot + B(j, i) * C(j)
                 Else
                     kh2 = kh2 + B(j, i) * C(j)
                 End If
@@ -1226,38 +1226,38 @@ cih:    Next i
                     (SHM_Mode = "Aqueous" Or (SHM_Mode = "Suspension" And Idom = 6)) _
                     And (Right(mNamnout(j), 1) = "D" Or _
                          Right(mNamnout(j), 5) = "D(aq)") Then
-                    sitebCA(i) = sitebCA(i) + B(j, i) * C(j)
+                    boundDOM(i) = boundDOM(i) + B(j, i) * C(j)
                 ElseIf (Idy(j) >= 17000000 And Idy(j) <= 22999999 Or _
                         (Idy(j) >= 1701 And Idy(j) <= 2299)) _
                          And Aqflag2(j) = 0 Then
-                    sitebCA(i) = sitebCA(i) + B(j, i) * C(j)
+                    boundDOM(i) = boundDOM(i) + B(j, i) * C(j)
                 ElseIf (Idy(j) >= 13410000 And Idy(j) <= 13649999 Or _
                         (Idy(j) >= 1341 And Idy(j) <= 1364)) _
                          And Aqflag2(j) = 0 Then
-                    sitebCA(i) = sitebCA(i) + B(j, i) * C(j)
+                    boundDOM(i) = boundDOM(i) + B(j, i) * C(j)
                 ElseIf Idy(j) > 1440000 And Idy(j) < 1469999 Then
                     '
                     '.. Nonideal species
                     '
-                    sitebCA(i) = sitebCA(i) + B(j, i) * C(j)
+                    boundDOM(i) = boundDOM(i) + B(j, i) * C(j)
                 ElseIf (Left(mNamnout(j), 3) = "(6)" Or Left(mNamnout(j), 3) = "(7)" Or _
                     Left(mNamnout(j), 3) = "(8)" Or Left(mNamnout(j), 3) = "(9)" Or _
                     Left(mNamnout(j), 4) = "(10)" Or Left(mNamnout(j), 4) = "(11)") And _
                     Right(mNamnout(j), 4) = "D(s)" Then
-                    Sitexnb(i) = Sitexnb(i) + B(j, i) * C(j)
+                    boundSOM(i) = boundSOM(i) + B(j, i) * C(j)
                 ElseIf (Idy(j) >= 17000000 And Idy(j) <= 22999999 Or _
                         (Idy(j) >= 1701 And Idy(j) <= 2299)) _
                          And Aqflag2(j) = 1 Then
-                    Sitexnb(i) = Sitexnb(i) + B(j, i) * C(j)
+                    boundSOM(i) = boundSOM(i) + B(j, i) * C(j)
                 ElseIf Left(mNamnout(j), 1) = "(" _
                             And (Right(mNamnout(j), 1) = "D" Or Right(mNamnout(j), 4) = "D(s)") _
                             And (DL_PermanentSurf Or DL_PermanentInt) Then
                     Iofe = Mid(mNamnout(j), 2, 1)
                     If DL_M40(Iofe) > 0 Then
-                        sitecbM(i) = sitecbM(i) + B(j, i) * C(j)
+                        boundClay(i) = boundClay(i) + B(j, i) * C(j)
                     End If
                 ElseIf Idy(j) >= 16010000 And Idy(j) <= 16999999 Then
-                    OxinbA(i) = OxinbA(i) + B(j, i) * C(j)
+                    boundOxide(i) = boundOxide(i) + B(j, i) * C(j)
                 End If
 cjk:        Next j
             ' For components other than IDs 1, 2 and 330, group 4 species except gases "(g)" are
@@ -1266,17 +1266,17 @@ cjk:        Next j
                 For j = Nb1 To Nb2
                     If Math.Abs(B(j, i)) <= 0.001 Or _
                        Right(mNamnout(j), 3) = "(g)" Then GoTo cjl
-                    Sitexnbtot = Sitexnbtot + B(j, i) * C(j)
+                    Othertot = Othertot + B(j, i) * C(j)
 cjl:            Next j
             End If
             Itype = Idx(i)
             ' The three parts sum to 100 percent. A zero total gives zeros instead of dividing by
             ' zero.
-            totsite = kh2 + OxideCaltot + Sitexnbtot 'total concentration of all sites
+            totsite = kh2 + OxideCaltot + Othertot 'total concentration of all sites
             If Math.Abs(totsite) > D0min Then
                 Totalcb = CSng(kh2 / totsite * 100.0#)
                 fractionsorbed = CSng(OxideCaltot / totsite * 100.0#)
-                OtherInert = CSng(Sitexnbtot / totsite * 100.0#) 'Fraction of other types of material
+                OtherInert = CSng(Othertot / totsite * 100.0#) 'Fraction of other types of material
             Else
                 Totalcb = 0.0#
                 fractionsorbed = 0.0#
@@ -1291,12 +1291,12 @@ cjl:            Next j
                 ' SHM_Hetsitei.
                 kw = CInt(Int(Idx(i) / 100) - 11)
                 Nfrec(kw) = Nfrec(kw) + 1
-                totsiConbC(kw) = kh2 + totsiConbC(kw)
-                totsitecbd(kw) = totsite + totsitecbd(kw)
-                totsitcbdp(kw) = OxideCaltot + totsitcbdp(kw)
+                slotdissolved(kw) = kh2 + slotdissolved(kw)
+                slottotal(kw) = totsite + slottotal(kw)
+                slotsorbed(kw) = OxideCaltot + slotsorbed(kw)
                 If Nfrec(kw) = 8 * SHM_Hetsitei Then
-                    totSiteNb(kw) = totsiConbC(kw) / totsitecbd(kw) * 100
-                    totSiconbP(kw) = totsitcbdp(kw) / totsitecbd(kw) * 100
+                    slotdissolvedpct(kw) = slotdissolved(kw) / slottotal(kw) * 100
+                    slotsorbedpct(kw) = slotsorbed(kw) / slottotal(kw) * 100
                 End If
                 GoTo cjm
             End If
@@ -1318,10 +1318,10 @@ cjm:    Next i
                 If Not mSweepcomps(i) Then GoTo cio
                 For ik = 1 To Countess
                     If mNamnout(idat) <> Coname(ik) Then GoTo cin
-                    If Cotype(ik) = "Bound to DOM" Then Sweepvalue(ik) = sitebCA(i)
-                    If Cotype(ik) = "Bound to SOM" Then Sweepvalue(ik) = Sitexnb(i)
-                    If Cotype(ik) = "Bound to Oxide" Then Sweepvalue(ik) = OxinbA(i)
-                    If Cotype(ik) = "Bound to Clay" Then Sweepvalue(ik) = sitecbM(i)
+                    If Cotype(ik) = "Bound to DOM" Then Sweepvalue(ik) = boundDOM(i)
+                    If Cotype(ik) = "Bound to SOM" Then Sweepvalue(ik) = boundSOM(i)
+                    If Cotype(ik) = "Bound to Oxide" Then Sweepvalue(ik) = boundOxide(i)
+                    If Cotype(ik) = "Bound to Clay" Then Sweepvalue(ik) = boundClay(i)
 cin:            Next
 cio:        Next
         End If
