@@ -20,23 +20,13 @@ Module modOutput
     ''' exact name, so the suffixes built here must match the names outspc builds later.
     ''' </summary>
     Public Sub outcmp()
-        Dim NoComponents As Integer
-        Dim Cnt As Integer
         Dim nxx As Integer
-        Dim kyy As Integer
         Dim i As Integer
         Dim Ifenth As Integer
-        Dim allnml As Integer
         Dim j As Integer
         Dim j1 As Integer
-        Dim Nb1 As Integer
-        Dim Nb2 As Integer
         Dim nspc As Integer
         Dim ics As Integer
-        Dim jjn As Integer
-        Dim ks1 As Integer
-        Dim ks2 As Integer
-        Dim nnl As Integer
         Dim Namn As String
         Dim LayerNo As String
 
@@ -187,17 +177,10 @@ Module modOutput
     ''' mNoduplhumic counts made in that second pass.
     ''' </summary>
     Public Sub outspc()
-        Dim ii1 As Double
-        Dim NoComponents As Integer
-        Dim Ifenth As Integer
-        Dim Cnt As Integer
-        Dim i As Integer
         Dim j As Integer
         Dim Nb2 As Integer
         Dim index As Integer
         Dim ics As Integer
-        Dim ics2 As Integer
-        Dim itype As Integer
         Dim iiv As Integer
         Dim jjn As Integer
         Dim jkn As Integer
@@ -722,9 +705,7 @@ nextspc:
         ' Nb1 First aqueous species above pertinent site
         ' Nb2 Last aqueous species above pertinent site
         '
-        Dim blast As Integer
         Dim Nb1 As Integer
-        Dim kads As Integer
         Dim ics As Integer
         Dim ics2 As Integer
         Dim i As Integer
@@ -732,7 +713,6 @@ nextspc:
         Dim jb As Integer
         Dim ks1 As Integer
         Dim nxx As Integer
-        Dim LayerNo As String
         Dim Nfrec(11) As Integer
         Dim kinert As Integer
         Dim kinerta As Integer
@@ -749,20 +729,14 @@ nextspc:
         Dim ik As Integer
         Dim kw As Integer
         Dim Iofe As Integer
-        Dim vic As Integer
         Dim Nb2 As Integer
         Dim title As String
         Dim adsor As Double
         Dim kh2 As Double
         Dim totsite As Double
-        Dim isentp As Integer
         Dim boundDOM(120) As Double
-        Dim Gamad As Double
         Dim OxideCaltot As Double
-        Dim ExtraOxidetot As Double
-        Dim Clayinnertot As Double
         Dim Itype As Integer
-        Dim Iaq As Integer
         Dim boundOxide(120) As Double
         Dim boundSOM(120) As Double
         Dim Othertot As Double
@@ -785,7 +759,6 @@ nextspc:
         Dim slotsorbed(11) As Double
         Dim slotdissolvedpct(11) As Double
         Dim slottotal(11) As Double
-        Dim X As Double
         Dim boundClay(120) As Double
         Dim fractionsorbed As Single
         Dim Totalcb As Single
@@ -1406,13 +1379,11 @@ cio:        Next
     Public Sub ChargeBalance()
         ' Sums charge times concentration over groups 1 to 3 into cation and anion equivalents,
         ' then sets Diff as the percentage imbalance.
-        Dim nc As Integer
         Dim charge As Single
         Dim index As Integer
         Dim Nb1 As Integer
         Dim Nb2 As Integer
         Dim nx2 As Integer
-        Dim gb As Integer
         Dim j As Integer
         Cationsum = 0.0#
         Anionsum = 0.0#
@@ -1524,25 +1495,17 @@ skp:    Next
         'This subroutine calculates Q* or bioavailable Cu*
 
 
-        Dim LogActivity As Double
         Dim sumf As Double
         Dim sumg As Double
         Dim sumcu As Double
-        Dim Namn As String
         Dim j As Integer
         Dim iv As Integer
         Dim nb1 As Integer 'last aq species
         Dim i As Integer
-        Dim LayerNo As String
         Dim nnl As Integer
-        Dim iD As Integer
-        Dim CuBLMIon As Double
-        Dim sumrxn As Double
         Dim alpha As Double
 
         Dim iiv As Integer
-        Dim dtotxy As Double
-        Dim ik As Integer
         nb1 = Nn(1) + Nn(2)
         nnl = Nnn
         If BLM_FQoption = "Q*" Then
