@@ -148,12 +148,12 @@ Partial Module modMaindrive
     Public Sub NICA_ReadParam(ByRef vmt60 As Boolean)
         Dim aa() As Double
         ReDim aa(2)
-        Dim Vmt70Donnan As String
+        Dim Modetext As String
 
         Dim j As Integer
         Dim b(11) As Single      'HA/FA compl. constant
         Dim c(11) As Single      'FA specific compl. constant
-        Dim Tme As String
+        Dim Skiptext As String
         Dim Jtp As String
         Dim s As Double
         Dim vmt70 As Short
@@ -162,26 +162,26 @@ Partial Module modMaindrive
         Dim NICA_Donnan_String4 As String
         Dim NICA_Donnan_String5 As String
         Dim jHs As Integer
-        Dim blank As Object
+        Dim heading As Object
 
         ' File number 1 must already be open at this parameter block. Its first field is used
         ' as the header tested below.
-        Input(1, blank)
+        Input(1, heading)
         If vmt60 = True Then
-            Input(1, Tme)
-            Input(1, Vmt70Donnan)
-            If Vmt70Donnan = "Suspension" Then
-                modGlodek.SHM_Mode = Vmt70Donnan
+            Input(1, Skiptext)
+            Input(1, Modetext)
+            If Modetext = "Suspension" Then
+                modGlodek.SHM_Mode = Modetext
             Else
                 modGlodek.SHM_Mode = "Aqueous"
             End If
 
-            Input(1, Tme)
+            Input(1, Skiptext)
             Input(1, modGlodek.SHM_Nohumo)
             For j = 1 To modGlodek.SHM_Nohumo
                 ' Humic entries go to slots 6 onward, so j=1 lands in slot 6.
                 jHs = j + 5
-                Input(1, Tme) 'kort tekst
+                Input(1, Skiptext) 'kort tekst
                 Input(1, modGlodek.SHM_HFAtype(jHs))
                 Input(1, modGlodek.SHM_HFAstate(jHs))   'Solid or Solute
                 Input(1, modGlodek.SHM_Dbname(jHs))     'built in NICA-Donnan
@@ -194,7 +194,7 @@ Partial Module modMaindrive
                 Input(1, modGlodek.SC_Solcon(jHs))
 
             Next
-            Input(1, Tme) 'kort tekst
+            Input(1, Skiptext) 'kort tekst
             ' These values are read only to move the file position and are discarded.
             Input(1, s)
             Input(1, s)
@@ -207,7 +207,7 @@ Partial Module modMaindrive
                 'vmt70
                 Input(1, vmt70)
                 If vmt70 = 1 Then
-                    Input(1, Tme)
+                    Input(1, Skiptext)
                     Input(1, modGlodek.SHM_Beta)
                     Input(1, modGlodek.SHM_GammaV)
                     Input(1, modGlodek.SHM_Csolid)
@@ -217,19 +217,19 @@ Partial Module modMaindrive
             ' The header text picks the file layout. The two "version FD" texts differ only by
             ' a trailing space, so the comparison must stay exact. The spaced one also reads
             ' two more strings and turns on NICA_Susp.
-            If blank = "NICA-Donnan parameters read from: " Then
+            If heading = "NICA-Donnan parameters read from: " Then
                 Jtp = "y"
                 Input(1, NICA_Donnan_String2)
                 Input(1, NICA_Donnan_String3)
-            ElseIf blank = "NICA-Donnan version FD" Then
+            ElseIf heading = "NICA-Donnan version FD" Then
                 Jtp = "y2"
-                Input(1, blank)
+                Input(1, heading)
                 Input(1, NICA_Donnan_String2)
                 Input(1, NICA_Donnan_String3)
-            ElseIf blank = "NICA-Donnan version FD " Then
+            ElseIf heading = "NICA-Donnan version FD " Then
                 Jtp = "y3"
                 modGlodek.NICA_Susp = True
-                Input(1, blank)
+                Input(1, heading)
                 Input(1, NICA_Donnan_String2)
                 Input(1, NICA_Donnan_String3)
                 Input(1, NICA_Donnan_String4)
@@ -260,27 +260,27 @@ Partial Module modMaindrive
             modGlodek.SC_Ref1charge(j) = 0
             modGlodek.SC_Ref2charge(j) = 0
             FileOpen(15, modGlodek.SHM_Dbname(j), OpenMode.Input)
-            Input(15, blank)
-            Input(15, blank)
+            Input(15, heading)
+            Input(15, heading)
             Input(15, b(j))   'read HA/FA compl. constant from NICA-Donan-database
-            Input(15, blank)
+            Input(15, heading)
             Input(15, c(j))   'read FA-specific compl. constant from NICA-Donan-database
-            Input(15, blank)
+            Input(15, heading)
 
             Input(15, modGlodek.NICA_b(j))
-            Input(15, blank)
+            Input(15, heading)
             ' The fixed VD line is optional. When present, its value and the next label are
             ' read before p1, so the field order stays aligned either way.
-            If blank = "Fixed VD (for solid HA/FA only)" Then
+            If heading = "Fixed VD (for solid HA/FA only)" Then
                 Input(15, modGlodek.NICA_fvd(j))
-                Input(15, blank)
+                Input(15, heading)
             End If
             Input(15, modGlodek.NICA_p1(j))
-            Input(15, blank)
+            Input(15, heading)
             Input(15, modGlodek.NICA_p2(j))
-            Input(15, blank)
+            Input(15, heading)
             Input(15, modGlodek.NICA_mref1(j))
-            Input(15, blank)
+            Input(15, heading)
             Input(15, modGlodek.NICA_mref2(j))
             FileClose(15)
         Next

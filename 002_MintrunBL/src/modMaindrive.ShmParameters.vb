@@ -11,7 +11,7 @@ Partial Module modMaindrive
         Dim Dbname_faa As String, Dbname_haa As String
         Dim Dbname_dfa As String, Dbname_dha As String
         Dim K As Integer, Kk As Integer
-        Dim Hokan As String
+        Dim Skiptext As String
         Dim Solkdfa(11) As Single
         Dim konindx As Integer
         Dim Name As Object
@@ -20,23 +20,23 @@ Partial Module modMaindrive
         Input(1, Name)
         Dim Asphere As Double
         Dim Amass As Short
-        Dim Hommei As String, Comp_ion As String, Humicfa As String, Humicha As String
-        Dim Fuchi As Single, Akura As Single
+        Dim Modetext As String, Comp_ion As String, Humicfa As String, Humicha As String
+        Dim Concbdfa As Single, Concbdha As Single
         Dim Flag1 As String
         'To set up the model parameters
         If vmt60 Then
-            Input(1, Hokan)
-            Input(1, Hommei)
-            If Hommei = "Suspension" Then
-                SHM_Mode = Hommei
+            Input(1, Skiptext)
+            Input(1, Modetext)
+            If Modetext = "Suspension" Then
+                SHM_Mode = Modetext
             Else : SHM_Mode = "Aqueous"
             End If
-            Input(1, Hokan)
+            Input(1, Skiptext)
             Input(1, SHM_Nohumo)
             For K = 1 To SHM_Nohumo
                 ' Humic entries occupy slots 6 to 11, so SHM_Nohumo above 6 overruns the arrays.
                 konindx = K + 5
-                Input(1, Hokan)
+                Input(1, Skiptext)
                 Input(1, SHM_HFAtype(konindx))
                 Input(1, SHM_HFAstate(konindx))
                 Input(1, SHM_Dbname(konindx))
@@ -48,7 +48,7 @@ Partial Module modMaindrive
                 Input(1, mCounterdabase(konindx))
                 Input(1, SC_Solcon(konindx))
             Next K
-            Input(1, Hokan)
+            Input(1, Skiptext)
             ' Gamma only receives fields that are skipped, to advance the read position.
             Input(1, Gamma)
             Input(1, Gamma)
@@ -61,7 +61,7 @@ Partial Module modMaindrive
                 Input(1, Amass)
                 If Amass = 1 Then
                     SHM_FAcalc = True
-                    Input(1, Hokan)
+                    Input(1, Skiptext)
                     Input(1, SHM_Beta)
                     Input(1, SHM_GammaV)
                     Input(1, SHM_Csolid)
@@ -296,10 +296,10 @@ Partial Module modMaindrive
                         Input(15, mConcbha)
                     ElseIf K = 8 Then
                         Input(15, Name)
-                        Input(15, Fuchi)
+                        Input(15, Concbdfa)
                     ElseIf K = 9 Then
                         Input(15, Name)
-                        Input(15, Akura)
+                        Input(15, Concbdha)
                     End If
                     Input(15, Name)
                     Input(15, LogkA(K))
