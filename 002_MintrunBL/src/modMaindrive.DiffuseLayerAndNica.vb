@@ -366,7 +366,7 @@ Partial Module modMaindrive
     ''' <param name="probnumber">controls whether a message box is to appear or not; if value is 1 then a message box warns that the chosen database could not be found</param>
     Public Sub Dbnamecheck(ByRef dabase As String, ByRef probnumber As Integer)
         Dim New_Dabase As String, Tmpcmd As String
-        Dim LocnDot_In_Dab As Integer, mexplo As String
+        Dim LocnSlash_In_Dab As Integer, Msgtext As String
 
         Try
             ' Only an IOException from Dir is treated as not found. Other exceptions pass to
@@ -379,17 +379,17 @@ Partial Module modMaindrive
         If Tmpcmd = Nothing Then        ' FILE NOT FOUND, SEARCH RUNDIR
             ' The fallback keeps the file name with its leading backslash and joins it to
             ' Rundirectory2. A name without any backslash is not retried and becomes "no".
-            LocnDot_In_Dab = InStrRev(dabase, "\")   'location of the last "\" in file name
-            If LocnDot_In_Dab > 0 Then
+            LocnSlash_In_Dab = InStrRev(dabase, "\")   'location of the last "\" in file name
+            If LocnSlash_In_Dab > 0 Then
                 New_Dabase = dabase
-                Tmpcmd = Mid(dabase, LocnDot_In_Dab)
+                Tmpcmd = Mid(dabase, LocnSlash_In_Dab)
                 dabase = modGlodek.Rundirectory2 + Tmpcmd
                 Tmpcmd = Dir(dabase)
                 ' The warning names the requested path and is shown before the fallback result
                 ' is checked.
                 If probnumber = 1 Then
-                    mexplo = "The chosen database " + New_Dabase + " could not be found. Using the default database instead"
-                    MsgBox(mexplo, vbExclamation + vbOKOnly, "Visual MINTEQ")
+                    Msgtext = "The chosen database " + New_Dabase + " could not be found. Using the default database instead"
+                    MsgBox(Msgtext, vbExclamation + vbOKOnly, "Visual MINTEQ")
                 End If
             End If
             If Tmpcmd = Nothing Then
@@ -433,7 +433,7 @@ Partial Module modMaindrive
         Dim M_int As Integer
         Dim Icomp As Integer
         Dim Ipos As Integer
-        Dim Itest As Double
+        Dim Logkshift As Double
         Dim Idomone As Integer
         Dim Idomtwo As Integer
         Dim Idomsum As Integer
@@ -513,12 +513,12 @@ Partial Module modMaindrive
                         logTyy = Log10(modGlodek.T(modGlodek.B(i, Ixi)))
                         Tzz = modGlodek.T(modGlodek.B(i, Ipos)) + modGlodek.T(modGlodek.B(i, Ixi))
                         logTzz = Log10(Tzz)
-                        Itest = logTxx * logTyy - logTzz
-                        'modify gki with test
-                        modGlodek.Gk(i) = modGlodek.Gk_Orig(i) - Itest
+                        Logkshift = logTxx * logTyy - logTzz
+                        'modify gki with Logkshift
+                        modGlodek.Gk(i) = modGlodek.Gk_Orig(i) - Logkshift
                         ' mGk2 is kept in step only when Iprob is above 1.
                         If modGlodek.Iprob > 1 Then
-                            mGk2(i) = modGlodek.Gk_Orig(i) - Itest
+                            mGk2(i) = modGlodek.Gk_Orig(i) - Logkshift
                         End If
                     ElseIf sumupAl = 3 Then
                         logTxx = Log10(modGlodek.T(modGlodek.B(i, Ipos)))
@@ -526,10 +526,10 @@ Partial Module modMaindrive
                         logTzz = Log10(modGlodek.T(modGlodek.B(i, Ixii)))
                         Tzz = modGlodek.T(modGlodek.B(i, Ipos)) + modGlodek.T(modGlodek.B(i, Ixi)) + modGlodek.T(modGlodek.B(i, Ixii))
                         logTxxy = Log10(Tzz)
-                        Itest = logTxx * logTyy * logTzz - logTxxy
-                        modGlodek.Gk(i) = modGlodek.Gk_Orig(i) - Itest
+                        Logkshift = logTxx * logTyy * logTzz - logTxxy
+                        modGlodek.Gk(i) = modGlodek.Gk_Orig(i) - Logkshift
                         If modGlodek.Iprob > 1 Then
-                            mGk2(i) = modGlodek.Gk_Orig(i) - Itest
+                            mGk2(i) = modGlodek.Gk_Orig(i) - Logkshift
                         End If
                     End If
                 End If
@@ -545,7 +545,7 @@ Partial Module modMaindrive
         Dim j As Integer
         Dim i1 As Integer
         Dim i As Integer
-        Dim CLAY As Double
+        Dim Bentry As Double
         Dim IXX As Integer
 
         ' Example: fapos 1 gives components 1611 to 1616, and fapos 5 gives 1691 to 1696.
@@ -569,10 +569,10 @@ Partial Module modMaindrive
                 i1 = modGlodek.Idy(i) \ 10000
                 iadxx(i1)
                 IXX = modGlodek.Iadx
-                CLAY = modGlodek.B(i, IXX)
+                Bentry = modGlodek.B(i, IXX)
                 ' Only species whose B entry at that component is 2 get log K minus log10 of
                 ' the total.
-                If CLAY <> 2 Then
+                If Bentry <> 2 Then
                     'continue
                 Else
                     modGlodek.Gk(i) = modGlodek.Gk_Orig(i) - Log10(modGlodek.T(IXX))

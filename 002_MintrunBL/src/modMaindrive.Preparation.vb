@@ -179,7 +179,7 @@ Partial Module modMaindrive
         Dim lx1 As Integer
         Dim varp As Double
         Dim pix As Double
-        Dim gsam As Single
+        Dim tref As Single
         Dim tcrit, tcub, rho1, rho2, rho3, rho4, sqrho As Single
         Dim diel As Double
         Dim rowx1, [is] As Integer
@@ -323,8 +323,8 @@ Partial Module modMaindrive
             lx1 = Iady
             If lx1 = 0 Then Continue While
             If Maxgk(lx1) = 1 Then Continue While
-            gsam = 298.16F
-            sum1 = lDatain2 + lDatain5 * gsam + lDatain1 / gsam + lDatain6 * Log10(gsam) + lDatain7 * gsam * gsam + lDatain3 / (gsam * gsam) + lDatain4 / Sqrt(gsam)
+            tref = 298.16F
+            sum1 = lDatain2 + lDatain5 * tref + lDatain1 / tref + lDatain6 * Log10(tref) + lDatain7 * tref * tref + lDatain3 / (tref * tref) + lDatain4 / Sqrt(tref)
             sum = lDatain2 + lDatain5 * Tempk + lDatain1 / Tempk + lDatain6 * Log10(Tempk) + lDatain7 * Tempk * Tempk + lDatain3 / (Tempk * Tempk) + lDatain4 / Sqrt(Tempk)
             varp = sum - sum1
             ' The correction is added to the logK saved before the Dh*Vh subtraction. At Tempk =
