@@ -539,19 +539,19 @@ Partial Module modMaindrive
 
     Public Sub Titrate_Findcomp(ByRef i As Integer, ByRef m As Integer, ByRef o As Integer)
         Dim j As Integer
-        Dim maximuma As Integer
+        Dim nlen As Integer
 
         o = 0
         ' The search covers the component counts Nn(1) to Nn(6) combined.
-        maximuma = Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5) + Nn(6)
-        If maximuma < 1 Then
+        nlen = Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5) + Nn(6)
+        If nlen < 1 Then
             i = 0
             Exit Sub
         End If
 
         ' The loop keeps going after a hit, so the last matching index wins. If nothing matches, j
         ' stays 0 and i is returned as 0.
-        For i = 1 To maximuma
+        For i = 1 To nlen
             If Idy(i) = mIdxtitr(m) Then j = i
         Next i
         ' o is 1 only when the matched name ends in "(g)".
@@ -565,10 +565,10 @@ Partial Module modMaindrive
     Public Sub iadyy2(ByRef idtt As Integer)
         Dim locgot As Boolean
         Dim j As Integer
-        Dim maximume As Integer
-        maximume = Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5) + Nn(6)
+        Dim nlen As Integer
+        nlen = Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5) + Nn(6)
 
-        If maximume < 1 Then
+        If nlen < 1 Then
             Iady = 0
             Return
         End If
@@ -576,7 +576,7 @@ Partial Module modMaindrive
         locgot = False
         ' The search runs backwards, so the highest matching index is the one kept. Iady is 0 when
         ' nothing matches.
-        For j = maximume To 1 Step -1
+        For j = nlen To 1 Step -1
             If Idy(j) = idtt Then
                 locgot = True
                 Exit For

@@ -478,7 +478,7 @@ nbr1:
 Again: 
 		Dim xx As Integer
 		Dim yy As Integer
-		Dim zxz As Integer
+		Dim lastrow As Integer
 		Nosearch = Nn(1) + Nn(2)
 		ReDim DL_Origplace(Nosearch)
 		For xx = 1 To Nosearch
@@ -517,25 +517,25 @@ Again:
 					Nexclude = Nexclude + 1
 					Newexcl(Nexclude) = Namn(xx)
 					Iexcode(Nexclude) = 1
-					zxz = Nn(1) + Nn(2)
-					yy = zxz
+					lastrow = Nn(1) + Nn(2)
+					yy = lastrow
 					' The row is swapped to the end of group 2, then handed on to the end of
 					' groups 3, 4 and 5. Once Nn(2) drops, each group's former last row is its new
 					' first row, and the excluded row lands first in group 6.
-					Call exrow(xx, zxz)
+					Call exrow(xx, lastrow)
 					If (Nn(3) > 0) Then
-						zxz = Nn(1) + Nn(2) + Nn(3)
-						Call exrow(yy, zxz)
+						lastrow = Nn(1) + Nn(2) + Nn(3)
+						Call exrow(yy, lastrow)
 					End If
 					If (Nn(4) > 0) Then
-						yy = zxz
-						zxz = (Nn(1) + Nn(2) + Nn(3) + Nn(4))
-						Call exrow(yy, zxz)
+						yy = lastrow
+						lastrow = (Nn(1) + Nn(2) + Nn(3) + Nn(4))
+						Call exrow(yy, lastrow)
 					End If
 					If (Nn(5) > 0) Then
-						yy = zxz
-						zxz = (Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5))
-						Call exrow(yy, zxz)
+						yy = lastrow
+						lastrow = (Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5))
+						Call exrow(yy, lastrow)
 					End If
 					Nn(2) = Nn(2) - 1
 					Nn(6) = Nn(6) + 1
@@ -679,7 +679,7 @@ Again:
 	End Sub
 	Public Sub SHM_Bidentate(ByRef gkt As Double, ByRef i As Integer, ByRef idyt As Integer, ByRef incmp As Integer, ByRef nosetsi As Integer, ByRef r10 As Integer, ByRef r100 As Integer, ByRef at() As Single, ByRef idt() As Integer, ByRef hstoich As Integer, ByRef inc4 As Integer)
 		
-		Dim type1 As Boolean
+		Dim cationic As Boolean
 		Dim idyb, s5, s4, s3, s1, s2, s6 As Integer
 		
 		
@@ -710,7 +710,7 @@ Again:
 			Return
 		End If
 		
-		If (Right(Namn(i), 5) = "(cat)") Then type1 = True
+		If (Right(Namn(i), 5) = "(cat)") Then cationic = True
 		
 		' Example: idyt = 18023301 gives Int(1.023301) * 100 = 100.
 		idyb = (Int((idyt - 17000000) / 1000000)) * 100 'this represents sites from 1 to 10
@@ -753,7 +753,7 @@ Again:
 		' the total sites up into subsets of individual combinations of sites
 		' that will repulse a given companion species.
 		
-		If Not (type1) Then
+		If Not (cationic) Then
 			s6 = mBinos(nosetsi)
 		Else
 			' For names ending "(cat)", the six r100 cases below are the six pairs taken from
@@ -791,7 +791,7 @@ Again:
 		' If a proton or metal bonds with two sites of a given ligand type,
 		' and if a main group is being studied,
 		' we must denote the bonding interactions.
-		If Not (type1) Then
+		If Not (cationic) Then
 			idt(1) = idtu + mBidsite1(nosetsi, r100)
 			idt(2) = idtu + mBidsite2(nosetsi, r100)
 		ElseIf (r100 = 1) Then
