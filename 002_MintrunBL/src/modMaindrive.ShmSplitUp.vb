@@ -5,12 +5,10 @@ Partial Module modMaindrive
         ' ii is the last gas on input
         ' j is the last gas on output
         Dim i As Integer, finder As Integer
-        Dim j2 As Integer, baseg As Integer
-        Dim Part(2) As Integer
+        Dim baseg As Integer
         Dim Pm As Integer
-        Dim lump As Double
-        Dim f1 As Double, f2 As Double, e1 As Double, e2 As Double
-        Dim z1 As Integer, n As Integer
+        Dim f1 As Double, f2 As Double, e1 As Double
+        Dim z1 As Integer
         ' Split up V2 components
         baseg = 1702
         Do
