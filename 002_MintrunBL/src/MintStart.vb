@@ -4,7 +4,6 @@ Public Class MintStart
         D2exist = True
 
         Dim strFILE_NAME As String
-        Dim strmintin As String
         Dim response As String
         Dim Mintrunstarttime As Double
         Dim Mintruntime As Double
@@ -30,9 +29,8 @@ Public Class MintStart
         '''''''
         ' A missing input file goes to FileError, which puts its message in Ermsg and ends the run.
         On Error GoTo FileError
-        strmintin = Rundirectory2 & "\minin.vda"
-        strFILE_NAME = strmintin
-        FileOpen(1, strmintin, OpenMode.Input)
+        strFILE_NAME = Rundirectory2 & "\minin.vda"
+        FileOpen(1, strFILE_NAME, OpenMode.Input)
         strFILE_NAME = Rundirectory2 & "\analyt09.vdb"
         FileOpen(7, strFILE_NAME, OpenMode.Input)
         On Error GoTo 0
