@@ -19,7 +19,7 @@ Partial Module modMaindrive
         ' two spaces mean four, and anything else means one.
         Input(1, Name)
         Dim Asphere As Double
-        Dim Amass As Short
+        Dim Facalc As Short
         Dim Modetext As String, Comp_ion As String, Humicfa As String, Humicha As String
         Dim Concbdfa As Single, Concbdha As Single
         Dim Flag1 As String
@@ -55,11 +55,11 @@ Partial Module modMaindrive
             Input(1, SHM_HStoC)
             Input(1, Gamma)
             Input(1, SHM_Bulk)
-            ' Amass = 1 switches on the FA calculation and means four more values follow a label
+            ' Facalc = 1 switches on the FA calculation and means four more values follow a label
             ' line.
             If Vmt70 = True Then
-                Input(1, Amass)
-                If Amass = 1 Then
+                Input(1, Facalc)
+                If Facalc = 1 Then
                     SHM_FAcalc = True
                     Input(1, Skiptext)
                     Input(1, SHM_Beta)
