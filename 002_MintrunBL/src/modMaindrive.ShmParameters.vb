@@ -20,7 +20,7 @@ Partial Module modMaindrive
         Input(1, Name)
         Dim Asphere As Double
         Dim Facalc As Short
-        Dim Modetext As String, Comp_ion As String, Humicfa As String, Humicha As String
+        Dim Modetext As String, Comp_ion As String
         Dim Concbdfa As Single, Concbdha As Single
         Dim Flag1 As String
         'To set up the model parameters
@@ -371,8 +371,6 @@ Partial Module modMaindrive
             ' or mSha may itself be 6. A zero solid site total makes both fractions NaN.
             mfFAinSolidHS = SHM_Sitconc(mSfa) / (SHM_Sitconc(mSfa) + SHM_Sitconc(mSha))
             mfHAinSolidHS = SHM_Sitconc(mSha) / (SHM_Sitconc(mSfa) + SHM_Sitconc(mSha))
-            Humicfa = SHM_Sitconc(mSfa)
-            Humicha = SHM_Sitconc(mSha)
             'based on earlier calculation of water content:
             'concentration of total adsorbed humic in solid phase:
             SHM_Sitconca(6) = SHM_Sitconc(mSha) / (1.0# + (mConcb(mSha) * 0.01)) + SHM_Sitconc(mSfa) / (1.0# + (mConcb(mSfa) * 0.01))
