@@ -203,7 +203,7 @@ l30:
 		' ++++++modifications for Calcite/Aragonite solid, 1/7/97+++++++
 		Dim x7 As Integer
 		Dim conband(,) As Integer
-		Dim s0, s5, s7, ssub2, s9, q, s10, sum2, elmov As Integer
+		Dim s0, s5, s7, ssub2, s9, q, s10, sum2 As Integer
 		Dim s1, s2, s3, s4, s8, nconex, y9 As Integer
 		Dim again, chck As String
 		
@@ -384,8 +384,7 @@ nbr1:
 					Nexclude = Nexclude + 1
 					Newexcl(Nexclude) = Namn(s3)
 					Iexcode(Nexclude) = Iflag
-					elmov = s3
-					Call exclude(elmov, 0)
+					Call exclude(s3, 0)
 					' exclude swapped another row into s3 and shrank group 5, so the scan restarts
 					' from the top instead of continuing with stale bounds.
 					GoTo 30
